@@ -1,0 +1,15 @@
+Option Strict Off
+
+Imports AWSvcBase
+
+''' <summary>
+''' Adds no members of its own; all behaviour comes from the base class.
+''' </summary>
+Public Class TrkStockBarCode
+    Inherits Fennoza.AWTruckBase.TrkStockBarCode
+    Public Sub New()
+        MyBase.New()
+
+    End Sub
+
+End Class
