@@ -1983,11 +1983,10 @@ Public Class TrkCarBill
             MyBase.ErrorMessage = "KeyID错误,请选择正确的数据！"
             Return False
         End If
-        Dim objTrkCarLinerNo As TrkCarBill_Status
-        objTrkCarLinerNo = New TrkCarBill_Status
+        Dim objTrkCarLinerNo As TrkCarBill
+        objTrkCarLinerNo = New TrkCarBill
         objTrkCarLinerNo.SetService(G_objService)
-        ' TrkCarBill_Status carries out the move to status 215.
-        If objTrkCarLinerNo.MakeCarStowage(lTrkCarBillID, 215) = False Then
+        If objTrkCarLinerNo.MakeStatusOver(lTrkCarBillID) = False Then
             Me.ErrorMessage = objTrkCarLinerNo.ErrorMessage : Return False
         End If
 

@@ -3,7 +3,7 @@ Imports AWSvcMain
 Imports AWSysBase
 Imports Fennoza.AWSysPrevlige
 ''' <summary>
-''' Each Make method builds one new SvcCBWholeBill from a source record and copies its lines. It
+''' Each Make method builds one new TrkCBWholeBill from a source record and copies its lines. It
 ''' returns the new OrderBillID, or -1 with ErrorMessage set.
 ''' </summary>
 Public Class TrkFunMain
@@ -39,7 +39,7 @@ Public Class TrkFunMain
     Public Function MakeOrderWMS2TMS(ByVal lMyOutPreMainID As Integer) As Integer
         Dim objOutPreMain As New Fennoza.AWWMSMain.WMSOutPreMain()
         Dim objOutPreItem As Fennoza.AWWMSMain.WMSOutPreItem
-        Dim objCBWholeBill As New AWSvcMain.SvcCBWholeBill()
+        Dim objCBWholeBill As New TrkCBWholeBill()
         Dim objTrkCargoItem As TrkCargoItem
         Dim strSQL As String
         Dim rstData As ADODB.Recordset
@@ -166,8 +166,8 @@ Public Class TrkFunMain
     ''' WMSInPreItem lines. Customer, consignee and truck come from the source bill.
     ''' </summary>
     Public Function MakeOrderTMS2WMS(ByVal lMyOrderBillID As Integer) As Integer
-        Dim objOrderBill As New AWSvcMain.SvcCBWholeBill()
-        Dim objCBWholeBill As New AWSvcMain.SvcCBWholeBill()
+        Dim objOrderBill As New TrkCBWholeBill()
+        Dim objCBWholeBill As New TrkCBWholeBill()
         Dim objInPreItem As Fennoza.AWWMSMain.WMSInPreItem
         Dim objTrkCargoItem As TrkCargoItem
         Dim strSQL As String
@@ -278,7 +278,7 @@ Public Class TrkFunMain
     ''' </summary>
     Public Function MakeOrderOMS2WMSIn(ByVal lMyLogiOrderID As Integer, ByVal lOBLInnerType As Fennoza.AWWMSMain.SysConst.SysOBLInnerType) As Integer
         Dim objLogiOrder As New AWSvcMain.SvcReport()
-        Dim objCBWholeBill As New AWSvcMain.SvcCBWholeBill()
+        Dim objCBWholeBill As New TrkCBWholeBill()
         Dim objInPreItem As Fennoza.AWWMSMain.WMSInPreItem
         Dim objLogiItem As AWSvcMain.OMSLogiItem
         Dim strSQL As String
@@ -370,7 +370,7 @@ Public Class TrkFunMain
     ''' </summary>
     Public Function MakeOrderOMS2WMSOut(ByVal lMyLogiOrderID As Integer, ByVal lOBLInnerType As Fennoza.AWWMSMain.SysConst.SysOBLInnerType) As Integer
         Dim objLogiOrder As New AWSvcMain.SvcReport()
-        Dim objCBWholeBill As New AWSvcMain.SvcCBWholeBill()
+        Dim objCBWholeBill As New TrkCBWholeBill()
         ' Despite its name, this variable holds a WMSOutPreItem.
         Dim objInPreItem As Fennoza.AWWMSMain.WMSOutPreItem
         Dim objLogiItem As AWSvcMain.OMSLogiItem
@@ -461,7 +461,7 @@ Public Class TrkFunMain
     ''' </summary>
     Public Function MakeOrderOMS2TMS(ByVal lMyLogiOrderID As Integer, ByVal lOBLInnerType As Fennoza.AWWMSMain.SysConst.SysOBLInnerType) As Integer
         Dim objLogiOrder As New AWSvcMain.SvcReport()
-        Dim objCBWholeBill As New AWSvcMain.SvcCBWholeBill()
+        Dim objCBWholeBill As New TrkCBWholeBill()
         Dim objLogiItem As AWSvcMain.OMSLogiItem
         Dim objTrkCargoItem As TrkCargoItem
         Dim strSQL As String
@@ -598,15 +598,15 @@ Public Class TrkFunMain
     End Function
     ''' <summary>
     ''' Fills the shipper contact, phones, load province, city and area, and the Shipper text from
-    ''' the address record. The bill must be a SvcCBWholeBill, or CType throws. When the address
+    ''' the address record. The bill must be a TrkCBWholeBill, or CType throws. When the address
     ''' fails to load the bill is left unchanged, and True is returned either way.
     ''' </summary>
     Public Function MakeAddrShipper(ByVal oOrderBill As Object, ByVal strAddressID As String) As Boolean
         Dim objAddress As New AWSvcMain.TsObjAddress()
-        Dim objOrderBill As AWSvcMain.SvcCBWholeBill
+        Dim objOrderBill As TrkCBWholeBill
 
         objAddress.SetService(G_objService)
-        objOrderBill = CType(oOrderBill, AWSvcMain.SvcCBWholeBill)
+        objOrderBill = CType(oOrderBill, TrkCBWholeBill)
         If (objAddress.LoadFromDB(G_objService.SB_MyVal(strAddressID))) Then
             objOrderBill.Obj_Shipper.ShipperPersonNo = objAddress.AddressContact
             objOrderBill.Obj_Shipper.Shippertel = objAddress.AddressTel
@@ -625,10 +625,10 @@ Public Class TrkFunMain
     ''' </summary>
     Public Function MakeAddrConsignee(ByVal oOrderBill As Object, ByVal strAddressID As String) As Boolean
         Dim objAddress As New AWSvcMain.TsObjAddress()
-        Dim objOrderBill As AWSvcMain.SvcCBWholeBill
+        Dim objOrderBill As TrkCBWholeBill
 
         objAddress.SetService(G_objService)
-        objOrderBill = CType(oOrderBill, AWSvcMain.SvcCBWholeBill)
+        objOrderBill = CType(oOrderBill, TrkCBWholeBill)
         If (objAddress.LoadFromDB(G_objService.SB_MyVal(strAddressID))) Then
             objOrderBill.Obj_Shipper.ConsigneePerson = objAddress.AddressContact
             objOrderBill.Obj_Shipper.ConsigneeTel = objAddress.AddressTel

@@ -10,13 +10,13 @@ Imports Fennoza.AWFMSMainBase
 Imports Fennoza.AWWeiXin.CustomerNoticeV1
 
 ''' <summary>
-''' Truck transport order bill built on SvcCBWholeBill. It adds default outbound and return stock
+''' Truck transport order bill built on TrkCBWholeBill. It adds default outbound and return stock
 ''' sites when a new bill is saved, guarded deletion, fee generation from the customer's fee
 ''' template, quantity totals, status moves with optional trace records, lock and unlock, and
 ''' creation from a vehicle bill.
 ''' </summary>
 Public Class TrkOrderBill
-    Inherits SvcCBWholeBill
+    Inherits TrkCBWholeBill
 #Region "1.0 保存修改"
     Public Function SaveToDB() As Boolean
         Dim lOrderObjStatus As SysObjStatusConstants

@@ -6,6 +6,7 @@ Imports System.Data.SqlClient
 ''' gaps between stages, so comparing two order statuses by number follows the order of this list.
 ''' </summary>
 Public Class SysConst
+    Inherits AWSysBase.SysConst
     Public Enum TMSOrderStatus
         OrderAcptInit = 0
         OrderAcptCommit = 5
@@ -27,6 +28,7 @@ Public Class SysConst
 
         OrderLongArriPart = 74
         OrderLongArriAll = 75
+        OrderArriStn = 75
 
         OrderSendStkIn = 80
         OrderSendStowage = 85
@@ -83,6 +85,8 @@ Public Class SysConst
         ''' </summary>
         OrderTMSOrder = 182
         OrderTMSCarBill = 800
+        OBLOutPreMain = 183
+        OBLWMSCanbuAbroadGetOut = 184
     End Enum
 End Class
 Public Class SvcOrderNode

@@ -177,7 +177,7 @@ Module modSysLog
     ''' Transport log entry linked to the order, car bill, process record and truck bill.
     ''' </summary>
     Public Sub G_MakeLogTMS(G_objService As AWSysBase.SysServer, lLogType As SysLogType, strOperateNote As String, _
-                            lOrderBillID As Integer, lTrkCarBillID As Integer, lTrkProcessID As Integer, lTrkTruckBillID As Integer)
+                            lOrderBillID As Integer, Optional lTrkCarBillID As Integer = -1, Optional lTrkProcessID As Integer = -1, Optional lTrkTruckBillID As Integer = -1)
         Dim objLogClass As New Fennoza.AWSysPrevlige.SysAccLog
 
         objLogClass.SetService(G_objService)

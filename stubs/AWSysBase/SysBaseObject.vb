@@ -50,6 +50,13 @@ Namespace Fennoza.AWSysBase
             End Set
         End Property
 
+        ''' <summary>The current ID, for the stand-ins that link rows.</summary>
+        Friend ReadOnly Property KeyID As Integer
+            Get
+                Return KeyValue
+            End Get
+        End Property
+
         Private Property KeyValue As Integer
             Get
                 Return CInt(ColumnProperties()(strKey).GetValue(Me))
@@ -83,7 +90,7 @@ Namespace Fennoza.AWSysBase
         End Function
 
         ''' <summary>Inserts a new object, updates a changed one (ObjDirty, or fields set since the load), else writes nothing.</summary>
-        Public Function SaveToDB() As Boolean
+        Public Overridable Function SaveToDB() As Boolean
             If G_objService Is Nothing OrElse Not G_objService.DB_IsConnect() Then
                 strErrorMsg = "没有数据库联结!"
                 Return False
@@ -126,6 +133,11 @@ Namespace Fennoza.AWSysBase
             colLoaded = SubSnapshot()
             lObjStatus = SysConst.SysObjStatusConstants.ObjLoaded
             Return True
+        End Function
+
+        ''' <summary>The save the order parts are called with: the row is saved as SaveToDB() saves it.</summary>
+        Public Function SaveToDB(lSaveType As Integer, Optional lOrderBillID As Integer = -1, Optional lQtyType As Integer = 0) As Boolean
+            Return SaveToDB()
         End Function
 
         ''' <summary>Deletes the row with this key (or the current ID) and clears the fields.</summary>

@@ -54,7 +54,43 @@ Namespace Fennoza.AWSysBase
         Public Enum SysILongParaConstants
             s_iLLoginMemberID = 101
         End Enum
+
+        Public Enum SysFlowControlType
+            FL_OrderType_OrderBill = 1101
+        End Enum
+
+        Public Enum SvcOrderInnerTypeConstants
+            AW_ORDER_OBL_TRANSPORT = 180
+            AW_ORDER_TMS = 182
+        End Enum
+
+        Public Enum SvcOBLWholePartTypeConstants
+            AWOBL_WHOLEPART_PART = 1
+        End Enum
+
+        Public Enum SysWPPartTrk
+            CanbuAbroadLand = 3
+        End Enum
+
+        Public Enum SvcTransModeConstants
+            AWTRANSMODE_TRUCK = 3
+        End Enum
+
+        Public Enum SysStkDetailInOutTypeConstants
+            emStkDtlInType = 1
+            emStkDtlOutType = 2
+        End Enum
+
+        Public Enum SysStkCvtFlagConstants
+            Stk_CVT_FLAG_NO = 0
+            Stk_CVT_FLAG_YES = 1
+        End Enum
     End Class
+
+    ''' <summary>Business document types: the flow-number types of documents.</summary>
+    Public Enum SysBusDocConstants
+        TrkTransBill = 1302
+    End Enum
 
     ''' <summary>System values and login parameters named by purpose.</summary>
     Public Class SysGlobalSettings
