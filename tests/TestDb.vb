@@ -24,6 +24,12 @@ Public Module TestDb
         Return objTable.Rows(0)(0)
     End Function
 
+    ''' <summary>Fails when a query of the test ran into a database error (they go to the debug log).</summary>
+    Public Sub AssertNoSqlErrors(objSvc As SysServer)
+        Dim objTable As DataTable = objSvc.DB_ExecSelectSQLTable("Select DebugNote From SysDebugLog Where DebugTitle Like 'DB%'")
+        Assert.True(objTable.Rows.Count = 0, String.Join(Environment.NewLine, objTable.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0)))))
+    End Sub
+
     Public Function Count(objSvc As SysServer, strSQL As String) As Integer
         Return objSvc.DB_ExecSelectSQLTable(strSQL).Rows.Count
     End Function

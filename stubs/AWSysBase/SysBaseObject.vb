@@ -110,13 +110,14 @@ Namespace Fennoza.AWSysBase
                     For i As Integer = 0 To colNames.Count - 1
                         strParams.Add("@p" & i)
                     Next
-                    If Not G_objService.DB_ExecParamSQL("Insert Into " & strTable & " (" & String.Join(",", colNames) & ") Values (" & String.Join(",", strParams) & ")", colValues) Then
+                    Dim strInsert As String = If(colNames.Count = 0, " Default Values", " (" & String.Join(",", colNames) & ") Values (" & String.Join(",", strParams) & ")")
+                    If Not G_objService.DB_ExecParamSQL("Insert Into " & strTable & strInsert, colValues) Then
                         strErrorMsg = "新增数据错误!" & G_objService.ErrorMessage
                         Return False
                     End If
                     KeyValue = G_objService.DB_LastInsertID()
                 Case SysConst.SysObjStatusConstants.ObjLoaded, SysConst.SysObjStatusConstants.ObjDirty
-                    If lObjStatus = SysConst.SysObjStatusConstants.ObjLoaded AndAlso Not SubChanged() Then Return True
+                    If colNames.Count = 0 OrElse (lObjStatus = SysConst.SysObjStatusConstants.ObjLoaded AndAlso Not SubChanged()) Then Return True
                     Dim strSets As New List(Of String)
                     For i As Integer = 0 To colNames.Count - 1
                         strSets.Add(colNames(i) & "=@p" & i)
