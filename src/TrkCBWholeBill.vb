@@ -237,13 +237,12 @@ L1:
         Return False
     End Function
     ''' <summary>
-    ''' Only an order bill in the ObjNew state is written. Any other state returns True with
-    ''' nothing saved.
+    ''' A new order bill is inserted; a stored one (loaded or changed) writes its changes. The
+    ''' parts are saved after it in both cases.
     ''' </summary>
     Public Function SaveToDB() As Boolean
 
-        '没有变化不保存
-        If objOrderBill.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjNew Then
+        If objOrderBill.ObjStatus <= AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then
             ' The order bill is saved first because AfterSaveNew reads the IDs it holds
             ' afterwards, including OrderBillID.
             If objOrderBill.SaveToDB(-1) = True Then
