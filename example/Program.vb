@@ -53,6 +53,33 @@ Module Program
         objTrace.SetService(objSvc)
         Console.WriteLine("Trace saved: " & objTrace.MakeTrace(1, -1, "", 75, 0, 0, "Nanjing", "arrived at station", 118.8D, 32.06D, Now, 1, 0))
         PrintRows("Select TrkTraceID,OrderBillID,CurrOBLStatus,TraceAddress,TraceNote,MakingPersonNo From TrkTrace Order By TrkTraceID Desc Limit 1")
+        ' J05, J12, J07: a new order with a cargo line, moved through its first statuses
+        Dim objOrder As New TrkOrderBill
+        objOrder.SetService(objSvc)
+        objOrder.Obj_Customer.CustomerNo = "C001"
+        objOrder.Obj_Shipper.ShipperNo = "S001"
+        objOrder.Obj_Shipper.ConsigneeNo = "R001"
+        objOrder.Obj_Port.LoadCityNo = "SH"
+        objOrder.Obj_Port.DestCityNo = "BJ"
+        objOrder.Obj_OrderBill.OBLInnerType = 182
+        Console.WriteLine("Order saved: " & objOrder.SaveToDB() & ", " & objOrder.Obj_OrderBill.OrderBillCode)
+        Dim lOrderID As Integer = objOrder.Obj_OrderBill.OrderBillID
+        Dim objLine As New TrkCargoItem
+        objLine.SetService(objSvc)
+        objLine.OrderBillID = lOrderID
+        objLine.TrkCargoName = "Boxes"
+        objLine.CargoItemQty = 10
+        objLine.CargoItemWT = 250
+        objLine.CargoItemVol = 1.2D
+        Console.WriteLine("Cargo line saved: " & objLine.SaveToDB() & If(objLine.ErrorMessage = "", "", " " & objLine.ErrorMessage))
+        Console.WriteLine("Commit: " & objOrder.MakeStatusCommit(lOrderID))
+        Console.WriteLine("Pick-up loading: " & objOrder.MakeStatusPickStowage(lOrderID))
+        Console.WriteLine("Pick-up departure: " & objOrder.MakeStatusPickDepart(lOrderID))
+        Console.WriteLine("Back to pick-up loading: " & objOrder.MakeStatusPickStowage(lOrderID) & " " & objOrder.ErrorMessage)
+        PrintRows("Select OrderBillCode,StatusOrderBillType,WholePartType From SvcOrderBill Where OrderBillID=" & lOrderID)
+        PrintRows("Select QuantityCount,WeightCount,VolumnCount From SvcOrderQuantity Where OrderQuantityID=" & objOrder.Obj_OrderBill.OrderQuantityID)
+        PrintRows("Select StockSiteNo,StockSiteType,StockInQty From TrkStock Where OrderBillID=" & lOrderID)
+        PrintRows("Select OperateNote From SysAccLog Where OrderBillID=" & lOrderID)
         Return 0
     End Function
 

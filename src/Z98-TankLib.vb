@@ -372,7 +372,7 @@ Public Class SvcTruckBill
         End If
     End Sub
 End Class
-Module modTMS
+Public Module modTMS
     ''' <summary>
     ''' 虚拟一个车辆运输通知单
     ''' </summary>

@@ -1,7 +1,7 @@
 Imports System.Runtime.CompilerServices
 Imports System.Data.SqlClient
 
-Module modSysLog
+Public Module modSysLog
     ''' <summary>
     ''' Log type codes written to AccLogType by the logging helpers below. The number is what gets
     ''' stored, not the position in this list, so the members need not be in numeric order.

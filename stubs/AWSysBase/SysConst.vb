@@ -77,8 +77,8 @@ Namespace Fennoza.AWSysBase
         End Enum
 
         Public Enum SysStkDetailInOutTypeConstants
-            emStkDtlInType = 1
-            emStkDtlOutType = 2
+            emStkDtlInType = 0
+            emStkDtlOutType = 1
         End Enum
 
         Public Enum SysStkCvtFlagConstants
