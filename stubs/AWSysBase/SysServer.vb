@@ -175,10 +175,21 @@ Namespace Fennoza.AWSysBase
             Return oValue
         End Function
 
-        ''' <summary>Reads every row; values follow the column's declared type as SQL Server would give them.</summary>
+        ''' <summary>
+        ''' Reads every row; values follow the column's declared type as SQL Server would give them,
+        ''' and a column whose values share one type is typed with it (DataTable.Select needs that).
+        ''' </summary>
         Private Shared Function SubFillTable(objCmd As SqliteCommand) As DataTable
             Dim objTable As New DataTable
+            Dim colRows As New List(Of Object())
             Using objReader As SqliteDataReader = objCmd.ExecuteReader()
+                Do While objReader.Read()
+                    Dim oValues(objReader.FieldCount - 1) As Object
+                    For i As Integer = 0 To objReader.FieldCount - 1
+                        oValues(i) = SubTypedValue(objReader.GetValue(i), objReader.GetDataTypeName(i))
+                    Next
+                    colRows.Add(oValues)
+                Loop
                 For i As Integer = 0 To objReader.FieldCount - 1
                     Dim strName As String = objReader.GetName(i)
                     Dim strUnique As String = strName
@@ -187,16 +198,22 @@ Namespace Fennoza.AWSysBase
                         n += 1
                         strUnique = strName & n
                     Loop
-                    objTable.Columns.Add(strUnique, GetType(Object))
-                Next
-                Do While objReader.Read()
-                    Dim oValues(objReader.FieldCount - 1) As Object
-                    For i As Integer = 0 To objReader.FieldCount - 1
-                        oValues(i) = SubTypedValue(objReader.GetValue(i), objReader.GetDataTypeName(i))
+                    Dim objType As Type = Nothing
+                    For Each oValues As Object() In colRows
+                        If IsDBNull(oValues(i)) Then Continue For
+                        If objType Is Nothing Then
+                            objType = oValues(i).GetType()
+                        ElseIf objType IsNot oValues(i).GetType() Then
+                            objType = GetType(Object)
+                            Exit For
+                        End If
                     Next
-                    objTable.Rows.Add(oValues)
-                Loop
+                    objTable.Columns.Add(strUnique, If(objType, GetType(Object)))
+                Next
             End Using
+            For Each oValues As Object() In colRows
+                objTable.Rows.Add(oValues)
+            Next
             Return objTable
         End Function
 
