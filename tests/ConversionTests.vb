@@ -111,4 +111,64 @@ Public Class ConversionTests
         Assert.Equal(0, Count(objSvc, "Select * From SvcOrderBill"))
         Assert.Equal(0, Count(objSvc, "Select * From SysEDIResult"))
     End Sub
+
+    <Fact>
+    Public Sub J27_ContainerBillsTotalledUpToTheTruckBill()
+        Dim objSvc = NewService()
+        objSvc.DB_ExecUpdateSQL("Insert Into SvcConBill (OrderBillID) Values (5),(5); Insert Into SvcConDetail (ConBillID,ConDetailID,ConQty,ConWt,ConVol) Values (1,11,2,100,3),(1,12,3,50,1)")
+        Dim objTruck As New SvcTruckBill
+        objTruck.SetService(objSvc)
+        Assert.True(objTruck.SaveToDBTMS())
+        Assert.StartsWith("CB" & Now.ToString("yyMMdd"), objTruck.TruckBillCode)
+
+        Dim objConBill As New SvcTruckConBill
+        objConBill.SetService(objSvc)
+        Assert.True(objConBill.MakeConBill(objTruck.TruckBillID, 1), objConBill.ErrorMessage)
+        Assert.Equal(2, Count(objSvc, "Select * From SvcTruckConBillItem Where OrderbillID=5 And SvcTruckConBillID=" & objConBill.SvcTruckConBillID))
+        Assert.Equal(150D, CDec(Scalar(objSvc, "Select TruckConBillWt From SvcTruckConBill Where SvcTruckConBillID=" & objConBill.SvcTruckConBillID)))
+        Assert.Equal("5,150,4", CStr(Scalar(objSvc, "Select TrkQtyCount||','||TrkWeightCount||','||TrkVolumnCount From SvcTruckBill Where TruckBillID=" & objTruck.TruckBillID)))
+
+        Assert.True(objConBill.MakeConBill(0, 1), objConBill.ErrorMessage)
+        Dim lNewTruck = objConBill.TruckBillID
+        Assert.NotEqual(objTruck.TruckBillID, lNewTruck)
+        Assert.Equal("182,5", CStr(Scalar(objSvc, "Select TruckWholeType||','||TrkQtyCount From SvcTruckBill Where TruckBillID=" & lNewTruck)))
+        AssertNoSqlErrors(objSvc)
+    End Sub
+
+    <Fact>
+    Public Sub J27_ContainerBillRefusals()
+        Dim objSvc = NewService()
+        objSvc.DB_ExecUpdateSQL("Insert Into SvcConBill (OrderBillID) Values (5)")
+        Dim objConBill As New SvcTruckConBill
+        objConBill.SetService(objSvc)
+        Assert.False(objConBill.MakeConBill(1, 0))
+        Assert.Equal("ConBillID 错误！", objConBill.ErrorMessage)
+        Assert.False(objConBill.MakeConBill(1, 99))
+        Assert.Equal("数据加载错误！", objConBill.ErrorMessage)
+        Assert.Equal(0, Count(objSvc, "Select * From SvcTruckConBill"))
+        Assert.False(objConBill.MakeConBill(1, 1))
+        Assert.Equal("获取集装箱下的车皮号错误！！", objConBill.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub J28_AccidentClosedAndRefusals()
+        Dim objSvc = NewService()
+        objSvc.DB_ExecUpdateSQL("Insert Into TrkAccident (AcdStatusType) Values (10)")
+        Dim objAcd As New TrkAccident
+        objAcd.SetService(objSvc)
+        Assert.True(objAcd.MakeCloseAccident(1), objAcd.ErrorMessage)
+        Assert.True(objAcd.MakeSendAccidentMail(1), objAcd.ErrorMessage) ' loads the closed record
+        Assert.Equal(1, objAcd.AcdOverFlag)
+        Assert.Equal("P001", objAcd.AcdOverPersonNo)
+        Assert.Equal(30, objAcd.AcdStatusType)
+        Assert.Equal(Today, objAcd.AcdOverDate.Date)
+
+        For Each lID In {0, 99}
+            Assert.False(objAcd.MakeCloseAccident(lID))
+            Assert.Equal(If(lID = 0, "异常ID不能为空！", "未查询到异常记录！"), objAcd.ErrorMessage)
+            Assert.False(objAcd.MakeSendAccidentMail(lID))
+            Assert.Equal(If(lID = 0, "异常ID不能为空！", "未查询到异常记录！"), objAcd.ErrorMessage)
+        Next
+        AssertNoSqlErrors(objSvc)
+    End Sub
 End Class
