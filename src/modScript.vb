@@ -1,7 +1,7 @@
 Imports AWSysBase
 Imports Fennoza.SysScript
 
-Module modScript
+Public Module modScript
 
     Public Function SubExecScript(ByVal G_objService As SysServer, ByVal lInnerIdx As Integer, ByVal oPara1 As Object, ByVal oPara2 As Object, ByVal oPara3 As Object) As Boolean
         Dim sSQL As String = ""
@@ -37,6 +37,7 @@ Module modScript
                             Next
                         End If
                         objScript.Running(G_objService, Paras, args)
+                        Return True
                     Catch ex As Exception
                         G_objService.Sys_WriteDebug("SubExecScript", " ExecScript Error! --InnerIdx=" & lInnerIdx & "  " + ex.Message)
                     End Try

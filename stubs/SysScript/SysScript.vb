@@ -1,11 +1,14 @@
 ' Stand-in for the maker's script engine (Fennoza.SysScript), which lies outside this repository.
 ' SysScript compiles a Visual Basic source with Roslyn (Microsoft.CodeAnalysis.VisualBasic) against
-' the running assemblies and the added references, and runs it.
+' the running assemblies (the loaded ones and the platform's trusted assemblies) and the added
+' references, and runs it.
 '
-' The contract between a script body and this engine: the body declares
+' The contract between a script body and this engine: the body is a whole Visual Basic file that declares
 '     Public Class Script
 '         Public Shared Function Main(objSvc As Fennoza.AWSysBase.SysServer, oParas() As Object, oArgs() As Object) As Object
-' and Running calls Script.Main with the service, the parameters and the arguments it is given.
+' and Running(objSvc, oParas, oArgs) calls Script.Main(objSvc, oParas, oArgs) and returns what it returns.
+' The body compiles with Option Strict Off and the imports System, System.Data, System.Collections.Generic
+' and Microsoft.VisualBasic; a body that does not compile makes Running throw with the compiler's errors.
 Imports System.IO
 Imports System.Reflection
 Imports Microsoft.CodeAnalysis
@@ -15,47 +18,49 @@ Namespace Fennoza.SysScript
 
     Public Class SysScript
         Private ReadOnly colReferences As New List(Of String)
+        Private ReadOnly bKeepDebug As Boolean
 
-        ''' <summary>bDebug keeps the compiled script's debug information.</summary>
+        ''' <summary>bDebug compiles the script without optimizations.</summary>
         Public Sub New(bDebug As Boolean)
             bKeepDebug = bDebug
         End Sub
 
-        Private ReadOnly bKeepDebug As Boolean
-
         Public Property SourceCode As String = ""
 
-        ''' <summary>Adds an assembly file the script is compiled against.</summary>
+        ''' <summary>Adds an assembly file the script is compiled against. Callers name Windows paths under a
+        ''' web site's bin\ folder: the separators are read as this machine's, and where that bin folder does
+        ''' not exist the file is taken from the folder above it (a program's own folder).</summary>
         Public Sub AddReference(strAssemblyPath As String)
-            colReferences.Add(strAssemblyPath)
+            Dim strPath As String = strAssemblyPath.Replace("\"c, Path.DirectorySeparatorChar)
+            Dim strDir As String = Path.GetDirectoryName(strPath)
+            If Not Directory.Exists(strDir) Then strPath = Path.Combine(Path.GetDirectoryName(strDir), Path.GetFileName(strPath))
+            colReferences.Add(strPath)
         End Sub
 
         ''' <summary>Compiles SourceCode and calls Script.Main(objSvc, oParas, oArgs); throws with the compiler's messages when it does not compile.</summary>
         Public Function Running(objSvc As Object, oParas() As Object, oArgs() As Object) As Object
-            Dim objTree As SyntaxTree = VisualBasicSyntaxTree.ParseText(SourceCode)
-            Dim colRefs As New List(Of MetadataReference)
+            Dim colPaths As New HashSet(Of String)(CStr(AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES")).Split(Path.PathSeparator, StringSplitOptions.RemoveEmptyEntries))
             For Each objAsm As Assembly In AppDomain.CurrentDomain.GetAssemblies()
-                If Not objAsm.IsDynamic AndAlso objAsm.Location.Length > 0 Then colRefs.Add(MetadataReference.CreateFromFile(objAsm.Location))
+                If Not objAsm.IsDynamic AndAlso objAsm.Location.Length > 0 Then colPaths.Add(objAsm.Location)
             Next
-            For Each strPath As String In colReferences
-                colRefs.Add(MetadataReference.CreateFromFile(strPath))
-            Next
+            colPaths.UnionWith(colReferences)
             Dim objOptions As New VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary, optionStrict:=OptionStrict.Off,
                                                                 optimizationLevel:=If(bKeepDebug, OptimizationLevel.Debug, OptimizationLevel.Release),
                                                                 globalImports:=GlobalImport.Parse("System", "System.Data", "System.Collections.Generic", "Microsoft.VisualBasic"))
-            Dim objCompilation = VisualBasicCompilation.Create("SysScript" & Guid.NewGuid().ToString("N"), {objTree}, colRefs, objOptions)
+            Dim objCompilation = VisualBasicCompilation.Create("SysScript" & Guid.NewGuid().ToString("N"), {VisualBasicSyntaxTree.ParseText(SourceCode)},
+                                                               colPaths.Select(Function(s) MetadataReference.CreateFromFile(s)), objOptions)
             Using objStream As New MemoryStream
                 Dim objResult = objCompilation.Emit(objStream)
                 If Not objResult.Success Then
                     Throw New InvalidOperationException(String.Join(Environment.NewLine, objResult.Diagnostics.Where(Function(d) d.Severity = DiagnosticSeverity.Error).Select(Function(d) d.ToString())))
                 End If
                 Dim objType As Type = Assembly.Load(objStream.ToArray()).GetType("Script", True)
-                Return objType.GetMethod("Main").Invoke(Nothing, {objSvc, oParas, oArgs})
+                Return objType.GetMethod("Main").Invoke(Nothing, BindingFlags.DoNotWrapExceptions, Nothing, {objSvc, oParas, oArgs}, Nothing)
             End Using
         End Function
     End Class
 
-    ''' <summary>The helper handed to a script as its first argument.</summary>
+    ''' <summary>The helper handed to a script as its first argument; the project only creates it.</summary>
     Public Class SysBaseAjax
     End Class
 
