@@ -53,6 +53,16 @@ Module Program
         objTrace.SetService(objSvc)
         Console.WriteLine("Trace saved: " & objTrace.MakeTrace(1, -1, "", 75, 0, 0, "Nanjing", "arrived at station", 118.8D, 32.06D, Now, 1, 0))
         PrintRows("Select TrkTraceID,OrderBillID,CurrOBLStatus,TraceAddress,TraceNote,MakingPersonNo From TrkTrace Order By TrkTraceID Desc Limit 1")
+
+        ' J30 a button's server script (the contract is at the top of stubs/SysScript/SysScript.vb), run with three parameters
+        If bNew Then objSvc.DB_ExecUpdateSQL("Insert Into SysFormListBtn (InnerIdx, ServerBody) Values (30, 'Public Class Script" & vbLf &
+            "    Public Shared Function Main(objSvc As Fennoza.AWSysBase.SysServer, oParas() As Object, oArgs() As Object) As Object" & vbLf &
+            "        objSvc.Sys_WriteDebug(""Script"", ""button 30: "" & String.Join("","", oParas))" & vbLf &
+            "        Return Nothing" & vbLf &
+            "    End Function" & vbLf &
+            "End Class')")
+        Console.WriteLine("Script of button 30 ran: " & SubExecScript(objSvc, 30, "SH-BJ", 3, Now.ToString("HH:mm:ss")))
+        PrintRows("Select DebugTitle,DebugNote From SysDebugLog Order By DebugLogID Desc Limit 1")
         Return 0
     End Function
 
