@@ -430,7 +430,10 @@ Public Class TrkCarBill
         ' the loadable weight. Loadable excludes bad and small goods but not what has already
         ' gone out. Example: 100 pieces and 2000 kg loadable with 500 kg requested gives 25
         ' pieces.
-        If dQty < 0 Then
+        ' With the weight not given either (a whole stock), what is left in stock is loaded.
+        If dQty < 0 And dWT < 0 Then
+            dQty = objStockItem.StockItemInQty - objStockItem.StockItemOutQty - objStockItem.StockItemBadInQty - objStockItem.StockItemSmallQty
+        ElseIf dQty < 0 Then
             dQty = (objStockItem.StockItemInQty - objStockItem.StockItemBadInQty - objStockItem.StockItemSmallQty) * (dWT / (objStockItem.StockItemInWT - objStockItem.StockItemBadInQWT - objStockItem.StockItemSmallWT))
         End If
         If dQty < 0 Then dQty = 0
