@@ -818,9 +818,6 @@ Public Class TrkCarBill
     End Function
 
 
-    ''' <summary>
-    ''' Only checks the limit. It does not change the status or update any order.
-    ''' </summary>
     Public Function MakeStatusSendSign(ByVal lMyTrkCarBillID As Integer) As Boolean
         Dim strSql As String
         Dim recCarBill As ADODB.Recordset
@@ -832,7 +829,7 @@ Public Class TrkCarBill
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
-            Return True
+            Return SubMakeCarBillStatusChg(lMyTrkCarBillID, SysConst.TMSCarBillStatus.CarSendSign, "", False)
         Else
             Me.ErrorMessage = "装载数据错误!" : Return False
         End If

@@ -140,4 +140,109 @@ Public Class WaybillTests
         Assert.False(objCar.MakeDefLiner(lCarID, 0))
         Assert.Equal("数据错误，请检查!", objCar.ErrorMessage)
     End Sub
+
+    Private Shared Function LoadedWaybill(objSvc As SysServer, ByRef lOrderID As Integer) As Integer
+        Dim lStockID, lItemID As Integer
+        lOrderID = OrderInStock(objSvc, lStockID, lItemID)
+        Return NewCarBill(objSvc).MakeCarStock(CStr(lStockID))
+    End Function
+
+    Private Shared Function CarStatus(objSvc As SysServer, lCarID As Integer) As Integer
+        Return CInt(Scalar(objSvc, "Select CarBillStatus From TrkCarBill Where TrkCarBillID=" & lCarID))
+    End Function
+
+    <Fact>
+    Public Sub J19_WaybillStatusFlowToClosedWithOrdersFollowing()
+        Dim objSvc = NewService()
+        Dim lOrderID As Integer
+        Dim lCarID = LoadedWaybill(objSvc, lOrderID)
+        Dim objCar = NewCarBill(objSvc)
+        Assert.True(objCar.MakeStatusStowage(lCarID))
+        Assert.Equal(25, CInt(Scalar(objSvc, "Select StatusOrderBillType From SvcOrderBill Where OrderBillID=" & lOrderID)))
+        Assert.True(objCar.MakeStatusReady(lCarID))
+        Assert.True(objCar.MakeStatusEndLoad(lCarID))
+        Assert.True(objCar.MakeStatusVerify(lCarID))
+        Assert.True(objCar.MakeStatusBeginLoad(lCarID))
+        Dim objTrace As New TrkTrace
+        objTrace.TraceAddress = "Shanghai depot"
+        Assert.True(objCar.MakeStatusDepart(lCarID, objTrace))
+        Assert.Equal(30, CInt(Scalar(objSvc, "Select CurrCBLStatus From TrkTrace Where TrkCarBillID=" & lCarID)))
+        Assert.False(objCar.MakeStatusReady(lCarID))
+        Assert.Equal("当前状态为发车,不可操作!", objCar.ErrorMessage)
+        Assert.True(objCar.MakeStatusInTransit(lCarID))
+        Assert.Equal(50, CInt(Scalar(objSvc, "Select StatusOrderBillType From SvcOrderBill Where OrderBillID=" & lOrderID)))
+        Assert.True(objCar.MakeStatusTransit(lCarID))
+        Assert.True(objCar.MakeStatusArrive(lCarID))
+        Assert.True(objCar.MakeStatusUnload(lCarID))
+        Assert.False(objCar.SubCarBillClose(lCarID, 1))
+        Assert.Equal("当前状态不为签收，不能修改为已完成", objCar.ErrorMessage)
+        objTrace.SetService(objSvc)
+        objTrace.MakeTrace(lOrderID, lCarID, "", 200, 90, 2, "Beijing", "signed", 0, 0, Now, 1, 0)
+        Assert.True(objCar.MakeStatusSendSign(lCarID))
+        Assert.Equal(200, CarStatus(objSvc, lCarID))
+        Assert.Equal(200, CInt(Scalar(objSvc, "Select StatusOrderBillType From SvcOrderBill Where OrderBillID=" & lOrderID)))
+        Assert.False(objCar.SubCarBillClose(lCarID, 0))
+        Assert.Equal("当前运单应付未存在费用记录，是否要继续完成操作？！", objCar.ErrorMessage)
+        Assert.True(objCar.SubCarBillClose(lCarID, 1), objCar.ErrorMessage)
+        Assert.Equal(215, CarStatus(objSvc, lCarID))
+        Assert.Equal(1, CInt(Scalar(objSvc, "Select CarOverFlag From TrkCarBill Where TrkCarBillID=" & lCarID)))
+        Assert.Equal(215, CInt(Scalar(objSvc, "Select StatusOrderBillType From SvcOrderBill Where OrderBillID=" & lOrderID)))
+        Assert.Equal(1, Count(objSvc, "Select * From SysAccLog Where TrkCarBillID=" & lCarID & " And OperateNote='运单状态操作至完成'"))
+        AssertNoSqlErrors(objSvc)
+    End Sub
+
+    <Fact>
+    Public Sub J20_J13_UnloadIntoNextSiteAndCancel()
+        Dim objSvc = NewService()
+        objSvc.DB_ExecUpdateSQL("Insert Into MTSite (SiteNo,SiteNameC) Values ('ST02','Beijing station'),('0002','Transfer')")
+        Dim lOrderID As Integer
+        Dim lCarID = LoadedWaybill(objSvc, lOrderID)
+        objSvc.DB_ExecUpdateSQL("Update TrkCarBill Set CarBillType=1 Where TrkCarBillID=" & lCarID)
+        Dim objCar = NewCarBill(objSvc)
+        objCar.MakeInStorage(objSvc.DB_ExecSelectSQL("Select 1 As VANTYPE, 0 As FixDocIndex"), lCarID, "ST02", lOrderID)
+        Dim objStock = objSvc.DB_ExecSelectSQLTable("Select * From TrkStock Where StockSiteNo='ST02'").Rows(0)
+        Assert.Equal(12, CInt(objStock("StockSiteType")))
+        Assert.Equal(10D, CDec(objStock("StockInQty")))
+        Assert.Equal(100D, CDec(objStock("StockInWT")))
+        Dim lTransBillID = CInt(Scalar(objSvc, "Select TrkTransBillID From TrkTransBill Where TrkCarBillID=" & lCarID))
+        Dim lTransItemID = CInt(Scalar(objSvc, "Select TrkTransItemID From TrkTransItem Where TrkTransBillID=" & lTransBillID))
+        Assert.Equal(10D, CDec(Scalar(objSvc, "Select TransArriQty From TrkTransItem Where TrkTransItemID=" & lTransItemID)))
+
+        Dim objStk As New TrkStock
+        objStk.SetService(objSvc)
+        Assert.False(objStk.MakeStkInTransBill("ST02", 12, lTransBillID))
+        Assert.Equal("订单都已经卸车!", objStk.ErrorMessage)
+        Assert.True(objStk.MakeStkInStockCancel(CInt(objStock("TrkStockID"))), objStk.ErrorMessage)
+        Assert.Equal(0D, CDec(Scalar(objSvc, "Select StockInQty From TrkStock Where StockSiteNo='ST02'")))
+        Assert.Equal(50, CInt(Scalar(objSvc, "Select StatusOrderBillType From SvcOrderBill Where OrderBillID=" & lOrderID)))
+
+        Assert.True(objStk.MakeStkInTransItem("ST02", 12, lTransItemID, 4, -1, -1, 1, 10, 0, 0, 0, 0), objStk.ErrorMessage)
+        Assert.Equal(40D, CDec(Scalar(objSvc, "Select StockInWT From TrkStock Where StockSiteNo='ST02'")))
+        Assert.False(objStk.MakeStkInTransItem("ST02", 12, lTransItemID, 7, -1, -1))
+        Assert.Equal("入库数量不能大于在途数量！", objStk.ErrorMessage)
+        Assert.True(objStk.MakeStkInTransItemCancel(lTransItemID), objStk.ErrorMessage)
+        Assert.Equal(0D, CDec(Scalar(objSvc, "Select TransArriQty From TrkTransItem Where TrkTransItemID=" & lTransItemID)))
+        Assert.False(objStk.MakeStkInTransItemCancel(lTransItemID))
+        Assert.Equal("未入库，不可操作！", objStk.ErrorMessage)
+        Assert.True(objStk.MakeStkInCarBill("ST02", 12, lCarID, 0), objStk.ErrorMessage)
+        Assert.Equal(10D, CDec(Scalar(objSvc, "Select StockInQty From TrkStock Where StockSiteNo='ST02'")))
+        AssertNoSqlErrors(objSvc)
+    End Sub
+
+    <Fact>
+    Public Sub J21_VehiclePushedToOutboundPlan()
+        Dim objSvc = NewService()
+        Dim lCarID = SubMakeCarBillFromOBL(objSvc, -1, 0)
+        objSvc.DB_ExecUpdateSQL("Update TrkCarBill Set CarBillCode='OUT-7',CarCode='沪A12345',DriverNo='D01',DriverMobile='139' Where TrkCarBillID=" & lCarID)
+        Dim objCar = NewCarBill(objSvc)
+        Assert.False(objCar.MakeWMSCarCode(lCarID))
+        Assert.Equal("为查询到出库计划！", objCar.ErrorMessage)
+        objSvc.DB_ExecUpdateSQL("Insert Into WMSOutPreMain (OutPreMainFlowNo) Values ('OUT-7')")
+        Assert.True(objCar.MakeWMSCarCode(lCarID))
+        Dim objRow = objSvc.DB_ExecSelectSQLTable("Select * From WMSOutPreMain").Rows(0)
+        Assert.Equal("沪A12345", CStr(objRow("OutPreMainCarNum")))
+        Assert.Equal("D01", CStr(objRow("OutPreMainDriverName")))
+        Assert.Equal("139", CStr(objRow("OutPreMainDriverTel")))
+        Assert.False(objCar.MakeWMSCarCode(9999))
+    End Sub
 End Class
