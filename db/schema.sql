@@ -109,3 +109,10 @@ CREATE TABLE MTCity (CityNo TEXT COLLATE NOCASE DEFAULT '', ProvinceNo TEXT COLL
 CREATE TABLE MTLiner (LinerNameC TEXT COLLATE NOCASE DEFAULT '', LinerNo TEXT COLLATE NOCASE DEFAULT '');
 CREATE TABLE MTObject (LSCustomerCode TEXT COLLATE NOCASE DEFAULT '', LSCustomerName TEXT COLLATE NOCASE DEFAULT '', ObjectNameC TEXT COLLATE NOCASE DEFAULT '', ObjectNo TEXT COLLATE NOCASE DEFAULT '', StandarCode TEXT COLLATE NOCASE DEFAULT '', ValidFlag INTEGER DEFAULT 0);
 CREATE TABLE MTSite (SiteNameC TEXT COLLATE NOCASE DEFAULT '', SiteNo TEXT COLLATE NOCASE DEFAULT '');
+
+-- Sites the code names: the built-in pick-up and return sites and the transfer site 0002.
+INSERT INTO MTSite (SiteNo, SiteNameC) VALUES ('ScuShen', '客户待提仓'), ('ScuShou', '客户待送仓'), ('0002', '中转站');
+
+-- The code takes waybill, stock, transport bill and order IDs of 1 and below for "none" (it
+-- tests them with > 1), as a database in use never hands out 1: numbering starts at 100.
+INSERT INTO sqlite_sequence (name, seq) VALUES ('TrkCarBill', 99), ('TrkStock', 99), ('TrkStockItem', 99), ('TrkTransBill', 99), ('TrkTransItem', 99), ('SvcOrderBill', 99), ('WMSOutPreMain', 99);

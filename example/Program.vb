@@ -81,6 +81,23 @@ Module Program
         PrintRows("Select StockSiteNo,StockSiteType,StockInQty From TrkStock Where OrderBillID=" & lOrderID)
         PrintRows("Select OperateNote From SysAccLog Where OrderBillID=" & lOrderID)
 
+        ' J18, J19, J20: the order's stock loaded onto a new waybill, departed, arrived and unloaded
+        Dim objCar As New TrkCarBill
+        objCar.SetService(objSvc)
+        Dim lStockID As Integer = CInt(objSvc.DB_ExecSelectSQLTable("Select TrkStockID From TrkStock Where StockSiteNo='ScuShen' And OrderBillID=" & lOrderID).Rows(0)(0))
+        objCar.CarBillType = 1
+        Dim lCarID As Integer = objCar.MakeCarStock(CStr(lStockID))
+        Console.WriteLine("Waybill made from the stock: " & lCarID & " " & objCar.ErrorMessage)
+        For Each strStep As String In {"Stowage", "Ready", "EndLoad", "Verify", "BeginLoad", "Depart", "InTransit", "Transit", "Arrive", "Unload"}
+            Dim bDone As Boolean = CallByName(objCar, "MakeStatus" & strStep, CallType.Method, lCarID)
+            Console.WriteLine("  " & strStep & ": " & bDone & If(bDone, "", " " & objCar.ErrorMessage))
+            PrintRows("Select TrkCarBill.CarBillStatus,SvcOrderBill.StatusOrderBillType From TrkCarBill,TrkTransBill,SvcOrderBill Where TrkCarBill.TrkCarBillID=TrkTransBill.TrkCarBillID And TrkTransBill.OrderBillID=SvcOrderBill.OrderBillID And TrkCarBill.TrkCarBillID=" & lCarID)
+        Next
+        If objSvc.DB_ExecSelectSQLTable("Select * From MTSite Where SiteNo='BJ01'").Rows.Count = 0 Then objSvc.DB_ExecUpdateSQL("Insert Into MTSite (SiteNo,SiteNameC) Values ('BJ01','Beijing station')")
+        objCar.MakeInStorage(objSvc.DB_ExecSelectSQL("Select 1 As VANTYPE, 0 As FixDocIndex"), lCarID, "BJ01", lOrderID)
+        PrintRows("Select CarBillFlowNo,CarTotalQty,CarTotalWT,CarTotalVol From TrkCarBill Where TrkCarBillID=" & lCarID)
+        PrintRows("Select StockSiteNo,StockSiteType,StockInQty,StockOutQty From TrkStock Where OrderBillID=" & lOrderID)
+
         ' J30 a button's server script (the contract is at the top of stubs/SysScript/SysScript.vb), run with three parameters
         If bNew Then objSvc.DB_ExecUpdateSQL("Insert Into SysFormListBtn (InnerIdx, ServerBody) Values (30, 'Public Class Script" & vbLf &
             "    Public Shared Function Main(objSvc As Fennoza.AWSysBase.SysServer, oParas() As Object, oArgs() As Object) As Object" & vbLf &

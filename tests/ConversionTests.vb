@@ -20,8 +20,9 @@ Public Class ConversionTests
     Public Sub J26_OutboundRequestBecomesTransportOrder()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into WMSOutPreMain (PreOutCustomerNo,CustomerTel,BuyAgentNo,BuyAgentName,WareHouseNo,OutPreMainFlowNo,OutPreMainCarNum) Values ('C001','021-1','R001','收货公司','WH09','OP0001','沪A1234')")
-        objSvc.DB_ExecUpdateSQL("Insert Into WMSOutPreItem (OutPreMainID,OutPreItemCargoNo,OutPreItemCargoName,OutPreItemQty,OutPreItemPri,OutPreItemTolWt) Values (1,'M01','螺丝',40,2.5,80)")
-        Dim lID = NewFunMain(objSvc).MakeOrderWMS2TMS(1)
+        Dim lPreID = CInt(Scalar(objSvc, "Select OutPreMainID From WMSOutPreMain"))
+        objSvc.DB_ExecUpdateSQL("Insert Into WMSOutPreItem (OutPreMainID,OutPreItemCargoNo,OutPreItemCargoName,OutPreItemQty,OutPreItemPri,OutPreItemTolWt) Values (" & lPreID & ",'M01','螺丝',40,2.5,80)")
+        Dim lID = NewFunMain(objSvc).MakeOrderWMS2TMS(lPreID)
 
         Dim objBill = LoadOrder(objSvc, lID)
         Assert.Equal("C001", objBill.Obj_Customer.CustomerNo)
@@ -35,7 +36,7 @@ Public Class ConversionTests
         Assert.Equal(1, objLines.Rows.Count)
         Assert.Equal("螺丝", CStr(objLines.Rows(0)(0)))
         Assert.Equal(100D, CDec(objLines.Rows(0)(3)))
-        Assert.Equal(1, Count(objSvc, "Select * From SysEDIResult Where EDIType=500 And KeyID=1 And KeyNo='OP0001'"))
+        Assert.Equal(1, Count(objSvc, "Select * From SysEDIResult Where EDIType=500 And KeyID=" & lPreID & " And KeyNo='OP0001'"))
     End Sub
 
     <Fact>

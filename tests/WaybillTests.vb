@@ -4,10 +4,6 @@ Public Class WaybillTests
 
     ''' <summary>A TMS order with one cargo line of 10 pieces, 100 kg, 2 m3 booked into the pick-up site.</summary>
     Friend Shared Function OrderInStock(objSvc As SysServer, ByRef lStockID As Integer, ByRef lStockItemID As Integer) As Integer
-        ' The loaders take IDs above 1 only, as a database in use has them.
-        For Each strTable In {"TrkStock", "TrkStockItem", "TrkCarBill", "TrkTransBill", "TrkTransItem"}
-            objSvc.DB_ExecUpdateSQL("Insert Into sqlite_sequence (name, seq) Values ('" & strTable & "', 100)")
-        Next
         Dim lOrderID = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
         OrderTests.AddLine(objSvc, lOrderID, 10, 100, 2)
         lStockID = CInt(Scalar(objSvc, "Select TrkStockID From TrkStock Where StockSiteNo='ScuShen' And OrderBillID=" & lOrderID))
@@ -194,7 +190,7 @@ Public Class WaybillTests
     <Fact>
     Public Sub J20_J13_UnloadIntoNextSiteAndCancel()
         Dim objSvc = NewService()
-        objSvc.DB_ExecUpdateSQL("Insert Into MTSite (SiteNo,SiteNameC) Values ('ST02','Beijing station'),('0002','Transfer')")
+        objSvc.DB_ExecUpdateSQL("Insert Into MTSite (SiteNo,SiteNameC) Values ('ST02','Beijing station')")
         Dim lOrderID As Integer
         Dim lCarID = LoadedWaybill(objSvc, lOrderID)
         objSvc.DB_ExecUpdateSQL("Update TrkCarBill Set CarBillType=1 Where TrkCarBillID=" & lCarID)
