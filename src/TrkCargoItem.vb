@@ -228,7 +228,7 @@ Public Class TrkCargoItem
 
                 If Me.CargoItemPerVol = 0 Then
                     If Me.CargoItemLen > 0 And Me.CargoItemWid > 0 And Me.CargoItemHei > 0 Then
-                        Me.CargoItemVol = Me.CargoItemLen * Me.CargoItemWid * Me.CargoItemHei / 1000000
+                        Me.CargoItemPerVol = Me.CargoItemLen * Me.CargoItemWid * Me.CargoItemHei / 1000000
                     End If
                 End If
 
