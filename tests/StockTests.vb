@@ -295,6 +295,10 @@ Public Class StockTests
         objDtl.SetService(objSvc)
         Assert.True(objDtl.Delete(CInt(Scalar(objSvc, "Select TrkStockDetailID From TrkStockDetail Where TrkStockItemID=" & lBadItem))))
         Assert.Equal(10D, Stk(objSvc, lID, "ARR1", "StockInQty"))
+        ' A piece more than booked arrives at an over-stock site (type 11).
+        Assert.True(objStock.SubMakeTrkStock(lID, "OVR", 11) > 0)
+        Assert.True(objStock.SubMakeStkInCargoItem("OVR", 0, lLine, 1, -1, -1, -1), objStock.ErrorMessage)
+        Assert.Equal(1D, Line(objSvc, lLine, "CargoItemOverQty"))
         AssertStockAddsUp(objSvc)
     End Sub
 
