@@ -377,7 +377,8 @@ Namespace Fennoza.AWSysBase
 
         ''' <summary>Doubles single quotes so the value can stand inside a SQL string literal.</summary>
         Public Function SB_FormatSQLString(oValue As Object) As String
-            Return SB_MyTrim(oValue).Replace("'", "''")
+            If oValue Is Nothing OrElse IsDBNull(oValue) Then Return ""
+            Return Convert.ToString(oValue, CultureInfo.InvariantCulture).Replace("'", "''")
         End Function
 
         Public Function SB_GetTimeNow() As String
