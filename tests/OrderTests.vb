@@ -39,6 +39,14 @@ Public Class OrderTests
         Assert.Equal(2, objSites.Rows.Count)
         Assert.Equal("ScuShen", CStr(objSites.Rows(0)("StockSiteNo")))
         Assert.Equal("ScuShou", CStr(objSites.Rows(1)("StockSiteNo")))
+
+        ' A stored order writes what changed, here the province filled again from its city.
+        objLoaded.Obj_Port.LoadProvinceNo = ""
+        objLoaded.Obj_Shipper.ShipperNo = "S002"
+        Assert.True(objLoaded.SaveToDB())
+        Assert.Equal("P31", CStr(Scalar(objSvc, "Select LoadProvinceNo From SvcOrderPort Where OrderPortID=" & objLoaded.Obj_OrderBill.OrderPortID)))
+        Assert.Equal("S002", CStr(Scalar(objSvc, "Select ShipperNo From SvcOrderShipper Where OrderShipperID=" & objLoaded.Obj_OrderBill.OrderShipperID)))
+        Assert.Equal(2, Count(objSvc, "Select * From TrkStock Where OrderBillID=" & lID))
         AssertNoSqlErrors(objSvc)
     End Sub
 
