@@ -2,14 +2,17 @@
 -- database that SysServer opens in place of SQL Server. Text compares without case, as SQL
 -- Server does; numbers default to 0 and texts to '' where the code reads columns it does not set.
 
--- Framework settings: system values, constant names, flow-number rules, debug log.
+-- Framework settings: system values, constant names, flow-number rules, debug log, members.
 CREATE TABLE SysSystemList (SystemListID INTEGER PRIMARY KEY, SystemValue TEXT COLLATE NOCASE);
 CREATE TABLE SysConstant (ConstType INTEGER, ConstValue INTEGER, ConstName TEXT COLLATE NOCASE, PRIMARY KEY (ConstType, ConstValue));
 CREATE TABLE SysFlowControl (FlowType INTEGER PRIMARY KEY, FlowPrefix TEXT COLLATE NOCASE DEFAULT '', FlowDateFormat TEXT DEFAULT '', FlowLength INTEGER DEFAULT 4, FlowCurrentNo INTEGER DEFAULT 0);
 CREATE TABLE SysDebugLog (DebugLogID INTEGER PRIMARY KEY AUTOINCREMENT, DebugDate DATETIME, DebugTitle TEXT, DebugNote TEXT);
+CREATE TABLE SysMember (MemberNo TEXT COLLATE NOCASE PRIMARY KEY, MemberNameC TEXT COLLATE NOCASE DEFAULT '');
 
 -- Built-in pick-up (ScuShen) and return (ScuShou) sites.
 INSERT INTO SysSystemList VALUES (26000, 'ScuShen'), (26001, 'ScuShou');
+-- 9130: base address of the carrier's SRM reservation server (EDIReserve), e.g. the stand-in's
+-- http://127.0.0.1:PORT/; left unset, the code calls the partner's own address.
 
 -- Flow-number rules: orders, converted orders, pallets, waybills and their bar codes, transport
 -- bills, stocks, reservations.

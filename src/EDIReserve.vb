@@ -172,7 +172,7 @@ Public Class EDIReserve
                 Dim strMyJSON1 As String = strWriter.GetStringBuilder().ToString()
                 Dim strTest As String = ""
                 Try
-                    If Not SubHTTPData("https://srmapi.partner.example/srm/srmMstAppointmentPeriod/batchDriverSaveAppointment", strMyJSON1, strTest) Then
+                    If Not SubHTTPData(SubSRMURL("srm/srmMstAppointmentPeriod/batchDriverSaveAppointment"), strMyJSON1, strTest) Then
 
                         Me.strErrorMsg = strTest
                         Return False
@@ -259,7 +259,7 @@ Public Class EDIReserve
         Try
 
             Dim strTest As String = ""
-            If Not SubHTTPData("https://srmapi.partner.example/srm/srmTblAppointment/cancelDriverAppointment", strMyJSON1, strTest) Then
+            If Not SubHTTPData(SubSRMURL("srm/srmTblAppointment/cancelDriverAppointment"), strMyJSON1, strTest) Then
                 Me.strErrorMsg = strTest
                 Return False
             End If
@@ -358,6 +358,15 @@ Public Class EDIReserve
         Return sb.ToString()
     End Function
 
+    ''' <summary>
+    ''' 预约接口地址：基础地址取系统参数（SRM服务器地址），未设置时为对方服务器地址
+    ''' </summary>
+    Private Function SubSRMURL(ByVal strMyPath As String) As String
+        Dim strMyBase As String = G_objService.DB_GetSystemValue(SysSystemListConst.s_lSRMServerURL)
+        If strMyBase.Length = 0 Then strMyBase = "https://srmapi.partner.example/"
+        Return strMyBase.TrimEnd("/"c) + "/" + strMyPath
+    End Function
+
 
     ''' <summary>
     ''' 针对预约接口
@@ -366,7 +375,7 @@ Public Class EDIReserve
         Try
             Dim uriString As Uri = New Uri(strURL)
             '这里设置了协议类型。
-            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
+            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
 
             Dim objReq As HttpWebRequest = WebRequest.Create(uriString)
             '设置超时
@@ -410,7 +419,7 @@ Public Class EDIReserve
         Try
             Dim uriString As Uri = New Uri(strURL)
             '这里设置了协议类型。
-            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
+            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
 
             Dim objReq As HttpWebRequest = WebRequest.Create(uriString)
             '设置超时
@@ -469,7 +478,7 @@ Public Class EDIReserve
                 Next
             End If
 
-            Return True
+            Return rows Is Nothing OrElse rows.Count() = 0
         Catch ex As Exception
             Me.strErrorMsg = "解析Json异常！" + ex.Message
             Return False
@@ -484,7 +493,7 @@ Public Class EDIReserve
         Dim strURL As String = ""
 
         '构建接口发送数据
-        strURL = "https://srmapi.partner.example/srm/srmTblAppointment/driverList?current=1&pageSize=30&deliveryNo=" + strCode
+        strURL = SubSRMURL("srm/srmTblAppointment/driverList?current=1&pageSize=30&deliveryNo=") + strCode
         Dim strRet As String = SubGetHTTPData(strURL)
 
         Dim res As JObject = JsonConvert.DeserializeObject(strRet)

@@ -101,6 +101,8 @@ Namespace Fennoza.AWSysBase
 
     Public Class SysSystemListConst
         Public Const s_lADDINIPMSSP5 As Integer = 9105
+        ''' <summary>Base address of the carrier's SRM reservation server (EDIReserve); unset: the partner's own.</summary>
+        Public Const s_lSRMServerURL As Integer = 9130
     End Class
 
 End Namespace

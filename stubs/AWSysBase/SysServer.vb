@@ -311,9 +311,10 @@ Namespace Fennoza.AWSysBase
             Return SB_MyTrim(objTable.Rows(0)("FlowPrefix")) & strPara & strDate & lNo.ToString().PadLeft(CInt(SB_MyVal(objTable.Rows(0)("FlowLength"))), "0"c)
         End Function
 
-        ''' <summary>One field of a maintained record: the name column of the table that a maintain type names.</summary>
+        ''' <summary>The name of a maintained record: for the member type (s_iMaintainTypeID) the member's name from SysMember; empty when there is none.</summary>
         Public Function MT_GetFieldContent(lMaintainType As Integer, strKeyNo As String) As String
-            Dim objTable As DataTable = DB_ExecParamSelect("Select FieldContent From SysMaintainField Where MaintainType=@p0 And KeyNo=@p1", {lMaintainType, strKeyNo})
+            If lMaintainType <> SysConst.MaintainTypeConstants.s_iMaintainTypeID Then Return ""
+            Dim objTable As DataTable = DB_ExecParamSelect("Select MemberNameC From SysMember Where MemberNo=@p0", {strKeyNo})
             If objTable.Rows.Count = 0 Then Return ""
             Return SB_MyTrim(objTable.Rows(0)(0))
         End Function
