@@ -53,6 +53,27 @@ Module Program
         objTrace.SetService(objSvc)
         Console.WriteLine("Trace saved: " & objTrace.MakeTrace(1, -1, "", 75, 0, 0, "Nanjing", "arrived at station", 118.8D, 32.06D, Now, 1, 0))
         PrintRows("Select TrkTraceID,OrderBillID,CurrOBLStatus,TraceAddress,TraceNote,MakingPersonNo From TrkTrace Order By TrkTraceID Desc Limit 1")
+
+        ' J29 carrier reservation: the SRM stand-in on this machine holds an appointment for a new waybill
+        Using objSrm As New Fennoza.Stubs.SrmServer
+            objSrm.Start()
+            Dim strCarBill As String = "CB-EX-" & Now.ToString("HHmmss")
+            objSrm.AddAppointment(strCarBill)
+            objSvc.DB_ExecUpdateSQL("Insert Or Replace Into SysSystemList Values (9130,'" & objSrm.BaseAddress & "');" &
+                "Insert Or Replace Into SysMember Values ('P001','Li Lei');" &
+                "Insert Into MTObject (ObjectNo,LSCustomerCode,LSCustomerName) Values ('" & strCarBill & "','S01','Supplier One');" &
+                "Insert Into SvcOrderCustomer (CustomerNo,FixConsigneeNo,CustomerCode) Values ('" & strCarBill & "','" & strCarBill & "','PO-1');" &
+                "Insert Into SvcOrderBill (OrderCustomerID) Values (last_insert_rowid());" &
+                "Insert Into TrkCarBill (CarBillCode,CarCode,DriverNo,DriverMobile,CarTotalWT) Values ('" & strCarBill & "','A12345','D01','13900000000',12.5);" &
+                "Insert Into TrkTransBill (TrkCarBillID,OrderBillID) Values (last_insert_rowid(),(Select Max(OrderBillID) From SvcOrderBill))")
+            Dim strCarID As String = objSvc.DB_ExecSelectSQLTable("Select TrkCarBillID From TrkCarBill Where CarBillCode='" & strCarBill & "'").Rows(0)(0).ToString()
+            Dim objEDI As New EDIReserve
+            objEDI.SetService(objSvc)
+            Console.WriteLine("Reserve " & strCarBill & " at " & objSrm.BaseAddress & ": " & objEDI.MakeEDIReserver(strCarID, "Demo Chemicals", "K01", "08:00-10:00", "Plant 1", Today.ToString("yyyy-MM-dd")) & " " & objEDI.ErrorMessage)
+            PrintRows("Select CarBillCode,ReserveFlag,ReserveCode,ReserveNum,ReserveNote From TrkCarBill Where TrkCarBillID=" & strCarID)
+            Console.WriteLine("Cancel: " & objEDI.MakeEDICanReserverBatch(strCarID) & ", still booked at the SRM stand-in: " & (objSrm.Appointments(strCarBill).Booking IsNot Nothing))
+            PrintRows("Select CarBillCode,ReserveFlag,ReserveCode,ReserveNum From TrkCarBill Where TrkCarBillID=" & strCarID)
+        End Using
         Return 0
     End Function
 

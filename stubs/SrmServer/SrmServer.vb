@@ -4,11 +4,15 @@
 '   GET  srm/srmTblAppointment/driverList?deliveryNo=..           the appointments of a delivery number
 '   POST srm/srmMstAppointmentPeriod/batchDriverSaveAppointment   books a batch, all or none
 '   POST srm/srmTblAppointment/cancelDriverAppointment            frees one booking
-' Answers are JSON: code (1 handled, 0 refused), info, rows with id, deliveryNo, successFlag (1/0), message.
+' Answers are JSON: code (1 handled, 0 request not readable), info, rows with id, deliveryNo,
+' successFlag (1 done, 0 refused) and message.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
+Imports System.Text.Encodings.Web
+Imports System.Text.Json
 Imports System.Text.Json.Nodes
+Imports System.Text.Unicode
 
 Namespace Fennoza.Stubs
 
@@ -27,6 +31,7 @@ Namespace Fennoza.Stubs
         Private ReadOnly objListener As New HttpListener
         Private ReadOnly objLock As New Object
         Private lLastID As Integer = 1000
+        Private Shared ReadOnly objJsonOptions As New JsonSerializerOptions With {.Encoder = JavaScriptEncoder.Create(UnicodeRanges.All)}
 
         ''' <summary>The appointments the partner holds, by delivery number.</summary>
         Public ReadOnly Property Appointments As New Dictionary(Of String, SrmAppointment)(StringComparer.OrdinalIgnoreCase)
@@ -94,7 +99,7 @@ Namespace Fennoza.Stubs
             Catch ex As Exception
                 objAnswer = SubResult(0, "请求数据错误：" & ex.Message, New JsonArray)
             End Try
-            Dim bt As Byte() = If(objAnswer Is Nothing, {}, Encoding.UTF8.GetBytes(objAnswer.ToJsonString()))
+            Dim bt As Byte() = If(objAnswer Is Nothing, {}, Encoding.UTF8.GetBytes(objAnswer.ToJsonString(objJsonOptions)))
             objContext.Response.ContentType = "application/json; charset=utf-8"
             objContext.Response.ContentLength64 = bt.Length
             objContext.Response.OutputStream.Write(bt, 0, bt.Length)
@@ -121,7 +126,7 @@ Namespace Fennoza.Stubs
                 Appointments.TryGetValue(SubText(objItem, "deliveryNo"), objApp)
                 If objApp Is Nothing OrElse objApp.Id <> SubText(objItem, "srmTblAppointmentId") Then
                     colMsg.Add("预约单不存在")
-                ElseIf objApp.Booking IsNot Nothing OrElse colFound.Contains(objApp) Then
+                ElseIf objApp.Booking IsNot Nothing Then
                     colMsg.Add("已预约，不能重复预约")
                 Else
                     colMsg.Add("")
@@ -161,7 +166,7 @@ Namespace Fennoza.Stubs
         End Function
 
         Private Shared Function SubResult(lCode As Integer, strInfo As String, objRows As JsonArray) As JsonObject
-            Return New JsonObject From {{"code", lCode}, {"info", strInfo}, {"total", objRows.Count}, {"rows", objRows}}
+            Return New JsonObject From {{"code", lCode}, {"info", strInfo}, {"rows", objRows}}
         End Function
     End Class
 
