@@ -477,7 +477,7 @@ Public Class TrkAccident
             Return False
         End If
         If MyBase.LoadFromDB(lMyAccidentID) = False Then
-            MyBase.ErrorMessage = "未查询到异常记录！"
+            MyBase.ErrorMessage = "为查询到异常记录！"
             Return False
         End If
 

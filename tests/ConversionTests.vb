@@ -168,7 +168,7 @@ Public Class ConversionTests
             Assert.False(objAcd.MakeCloseAccident(lID))
             Assert.Equal(If(lID = 0, "异常ID不能为空！", "未查询到异常记录！"), objAcd.ErrorMessage)
             Assert.False(objAcd.MakeSendAccidentMail(lID))
-            Assert.Equal(If(lID = 0, "异常ID不能为空！", "未查询到异常记录！"), objAcd.ErrorMessage)
+            Assert.Equal(If(lID = 0, "异常ID不能为空！", "为查询到异常记录！"), objAcd.ErrorMessage)
         Next
         AssertNoSqlErrors(objSvc)
     End Sub
