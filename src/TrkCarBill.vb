@@ -1321,7 +1321,7 @@ Public Class TrkCarBill
             strMyLinerNo = Me.CarBillLinerNo
             strMyObjectNo = Me.TruckCarrierNo
             lMyReceiptType = Me.ReceiptType
-            lMyCarTypeNo = Me.CarTypeNo
+            lMyCarTypeNo = Val(Me.CarTypeNo)
             strMyNote = Me.OPNote
         End If
 
@@ -1392,7 +1392,7 @@ Public Class TrkCarBill
             strMySql = strMySql & vbCrLf & "   And MTFeeGroup.FeeGroupNo='" & Replace(strMyNote, "'", "''") & "'"
         Else
             strMySql = strMySql & vbCrLf & "	And MTFeeGroup.LinerNo='" & Replace(strMyLinerNo, "'", "''") & "' And MTFeeGroup.CustomerNo='" & Replace(strMyObjectNo, "'", "''") & "'"
-            strMySql = strMySql & vbCrLf & "    And MTFeeGroup.InnerType=" & lMyReceiptType & " And TsInputFee.FeeGroupNo='" & Replace(Me.OPNote, "'", "''") & "'"
+            strMySql = strMySql & vbCrLf & "    And MTFeeGroup.InnerType=" & lMyReceiptType
         End If
         ' Picks the price band by StkFromDayCount < unit <= StkToDayCount. Example: a unit of
         ' 20 falls in the band 10–20 and not in 20–30. Every matching TsInputFee row produces
@@ -1727,7 +1727,7 @@ Public Class TrkCarBill
         Dim objOrderBase As New TrkOrderBill
         objOrderBase.SetService(G_objService)
         '判断是否存在订单ID，不存在则生成订单
-        If Me.OrderBillID = -1 Then
+        If Me.OrderBillID < 1 Then
             Me.OrderBillID = objOrderBase.MakeOrderBill(Me) '保存订单，获取ID
             If Me.OrderBillID = -1 Then
                 Me.ErrorMessage = "订单保存失败！" : Return False
