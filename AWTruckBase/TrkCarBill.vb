@@ -21,7 +21,7 @@ Public Class TrkCarBill
     Public Property CarBillType As Integer
     Public Property CarCode As String
     Public Property CarTotalWT As Decimal
-    Public Property CarTypeNo As String
+    Public Property CarTypeNo As Integer
     Public Property CostFeeGrpNo As String
     Public Property DepartmentNo As String
     Public Property DriverMobile As String

@@ -1321,7 +1321,7 @@ Public Class TrkCarBill
             strMyLinerNo = Me.CarBillLinerNo
             strMyObjectNo = Me.TruckCarrierNo
             lMyReceiptType = Me.ReceiptType
-            lMyCarTypeNo = Val(Me.CarTypeNo)
+            lMyCarTypeNo = Me.CarTypeNo
             strMyNote = Me.OPNote
         End If
 
@@ -1727,7 +1727,7 @@ Public Class TrkCarBill
         Dim objOrderBase As New TrkOrderBill
         objOrderBase.SetService(G_objService)
         '判断是否存在订单ID，不存在则生成订单
-        If Me.OrderBillID < 1 Then
+        If Me.OrderBillID = -1 Then
             Me.OrderBillID = objOrderBase.MakeOrderBill(Me) '保存订单，获取ID
             If Me.OrderBillID = -1 Then
                 Me.ErrorMessage = "订单保存失败！" : Return False

@@ -132,6 +132,6 @@ Public Class AddressAndRouteTests
         objCopy.MakeCopy(objTrace, objCopy)
         Assert.Equal("arrived", objCopy.TraceNote)
         Assert.Equal(-1, objCopy.TrkTraceID)
-        Assert.Equal(0, objCopy.OrderBillID)
+        Assert.Equal(-1, objCopy.OrderBillID)
     End Sub
 End Class

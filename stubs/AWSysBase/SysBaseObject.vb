@@ -160,12 +160,15 @@ Namespace Fennoza.AWSysBase
             Return True
         End Function
 
-        ''' <summary>Empties every field: ID -1, numbers 0, texts empty, dates 1900-01-01, status new.</summary>
+        ''' <summary>Empties every field: IDs -1 (its own and the links), numbers 0, texts empty, dates 1900-01-01, status new.</summary>
         Public Sub ClearData(Optional bCopy As Boolean = False)
             For Each objProp As PropertyInfo In ColumnProperties().Values
-                objProp.SetValue(Me, SubDefault(objProp.PropertyType))
+                If objProp.PropertyType Is GetType(Integer) AndAlso objProp.Name.EndsWith("ID", StringComparison.Ordinal) Then
+                    objProp.SetValue(Me, -1)
+                Else
+                    objProp.SetValue(Me, SubDefault(objProp.PropertyType))
+                End If
             Next
-            KeyValue = -1
             SetDefaults()
             colLoaded = Nothing
             lObjStatus = SysConst.SysObjStatusConstants.ObjNew
