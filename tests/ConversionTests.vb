@@ -37,6 +37,7 @@ Public Class ConversionTests
         Assert.Equal("螺丝", CStr(objLines.Rows(0)(0)))
         Assert.Equal(100D, CDec(objLines.Rows(0)(3)))
         Assert.Equal(1, Count(objSvc, "Select * From SysEDIResult Where EDIType=500 And KeyID=" & lPreID & " And KeyNo='OP0001'"))
+        AssertNoSqlErrors(objSvc)
     End Sub
 
     <Fact>
@@ -83,7 +84,6 @@ Public Class ConversionTests
         Assert.Equal("WW9", LoadOrder(objSvc, lOut).Obj_OrderBill.SubOrderBillCode)
         Assert.Equal(30D, CDec(Scalar(objSvc, "Select OutPreItemAmount From WMSOutPreItem Where OrderBillID=" & lOut & " And OutPreItemCargoName='纸箱'")))
 
-        AssertNoSqlErrors(objSvc)
         Dim lTms = objFun.MakeOrderOMS2TMS(1, WMSConst.SysOBLInnerType.OrderTMSOrder)
         Dim objTms = LoadOrder(objSvc, lTms)
         Assert.Equal("1", objTms.Obj_Shipper.ShipperNo)
@@ -95,6 +95,7 @@ Public Class ConversionTests
         Assert.Equal("BJ", objTms.Obj_Port.DestCityNo)
         Assert.Equal(2, Count(objSvc, "Select * From TrkCargoItem Where OrderBillID=" & lTms & " And CargoItemPkgQty=5"))
         Assert.Equal("510,511,520", String.Join(",", objSvc.DB_ExecSelectSQLTable("Select EDIType From SysEDIResult Where KeyID=1 Order By EDIType").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0)))))
+        AssertNoSqlErrors(objSvc)
     End Sub
 
     <Fact>
