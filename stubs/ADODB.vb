@@ -6,19 +6,11 @@ Imports System.Data
 Namespace ADODB
 
     Public Enum CursorTypeEnum
-        adOpenUnspecified = -1
-        adOpenForwardOnly = 0
-        adOpenKeyset = 1
-        adOpenDynamic = 2
         adOpenStatic = 3
     End Enum
 
     Public Enum LockTypeEnum
-        adLockUnspecified = -1
         adLockReadOnly = 1
-        adLockPessimistic = 2
-        adLockOptimistic = 3
-        adLockBatchOptimistic = 4
     End Enum
 
     Public Class Field
@@ -29,12 +21,6 @@ Namespace ADODB
             objRs = objOwner
             lColumn = lIndex
         End Sub
-
-        Public ReadOnly Property Name As String
-            Get
-                Return objRs.Table.Columns(lColumn).ColumnName
-            End Get
-        End Property
 
         ''' <summary>The value in the current row; DBNull for NULL. Reading at EOF or BOF throws as ADO does.</summary>
         Public ReadOnly Property Value As Object
@@ -51,12 +37,6 @@ Namespace ADODB
         Friend Sub New(objOwner As Recordset)
             objRs = objOwner
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return objRs.Table.Columns.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(oIndex As Object) As Field
             Get
@@ -79,12 +59,12 @@ Namespace ADODB
         Public Sub New()
         End Sub
 
-        Public Sub New(objData As DataTable)
+        Friend Sub New(objData As DataTable)
             Open(objData)
         End Sub
 
         ''' <summary>Points the cursor at the rows of a result, on the first row.</summary>
-        Public Sub Open(objData As DataTable)
+        Friend Sub Open(objData As DataTable)
             objTable = objData
             lPosition = 0
         End Sub
@@ -113,27 +93,12 @@ Namespace ADODB
             End Get
         End Property
 
-        Public ReadOnly Property BOF As Boolean
-            Get
-                Return objTable.Rows.Count = 0
-            End Get
-        End Property
-
-        Public ReadOnly Property RecordCount As Integer
-            Get
-                Return objTable.Rows.Count
-            End Get
-        End Property
-
         Public Sub MoveNext()
             If lPosition < objTable.Rows.Count Then lPosition += 1
         End Sub
 
         Public Sub MoveFirst()
             lPosition = 0
-        End Sub
-
-        Public Sub Close()
         End Sub
     End Class
 

@@ -45,7 +45,7 @@ Namespace Fennoza.AWSysBase
             End Try
         End Function
 
-        Public Sub DB_Close()
+        Private Sub DB_Close()
             If objConn IsNot Nothing Then objConn.Dispose()
             objConn = Nothing
             objTrans = Nothing
@@ -259,7 +259,7 @@ Namespace Fennoza.AWSysBase
         ''' Delete without From, Update .. From with the target repeated, + between strings and
         ''' FOR XML PATH('') concatenation. GETDATE and DATEDIFF are functions of the connection.
         ''' </summary>
-        Public Shared Function DB_TranslateSQL(strSQL As String) As String
+        Private Shared Function DB_TranslateSQL(strSQL As String) As String
             Const O As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
             Dim strValue As String = strSQL
             Dim objXml As Match = Regex.Match(strValue, "^\s*select\s+(.+?)\s+from\s+(.+?)\s*for\s+xml\s+path\s*\(\s*''\s*\)\s*$", O)
