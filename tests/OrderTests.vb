@@ -63,7 +63,7 @@ Public Class OrderTests
         Return objLine
     End Function
 
-    Private Shared Function Status(objSvc As SysServer, lID As Integer) As Integer
+    Friend Shared Function Status(objSvc As SysServer, lID As Integer) As Integer
         Return CInt(Scalar(objSvc, "Select StatusOrderBillType From SvcOrderBill Where OrderBillID=" & lID))
     End Function
 

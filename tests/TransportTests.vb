@@ -42,7 +42,7 @@ Public Class TransportTests
         Dim objCarRow = objSvc.DB_ExecSelectSQLTable("Select CarBillStatus,CarTotalQty From TrkCarBill Where TrkCarBillID=" & lCarID).Rows(0)
         Assert.Equal(0, CInt(objCarRow("CarBillStatus")))
         Assert.Equal(0D, CDec(objCarRow("CarTotalQty")))
-        Assert.Equal(5, CInt(Scalar(objSvc, "Select StatusOrderBillType From SvcOrderBill Where OrderBillID=" & lOrderID)))
+        Assert.Equal(5, OrderTests.Status(objSvc, lOrderID))
         AssertNoSqlErrors(objSvc)
     End Sub
 
