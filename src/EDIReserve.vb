@@ -222,7 +222,7 @@ Public Class EDIReserve
         Dim rsMyCarBill As DataTable = Nothing   '运单数据
 
         sSQL = ""
-        sSQL += vbCrLf + "Select "
+        sSQL += vbCrLf + "Select Top 1 "
         sSQL += vbCrLf + vbTab + "TrkCarBill.TrkCarBillID"
         sSQL += vbCrLf + vbTab + ",TrkCarBill.CarBillCode"
         sSQL += vbCrLf + vbTab + ",TrkCarBill.DestAddress"

@@ -2050,10 +2050,10 @@ Public Class TrkCarBill
 
         dtNote = Me.G_objService.DB_ExecSelectSQLTable(strSql, False)
         If dtNote.Rows.Count > 0 Then
+            strMyOrderNote = dtNote.Rows(0).Item("CarBillNote")
             For i As Integer = 0 To dtNote.Rows.Count - 1
                 strMyOrderNote1 = dtNote.Rows(i).Item("StockNote")
                 strMyOrderNote2 = dtNote.Rows(i).Item("MBLNote")
-                strMyOrderNote = dtNote.Rows(0).Item("CarBillNote")
 
                 If strMyOrderNote1.Length > 0 Then
                     strMyOrderNote1 = " 提货要求:" & strMyOrderNote1

@@ -159,7 +159,7 @@ Public Class TrkOrderBill
                 ' Other orders whose MOut3ID points at this one are reset to -1. This happens only
                 ' when the ID is greater than 1.
                 G_objService.DB_ExecUpdateSQL("Update SvcOrderBill Set MOut3ID=-1 where MOut3ID>1 And  MOut3ID=" & lMyOrderBillID)
-                G_MakeLogTMS(G_objService, SysLogType.Log_TMS_OrderBill, "订单删除！订单流水=" & objOrderBill.OrderBillCode & "(ID=" & objOrderBill.OrderBillID & ")", lMyOrderBillID)
+                G_MakeLogTMS(G_objService, SysLogType.Log_TMS_OrderBill, "订单删除！订单流水=" & strOrderBillCode & "(ID=" & lMyOrderBillID & ")", lMyOrderBillID)
                 If lOMSOrderID > 0 Then
                     OMSLog(G_objService, lOMSOrderID, "托单编号:" & strOrderBillCode & "被删除！")
                 End If
@@ -445,7 +445,7 @@ Public Class TrkOrderBill
                     strSQLU += vbCrLf & "	QtyCount=" & G_objService.SB_MyVal(dtOMSLSOrder.Rows(0).Item("CargoItemQty"))
                     strSQLU += vbCrLf & "	,WtCount=" & G_objService.SB_MyVal(dtOMSLSOrder.Rows(0).Item("CargoItemWT"))
                     strSQLU += vbCrLf & "	,VolCount=" & G_objService.SB_MyVal(dtOMSLSOrder.Rows(0).Item("CargoItemVol"))
-                    strSQLU += vbCrLf & "	,RcvQtyCount=" & G_objService.SB_MyVal(dtOMSLSOrder.Rows(0).Item("CargoItemSignWT"))
+                    strSQLU += vbCrLf & "	,RcvQtyCount=" & G_objService.SB_MyVal(dtOMSLSOrder.Rows(0).Item("CargoItemSignQty"))
                     strSQLU += vbCrLf & "Where "
                     strSQLU += vbCrLf & "	OMSLSOrderID=" & objOrderBill.OMSLSOrderID
 
@@ -1288,7 +1288,7 @@ Public Class TrkOrderBill
         obloBILL.SetService(G_objService)
         If obloBILL.LoadFromDB(lMyOrderBillID) = True Then
             '校验是否是EDI订单
-            If obloBILL.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_OBL_TRANSPORT Then
+            If obloBILL.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_OBL_TRANSPORT Or obloBILL.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_TMS Then
                 '新增关账标示已关账操作不可操作
                 If obloBILL.MBLCloseFlag = 0 Then
                     ErrorMessage = "订单已解锁，不可重复操作！"

@@ -412,18 +412,18 @@ Public Module modTMS
         End If
     End Function
     ''' <summary>
-    ''' Returns the OrderBillID of the transport bill that owns the transport item, or -1 when no
+    ''' Returns the TrkCarBillID of the transport bill that owns the transport item, or -1 when no
     ''' item matches.
     ''' </summary>
     Public Function SubGetTransItemCarBillID(ByVal G_objService As AWSysBase.SysServer, ByVal lMyTrkTransItemID As Integer) As Integer
         Dim strSQL As String
-        strSQL = "Select TrkTransBill.OrderBillID From TrkTransItem,TrkTransBill Where TrkTransItem.TrkTransBillID=TrkTransBill.TrkTransBillID And (TrkTransItem.TrkTransItemID=" & lMyTrkTransItemID & ")"
+        strSQL = "Select TrkTransBill.TrkCarBillID From TrkTransItem,TrkTransBill Where TrkTransItem.TrkTransBillID=TrkTransBill.TrkTransBillID And (TrkTransItem.TrkTransItemID=" & lMyTrkTransItemID & ")"
         Dim rsTemp As ADODB.Recordset
 
         rsTemp = G_objService.DB_ExecSelectSQL(strSQL, False)
 
         If rsTemp.EOF = False Then
-            Return G_objService.SB_MyVal(rsTemp.Fields("OrderBillID").Value)
+            Return G_objService.SB_MyVal(rsTemp.Fields("TrkCarBillID").Value)
         Else
             Return -1
         End If

@@ -44,6 +44,8 @@ Public Class EDIReserveTests
         Assert.Equal("D01", objSrm.Appointments("CB001").Booking("driver").ToString())
         Assert.Equal(12500, objSrm.Appointments("CB002").Booking("quantity").GetValue(Of Double)())
 
+        ' Waybill A also carries B's order: its cancel still names it once.
+        objSvc.DB_ExecUpdateSQL("Insert Into TrkTransBill (TrkCarBillID,OrderBillID) Values (" & lA & ",(Select Max(OrderBillID) From SvcOrderBill))")
         Assert.True(objEDI.MakeEDICanReserver(lA), objEDI.ErrorMessage)
         Assert.Equal(0, CInt(Scalar(objSvc, "Select ReserveFlag From TrkCarBill Where TrkCarBillID=" & lA)))
         Assert.Null(objSrm.Appointments("CB001").Booking)

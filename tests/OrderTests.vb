@@ -70,7 +70,8 @@ Public Class OrderTests
     <Fact>
     Public Sub J06_OrderDeletedWithLinesAndNode()
         Dim objSvc = NewService()
-        Dim lID = NewOrder(objSvc).Obj_OrderBill.OrderBillID
+        Dim objNew = NewOrder(objSvc)
+        Dim lID = objNew.Obj_OrderBill.OrderBillID
         AddLine(objSvc, lID, 10, 100, 1)
         Dim objOrder As New TrkOrderBill
         objOrder.SetService(objSvc)
@@ -79,7 +80,7 @@ Public Class OrderTests
         Assert.Equal(0, Count(objSvc, "Select * From SvcOrderBill Where OrderBillID=" & lID))
         Assert.Equal(0, Count(objSvc, "Select * From TrkCargoItem Where OrderBillID=" & lID))
         Assert.Equal(0, Count(objSvc, "Select * From SvcOrderNode Where OrderBillID=" & lID))
-        Assert.Equal(1, Count(objSvc, "Select * From SysAccLog Where OrderBillID=" & lID & " And OperateNote Like '订单删除%'"))
+        Assert.Equal(1, Count(objSvc, "Select * From SysAccLog Where OrderBillID=" & lID & " And OperateNote='订单删除！订单流水=" & objNew.Obj_OrderBill.OrderBillCode & "(ID=" & lID & ")'"))
         AssertNoSqlErrors(objSvc)
     End Sub
 
@@ -163,6 +164,10 @@ Public Class OrderTests
         Assert.Equal(0, CInt(Scalar(objSvc, "Select MBLCloseFlag From SvcOrderBill Where OrderBillID=" & lID)))
         Assert.False(objOrder.SubMakeOrderUnlock(lID, 0))
         Assert.Equal("订单已解锁，不可重复操作！", objOrder.ErrorMessage)
+        ' A TMS order unlocks as it locks.
+        objSvc.DB_ExecUpdateSQL("Update SvcOrderBill Set OBLInnerType=182 Where OrderBillID=" & lID)
+        Assert.True(objOrder.SubMakeOrderBlockade(lID, 0), objOrder.ErrorMessage)
+        Assert.True(objOrder.SubMakeOrderUnlock(lID, 0), objOrder.ErrorMessage)
 
         objSvc.DB_ExecUpdateSQL("Update SvcOrderBill Set OBLInnerType=0 Where OrderBillID=" & lID)
         Assert.False(objOrder.SubMakeOrderBlockade(lID, 0))
@@ -178,6 +183,7 @@ Public Class OrderTests
         Dim lID = objNew.Obj_OrderBill.OrderBillID
         objSvc.DB_ExecUpdateSQL("Insert Into OMSLSOrder (OMSLSOrderID) Values (7); Update SvcOrderBill Set OMSLSOrderID=7 Where OrderBillID=" & lID)
         AddLine(objSvc, lID, 10, 100, 1.5D)
+        objSvc.DB_ExecUpdateSQL("Update TrkCargoItem Set CargoItemSignQty=6,CargoItemSignWT=90.3")
         AddLine(objSvc, lID, 5, 50, 0.5D)
         Dim objRow = objSvc.DB_ExecSelectSQLTable("Select * From SvcOrderQuantity Where OrderQuantityID=" & objNew.Obj_OrderBill.OrderQuantityID).Rows(0)
         Assert.Equal(15D, CDec(objRow("QuantityCount")))
@@ -185,6 +191,7 @@ Public Class OrderTests
         Assert.Equal(2D, CDec(objRow("VolumnCount")))
         Assert.Equal(15D, CDec(Scalar(objSvc, "Select QtyCount From OMSLSOrder Where OMSLSOrderID=7")))
         Assert.Equal(150D, CDec(Scalar(objSvc, "Select WtCount From OMSLSOrder Where OMSLSOrderID=7")))
+        Assert.Equal(6D, CDec(Scalar(objSvc, "Select RcvQtyCount From OMSLSOrder Where OMSLSOrderID=7")))
         AssertNoSqlErrors(objSvc)
     End Sub
 

@@ -167,6 +167,13 @@ Public Class StockTests
         Assert.Equal(150D, Stk(objSvc, lID, "ScuShou", "StockInWT"))
         Assert.Equal(15D, Num(objSvc, "Select ConQtyCount From SvcOrderQuantity q,SvcOrderBill b Where q.OrderQuantityID=b.OrderQuantityID And b.OrderBillID=" & lID))
         Assert.Equal(2, Count(objSvc, "Select * From SysAccLog Where OrderBillID=" & lID & " And OperateNote Like '货物自提,件=%'"))
+        ' What the customer holds (the return site, type 11) counts as over on the lines, and no waybill loads it.
+        Assert.Equal(15D, Num(objSvc, "Select SUM(CargoItemOverQty) From TrkCargoItem Where OrderBillID=" & lID))
+        Dim objCar As New TrkCarBill
+        objCar.SetService(objSvc)
+        Dim lShou As Integer = CInt(Scalar(objSvc, "Select Min(TrkStockItemID) From TrkStockItem i,TrkStock s Where i.TrkStockID=s.TrkStockID And s.StockSiteNo='ScuShou'"))
+        Assert.False(objCar.MakeStowageStockItem(SubMakeCarBillFromOBL(objSvc, -1, 0), lShou, "", -1, -1, -1))
+        Assert.Equal("未找到对应订单，数据错误!", objCar.ErrorMessage)
         AssertStockAddsUp(objSvc)
     End Sub
 

@@ -103,8 +103,18 @@ Public Class WaybillTests
         Assert.EndsWith(" 提货要求:call first", CStr(Scalar(objSvc, "Select CarBillNote From TrkCarBill Where TrkCarBillID=" & lCarID)))
         Assert.Equal(lOrderID, SubGetStockItemOBLID(objSvc, lItemID))
         Dim lTransItemID = CInt(Scalar(objSvc, "Select TrkTransItemID From TrkTransItem"))
-        Assert.Equal(lOrderID, SubGetTransItemCarBillID(objSvc, lTransItemID))
+        Assert.Equal(lCarID, SubGetTransItemCarBillID(objSvc, lTransItemID))
         Assert.Equal(-1, SubGetStockItemOBLID(objSvc, 9999))
+        ' A second order on the waybill: the note, made again, names both orders.
+        Dim lStock2, lItem2 As Integer
+        Dim lOrder2 = OrderInStock(objSvc, lStock2, lItem2)
+        objSvc.DB_ExecUpdateSQL("Update SvcOrderBill Set MBLNote='ring' Where OrderBillID=" & lOrder2)
+        Assert.True(objCar.MakeStowageStock(lCarID, lStock2, ""), objCar.ErrorMessage)
+        objSvc.DB_ExecUpdateSQL("Update TrkCarBill Set CarBillNote='' Where TrkCarBillID=" & lCarID)
+        objCar.MakeCarBillNote(lCarID)
+        Assert.Equal("委托单号为：" & CStr(Scalar(objSvc, "Select OrderBillCode From SvcOrderBill Where OrderBillID=" & lOrderID)) & " 提货要求:call first" & vbCrLf &
+                     "/委托单号为：" & CStr(Scalar(objSvc, "Select OrderBillCode From SvcOrderBill Where OrderBillID=" & lOrder2)) & " 送货货要求:ring",
+                     CStr(Scalar(objSvc, "Select CarBillNote From TrkCarBill Where TrkCarBillID=" & lCarID)))
 
         Assert.False(objCar.Delete(lCarID))
         Assert.Equal("此运单下有货物，不可删除!", objCar.ErrorMessage)
@@ -190,7 +200,8 @@ Public Class WaybillTests
     <Fact>
     Public Sub J20_J13_UnloadIntoNextSiteAndCancel()
         Dim objSvc = NewService()
-        objSvc.DB_ExecUpdateSQL("Insert Into MTSite (SiteNo,SiteNameC) Values ('ST02','Beijing station')")
+        ' An older waybill first, so that the new one's ID is not the order's.
+        objSvc.DB_ExecUpdateSQL("Insert Into MTSite (SiteNo,SiteNameC) Values ('ST02','Beijing station');Insert Into TrkCarBill (CarBillCode) Values ('OLD')")
         Dim lOrderID As Integer
         Dim lCarID = LoadedWaybill(objSvc, lOrderID)
         objSvc.DB_ExecUpdateSQL("Update TrkCarBill Set CarBillType=1 Where TrkCarBillID=" & lCarID)
@@ -218,6 +229,7 @@ Public Class WaybillTests
         Assert.Equal("入库数量不能大于在途数量！", objStk.ErrorMessage)
         Assert.True(objStk.MakeStkInTransItemCancel(lTransItemID), objStk.ErrorMessage)
         Assert.Equal(0D, CDec(Scalar(objSvc, "Select TransArriQty From TrkTransItem Where TrkTransItemID=" & lTransItemID)))
+        Assert.Equal(3, Count(objSvc, "Select * From SysAccLog Where TrkCarBillID=" & lCarID & " And (OperateNote Like '运单货物到达入库%' Or OperateNote Like '货物取消配载%')"))
         Assert.False(objStk.MakeStkInTransItemCancel(lTransItemID))
         Assert.Equal("未入库，不可操作！", objStk.ErrorMessage)
         Assert.True(objStk.MakeStkInCarBill("ST02", 12, lCarID, 0), objStk.ErrorMessage)

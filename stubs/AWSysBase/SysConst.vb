@@ -31,8 +31,8 @@ Namespace Fennoza.AWSysBase
         End Enum
 
         Public Enum SysStockSiteTypeConstants
-            AWSTOCK_TYPE_STKOUT = 0
-            AWSTOCK_TYPE_STKIN = 1
+            AWSTOCK_TYPE_STKOUT = 10
+            AWSTOCK_TYPE_STKIN = 11
         End Enum
 
         Public Enum SvcUnitTypeConstants
