@@ -9,8 +9,4 @@ Public Class TrkAccident
     End Sub
 
     Public Property TrkAccidentID As Integer
-    Public Property AcdOverDate As Date
-    Public Property AcdOverFlag As Integer
-    Public Property AcdOverPersonNo As String
-    Public Property AcdStatusType As Integer
 End Class

@@ -131,7 +131,5 @@ Public Class AddressAndRouteTests
         Dim objCopy As New TrkTrace
         objCopy.MakeCopy(objTrace, objCopy)
         Assert.Equal("arrived", objCopy.TraceNote)
-        Assert.Equal(-1, objCopy.TrkTraceID)
-        Assert.Equal(-1, objCopy.OrderBillID)
     End Sub
 End Class

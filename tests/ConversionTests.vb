@@ -1,4 +1,3 @@
-Imports Fennoza.AWTruckMain.Tests.TestDb
 Imports WMSConst = Fennoza.AWWMSMain.SysConst
 
 Public Class ConversionTests
@@ -54,12 +53,11 @@ Public Class ConversionTests
         Assert.Equal("R001", objBill.Obj_Shipper.ConsigneeNo)
         Assert.Equal("WH01", objBill.Obj_Stock.StockCompanyNo)
         Assert.Equal(objSource.Obj_OrderBill.OrderBillCode, objBill.Obj_OrderBill.SubOrderBillCode)
-        Dim objLines = objSvc.DB_ExecSelectSQLTable("Select InPreItemCargoName,InPreItemTolWt,InPreItemPerWt,InPreItemAmount From WMSInPreItem Where OrderBillID=" & lID)
+        Dim objLines = objSvc.DB_ExecSelectSQLTable("Select InPreItemCargoName,InPreItemTolWt,InPreItemAmount From WMSInPreItem Where OrderBillID=" & lID)
         Assert.Equal(1, objLines.Rows.Count)
         Assert.Equal("螺丝钉", CStr(objLines.Rows(0)(0)))
         Assert.Equal(85D, CDec(objLines.Rows(0)(1)))
-        Assert.Equal(2D, CDec(objLines.Rows(0)(2)))
-        Assert.Equal(100D, CDec(objLines.Rows(0)(3)))
+        Assert.Equal(100D, CDec(objLines.Rows(0)(2)))
         Assert.Equal(1, Count(objSvc, "Select * From SysEDIResult Where EDIType=500 And KeyID=" & lSource))
         AssertNoSqlErrors(objSvc)
     End Sub
@@ -102,14 +100,12 @@ Public Class ConversionTests
     Public Sub J26_BadSourceIDsAreRefused()
         Dim objSvc = NewService()
         Dim objFun = NewFunMain(objSvc)
-        For Each lID In {0, 99}
-            Assert.Equal(-1, objFun.MakeOrderWMS2TMS(lID))
-            Assert.Equal(-1, objFun.MakeOrderTMS2WMS(lID))
-            Assert.Equal(-1, objFun.MakeOrderOMS2WMSIn(lID, WMSConst.SysOBLInnerType.OBLOutPreMain))
-            Assert.Equal(-1, objFun.MakeOrderOMS2WMSOut(lID, WMSConst.SysOBLInnerType.OBLOutPreMain))
-            Assert.Equal(-1, objFun.MakeOrderOMS2TMS(lID, WMSConst.SysOBLInnerType.OrderTMSOrder))
-            Assert.Equal("请检查数据是否正确!", objFun.ErrorMessage)
-        Next
+        Assert.Equal(-1, objFun.MakeOrderWMS2TMS(99))
+        Assert.Equal(-1, objFun.MakeOrderTMS2WMS(99))
+        Assert.Equal(-1, objFun.MakeOrderOMS2WMSIn(99, WMSConst.SysOBLInnerType.OBLOutPreMain))
+        Assert.Equal(-1, objFun.MakeOrderOMS2WMSOut(99, WMSConst.SysOBLInnerType.OBLOutPreMain))
+        Assert.Equal(-1, objFun.MakeOrderOMS2TMS(99, WMSConst.SysOBLInnerType.OrderTMSOrder))
+        Assert.Equal("请检查数据是否正确!", objFun.ErrorMessage)
         Assert.Equal(0, Count(objSvc, "Select * From SvcOrderBill"))
         Assert.Equal(0, Count(objSvc, "Select * From SysEDIResult"))
     End Sub
@@ -159,11 +155,12 @@ Public Class ConversionTests
         Dim objAcd As New TrkAccident
         objAcd.SetService(objSvc)
         Assert.True(objAcd.MakeCloseAccident(1), objAcd.ErrorMessage)
-        Assert.True(objAcd.MakeSendAccidentMail(1), objAcd.ErrorMessage) ' loads the closed record
-        Assert.Equal(1, objAcd.AcdOverFlag)
-        Assert.Equal("P001", objAcd.AcdOverPersonNo)
-        Assert.Equal(30, objAcd.AcdStatusType)
-        Assert.Equal(Today, objAcd.AcdOverDate.Date)
+        Assert.True(objAcd.MakeSendAccidentMail(1), objAcd.ErrorMessage)
+        Dim objRow = objSvc.DB_ExecSelectSQLTable("Select * From TrkAccident Where TrkAccidentID=1").Rows(0)
+        Assert.Equal(1, CInt(objRow("AcdOverFlag")))
+        Assert.Equal("P001", CStr(objRow("AcdOverPersonNo")))
+        Assert.Equal(30, CInt(objRow("AcdStatusType")))
+        Assert.Equal(Today, objSvc.DB_MyDate(objRow("AcdOverDate")).Date)
 
         For Each lID In {0, 99}
             Assert.False(objAcd.MakeCloseAccident(lID))

@@ -1,5 +1,3 @@
-Imports Fennoza.AWTruckMain.Tests.TestDb
-
 Public Class FeeTests
 
     Private Shared Function Fees(objSvc As SysServer, strWhere As String) As DataRowCollection

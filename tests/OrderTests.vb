@@ -1,5 +1,3 @@
-Imports Fennoza.AWTruckMain.Tests.TestDb
-
 Public Class OrderTests
 
     ''' <summary>A new order as a calling program makes it: customer, shipper, places and one cargo line.</summary>

@@ -25,6 +25,6 @@ Public Class ScriptTests
         Assert.False(SubExecScript(objSvc, 99, 1, 2, 3))
         AddButton(objSvc, 8, "Public Class Script : Public Shared Function Main() As Object : Return Nothing+ : End Function : End Class")
         Assert.False(SubExecScript(objSvc, 8, 1, 2, 3))
-        Assert.Contains("BC", CStr(Scalar(objSvc, "Select DebugNote From SysDebugLog Where DebugTitle='SubExecScript'")))
+        Assert.StartsWith(" ExecScript Error! --InnerIdx=8 ", CStr(Scalar(objSvc, "Select DebugNote From SysDebugLog Where DebugTitle='SubExecScript'")))
     End Sub
 End Class

@@ -1,5 +1,3 @@
-Imports Fennoza.AWTruckMain.Tests.TestDb
-
 Public Class StockTests
 
     ''' <summary>A figure of the order's stock at a site (TrkStock column).</summary>

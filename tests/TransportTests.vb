@@ -1,5 +1,3 @@
-Imports Fennoza.AWTruckMain.Tests.TestDb
-
 Public Class TransportTests
 
     Private Shared Function Loaded(objSvc As SysServer, ByRef lOrderID As Integer, ByRef lTransBillID As Integer, ByRef lTransItemID As Integer) As Integer

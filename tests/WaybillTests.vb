@@ -1,5 +1,3 @@
-Imports Fennoza.AWTruckMain.Tests.TestDb
-
 Public Class WaybillTests
 
     ''' <summary>A TMS order with one cargo line of 10 pieces, 100 kg, 2 m3 booked into the pick-up site.</summary>

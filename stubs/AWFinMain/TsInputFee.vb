@@ -11,7 +11,6 @@ Namespace Fennoza.AWFinMain
         End Sub
 
         Public Property InputFeeID As Integer
-        Public Property FeeGroupNo As String
         Public Property AccountType As Integer
         Public Property ClassNo As String
         Public Property CreditDebitType As Integer

@@ -169,13 +169,8 @@ Namespace Fennoza.AWSysBase
                     objProp.SetValue(Me, SubDefault(objProp.PropertyType))
                 End If
             Next
-            SetDefaults()
             colLoaded = Nothing
             lObjStatus = SysConst.SysObjStatusConstants.ObjNew
-        End Sub
-
-        ''' <summary>Where a class starts some fields at other values than ClearData's.</summary>
-        Protected Overridable Sub SetDefaults()
         End Sub
 
         Private Function SubChanged() As Boolean

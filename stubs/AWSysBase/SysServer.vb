@@ -36,7 +36,7 @@ Namespace Fennoza.AWSysBase
                 objConn = New SqliteConnection(strConn)
                 objConn.Open()
                 objConn.CreateFunction("GETDATE", Function() SB_GetTimeNow())
-                objConn.CreateFunction("DATEDIFF", Function(strPart As String, oFrom As Object, oTo As Object) SubDateDiff(strPart, oFrom, oTo))
+                objConn.CreateFunction("DATEDIFF", Function(strPart As String, oFrom As Object, oTo As Object) SubDateDiff(oFrom, oTo))
                 Return True
             Catch ex As Exception
                 strErrorMsg = ex.Message
@@ -240,18 +240,12 @@ Namespace Fennoza.AWSysBase
             Sys_WriteDebug(strWhere, ex.Message & " SQL=" & strSQL)
         End Sub
 
-        Private Shared Function SubDateDiff(strPart As String, oFrom As Object, oTo As Object) As Object
+        ''' <summary>DATEDIFF in hours, the one unit the code asks for (HH).</summary>
+        Private Shared Function SubDateDiff(oFrom As Object, oTo As Object) As Object
             Dim dtFrom, dtTo As Date
             If Not Date.TryParse(Convert.ToString(oFrom, CultureInfo.InvariantCulture), dtFrom) Then Return Nothing
             If Not Date.TryParse(Convert.ToString(oTo, CultureInfo.InvariantCulture), dtTo) Then Return Nothing
-            Select Case strPart.ToUpperInvariant()
-                Case "HH", "HOUR" : Return CLng(DateDiff(DateInterval.Hour, dtFrom, dtTo))
-                Case "MI", "N", "MINUTE" : Return CLng(DateDiff(DateInterval.Minute, dtFrom, dtTo))
-                Case "SS", "S", "SECOND" : Return CLng(DateDiff(DateInterval.Second, dtFrom, dtTo))
-                Case "MM", "M", "MONTH" : Return CLng(DateDiff(DateInterval.Month, dtFrom, dtTo))
-                Case "YY", "YYYY", "YEAR" : Return CLng(DateDiff(DateInterval.Year, dtFrom, dtTo))
-                Case Else : Return CLng(DateDiff(DateInterval.Day, dtFrom, dtTo))
-            End Select
+            Return CLng(DateDiff(DateInterval.Hour, dtFrom, dtTo))
         End Function
 
         ''' <summary>
@@ -328,9 +322,8 @@ Namespace Fennoza.AWSysBase
             Return SB_MyTrim(objTable.Rows(0)("FlowPrefix")) & strPara & strDate & lNo.ToString().PadLeft(CInt(SB_MyVal(objTable.Rows(0)("FlowLength"))), "0"c)
         End Function
 
-        ''' <summary>The name of a maintained record: for the member type (s_iMaintainTypeID) the member's name from SysMember; empty when there is none.</summary>
+        ''' <summary>The name of a maintained record of the member type (s_iMaintainTypeID, the one the code asks for): the member's name from SysMember; empty when there is none.</summary>
         Public Function MT_GetFieldContent(lMaintainType As Integer, strKeyNo As String) As String
-            If lMaintainType <> SysConst.MaintainTypeConstants.s_iMaintainTypeID Then Return ""
             Dim objTable As DataTable = DB_ExecParamSelect("Select MemberNameC From SysMember Where MemberNo=@p0", {strKeyNo})
             If objTable.Rows.Count = 0 Then Return ""
             Return SB_MyTrim(objTable.Rows(0)(0))

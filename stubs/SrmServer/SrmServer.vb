@@ -107,13 +107,11 @@ Namespace Fennoza.Stubs
         End Sub
 
         Private Function SubDriverList(colQuery As Specialized.NameValueCollection) As JsonObject
-            Dim strNo As String = If(colQuery("deliveryNo"), "")
-            Dim lPage As Integer = If(colQuery("current") Is Nothing, 1, CInt(colQuery("current")))
-            Dim lSize As Integer = If(colQuery("pageSize") Is Nothing, 30, CInt(colQuery("pageSize")))
             Dim objRows As New JsonArray
-            For Each objApp In Appointments.Values.Where(Function(a) strNo = "" OrElse a.DeliveryNo.Equals(strNo, StringComparison.OrdinalIgnoreCase)).Skip((lPage - 1) * lSize).Take(lSize)
+            Dim objApp As SrmAppointment = Nothing
+            If Appointments.TryGetValue(If(colQuery("deliveryNo"), ""), objApp) Then
                 objRows.Add(New JsonObject From {{"id", objApp.Id}, {"deliveryNo", objApp.DeliveryNo}})
-            Next
+            End If
             Return SubResult(1, "", objRows)
         End Function
 

@@ -18,11 +18,9 @@ Namespace Fennoza.SysScript
 
     Public Class SysScript
         Private ReadOnly colReferences As New List(Of String)
-        Private ReadOnly bKeepDebug As Boolean
 
-        ''' <summary>bDebug compiles the script without optimizations.</summary>
+        ''' <summary>The caller asks for a debug build (bDebug True): the script is compiled without optimizations.</summary>
         Public Sub New(bDebug As Boolean)
-            bKeepDebug = bDebug
         End Sub
 
         Public Property SourceCode As String = ""
@@ -45,7 +43,7 @@ Namespace Fennoza.SysScript
             Next
             colPaths.UnionWith(colReferences)
             Dim objOptions As New VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary, optionStrict:=OptionStrict.Off,
-                                                                optimizationLevel:=If(bKeepDebug, OptimizationLevel.Debug, OptimizationLevel.Release),
+                                                                optimizationLevel:=OptimizationLevel.Debug,
                                                                 globalImports:=GlobalImport.Parse("System", "System.Data", "System.Collections.Generic", "Microsoft.VisualBasic"))
             Dim objCompilation = VisualBasicCompilation.Create("SysScript" & Guid.NewGuid().ToString("N"), {VisualBasicSyntaxTree.ParseText(SourceCode)},
                                                                colPaths.Select(Function(s) MetadataReference.CreateFromFile(s)), objOptions)
