@@ -377,9 +377,9 @@ L0:
     End Sub
 
     ''' <summary>
-    ''' Runs after the order bill has been saved, new or stored. Each part is saved only when the order bill
-    ''' holds an ID above 0 for it, and that ID is copied onto the part first, so the part
-    ''' writes the record the order bill points to.
+    ''' Runs after the order bill has been saved, new or stored. Each part is saved only when the
+    ''' order bill holds an ID above 0 for it, and that ID is copied onto the part first, so the
+    ''' part writes the record the order bill points to.
     ''' </summary>
     Private Sub AfterSaveNew()
 

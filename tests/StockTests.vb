@@ -138,7 +138,7 @@ Public Class StockTests
     Public Sub J14_SelfDeliveryIntoStationThenSelfPickup()
         Dim objSvc = NewService()
         Dim lID As Integer = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
-        OrderTests.AddLine(objSvc, lID, 10, 100, 1)
+        Dim lLine As Integer = OrderTests.AddLine(objSvc, lID, 10, 100, 1).TrkCargoItemID
         OrderTests.AddLine(objSvc, lID, 5, 50, 0.5D)
         objSvc.DB_ExecUpdateSQL("Update SvcOrderBill Set SubDepNo='ST-A' Where OrderBillID=" & lID)
         Dim objStock As New TrkStock
@@ -169,8 +169,7 @@ Public Class StockTests
         Assert.Equal(15D, Num(objSvc, "Select SUM(CargoItemOverQty) From TrkCargoItem Where OrderBillID=" & lID))
         Dim objCar As New TrkCarBill
         objCar.SetService(objSvc)
-        Dim lShou As Integer = CInt(Scalar(objSvc, "Select Min(TrkStockItemID) From TrkStockItem i,TrkStock s Where i.TrkStockID=s.TrkStockID And s.StockSiteNo='ScuShou'"))
-        Assert.False(objCar.MakeStowageStockItem(SubMakeCarBillFromOBL(objSvc, -1, 0), lShou, "", -1, -1, -1))
+        Assert.False(objCar.MakeStowageStockItem(SubMakeCarBillFromOBL(objSvc, -1, 0), StkItem(objSvc, lLine, "ScuShou"), "", -1, -1, -1))
         Assert.Equal("未找到对应订单，数据错误!", objCar.ErrorMessage)
         AssertStockAddsUp(objSvc)
     End Sub
