@@ -89,6 +89,8 @@ Module Program
         Dim lCarID As Integer = objCar.MakeCarStock(CStr(lStockID))
         Console.WriteLine("Waybill made from the stock: " & lCarID & " " & objCar.ErrorMessage)
         For Each strStep As String In {"Stowage", "Ready", "EndLoad", "Verify", "BeginLoad", "Depart", "InTransit", "Transit", "Arrive", "Unload"}
+            ' Arrival needs a trip trace point (status above 500) of the order on the way.
+            If strStep = "Arrive" Then objTrace.MakeTrace(lOrderID, lCarID, "", 80, 510, 2, "Tianjin", "on the road", 117.2D, 39.08D, Now, 1, 0)
             Dim bDone As Boolean = CallByName(objCar, "MakeStatus" & strStep, CallType.Method, lCarID)
             Console.WriteLine("  " & strStep & ": " & bDone & If(bDone, "", " " & objCar.ErrorMessage))
             PrintRows("Select TrkCarBill.CarBillStatus,SvcOrderBill.StatusOrderBillType From TrkCarBill,TrkTransBill,SvcOrderBill Where TrkCarBill.TrkCarBillID=TrkTransBill.TrkCarBillID And TrkTransBill.OrderBillID=SvcOrderBill.OrderBillID And TrkCarBill.TrkCarBillID=" & lCarID)

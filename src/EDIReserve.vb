@@ -460,25 +460,26 @@ Public Class EDIReserve
                 Return False
             End If
             Dim rows As JArray = res("rows")
+            Dim bMyAllOK As Boolean = True
             ' 只可以为后期多层调用，所以暂时返回到第二层
             If rows IsNot Nothing Then
                 For i As Integer = 0 To rows.Count() - 1
                     Dim row1 As JObject = rows.Item(i)
                     Dim ResultFlag As String = SubMakeInKeyWord(row1("successFlag"))
                     If ResultFlag = 1 Then
-                        Me.strErrorMsg = "预约成功！"
-                        Return True
+                        If bMyAllOK Then Me.strErrorMsg = "预约成功！"
                     Else
-                        If i = 0 Then
+                        If bMyAllOK Then
                             Me.strErrorMsg = "单号：" + SubMakeInKeyWord(row1("deliveryNo")) + ",消息：" + SubMakeInKeyWord(row1("message"))
                         Else
                             Me.strErrorMsg += "单号：" + SubMakeInKeyWord(row1("deliveryNo")) + ",消息：" + SubMakeInKeyWord(row1("message"))
                         End If
+                        bMyAllOK = False
                     End If
                 Next
             End If
 
-            Return rows Is Nothing OrElse rows.Count() = 0
+            Return bMyAllOK
         Catch ex As Exception
             Me.strErrorMsg = "解析Json异常！" + ex.Message
             Return False
@@ -499,7 +500,7 @@ Public Class EDIReserve
         Dim res As JObject = JsonConvert.DeserializeObject(strRet)
         If res Is Nothing Then
             Me.strErrorMsg = "解析Json错误！"
-            Return False
+            Return ""
         Else
             Dim rows As JArray = res("rows")
             ' 只可以为后期多层调用，所以暂时返回到第二层

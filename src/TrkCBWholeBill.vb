@@ -251,9 +251,11 @@ L1:
                 If objOrderBill.HBillID > 0 And objOrderBill.SalesNo.Length > 0 And objHBill.BLSalesNo.Length = 0 Then
                     objHBill.BLSalesNo = objOrderBill.SalesNo
                 End If
-                ' The results of the part saves are not checked, so True is returned even if
-                ' one of them fails.
-                Call AfterSaveNew()
+                ' A part that fails to save makes the whole save fail.
+                If Not AfterSaveNew() Then
+                    strErrorMsg = G_objService.ErrorMessage
+                    Return False
+                End If
                 Return True
             Else
                 strErrorMsg = objOrderBill.ErrorMessage
@@ -379,45 +381,46 @@ L0:
     ''' <summary>
     ''' Runs after the order bill has been saved, new or stored. Each part is saved only when the
     ''' order bill holds an ID above 0 for it, and that ID is copied onto the part first, so the
-    ''' part writes the record the order bill points to.
+    ''' part writes the record the order bill points to. Returns False when any part fails to
+    ''' save.
     ''' </summary>
-    Private Sub AfterSaveNew()
+    Private Function AfterSaveNew() As Boolean
 
-        Dim blnSave As Boolean
+        Dim blnSave As Boolean = True
         Dim objTrkBill As AWSvcMain.SvcTruckBill            '货代/车队操作单
         If objOrderBill.OrderCargoNameID > 0 Then
             objCargoName.OrderCargoNameID = objOrderBill.OrderCargoNameID
             objCargoName.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objCargoName.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objCargoName.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
         If objOrderBill.OrderCustomID > 0 Then
             objCustom.OrderCustomID = objOrderBill.OrderCustomID
             objCustom.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objCustom.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objCustom.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
         If objOrderBill.OrderCustomerID > 0 Then
             objCustomer.OrderCustomerID = objOrderBill.OrderCustomerID
             objCustomer.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objCustomer.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objCustomer.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
         If objOrderBill.OrderQuantityID > 0 Then
             objQuantity.OrderQuantityID = objOrderBill.OrderQuantityID
             objQuantity.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
             ' Main and sub quantity share one type. The last argument, 0 here and 1 for
             ' objSubQty, is what tells the two saves apart.
-            blnSave = objQuantity.SaveToDB(0, objOrderBill.OrderBillID, 0)
+            blnSave = objQuantity.SaveToDB(0, objOrderBill.OrderBillID, 0) And blnSave
         End If
         If objOrderBill.OrderSubQtyID > 0 Then
             objSubQty.OrderQuantityID = objOrderBill.OrderSubQtyID
             objSubQty.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objSubQty.SaveToDB(0, objOrderBill.OrderBillID, 1)
+            blnSave = objSubQty.SaveToDB(0, objOrderBill.OrderBillID, 1) And blnSave
         End If
 
         '订舱
         If objOrderBill.OrderShipperID > 0 Then
             objShipper.OrderShipperID = objOrderBill.OrderShipperID
             objShipper.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objShipper.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objShipper.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
 
         If objOrderBill.OrderAirID > 0 Then
@@ -428,39 +431,39 @@ L0:
             If objOrderBill.AirSeaType = 1 Then
                 objAir.MBLWeightCount = objQuantity.FeeWeightCount
             End If
-            blnSave = objAir.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objAir.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
         If objOrderBill.OrderPortID > 0 Then
             objPort.OrderPortID = objOrderBill.OrderPortID
             objPort.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objPort.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objPort.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
 
         If objOrderBill.OrderDangerID > 0 Then
             objDanger.OrderDangerID = objOrderBill.OrderDangerID
             objDanger.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objDanger.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objDanger.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
         If objOrderBill.OrderStockID > 0 Then
             objStock.OrderStockID = objOrderBill.OrderStockID
             objStock.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objStock.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objStock.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
         If objOrderBill.OrderDisVslvoyageID > 0 Then
             objDisVslvoyage.OrderDisVslvoyageID = objOrderBill.OrderDisVslvoyageID
             objDisVslvoyage.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objDisVslvoyage.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objDisVslvoyage.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
 
         If objOrderBill.OrderSeaID > 0 Then
             objSea.OrderSeaID = objOrderBill.OrderSeaID
             objSea.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objSea.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objSea.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
         If objOrderBill.OrderProfitID > 0 Then
             objProfit.OrderProfitID = objOrderBill.OrderProfitID
             objProfit.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objProfit.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objProfit.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
 
         If objOrderBill.TruckBillID > 0 Then
@@ -484,7 +487,7 @@ L0:
             objTruck.OrderBillID = objOrderBill.OrderBillID '货对象
             objTruck.HBillID = objOrderBill.HBillID '提单
             objTruck.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
-            blnSave = objTruck.SaveToDB(0, objOrderBill.OrderBillID)
+            blnSave = objTruck.SaveToDB(0, objOrderBill.OrderBillID) And blnSave
         End If
 
         ' This local shadows the field objHBill. Obj_HBill below is the field, and the local
@@ -492,7 +495,7 @@ L0:
         Dim objHBill As New AWSvcMain.SvcHBill
         objHBill.SetService(G_objService)
         If objOrderBill.HBillID > 0 Then
-            blnSave = objHBill.SetService(G_objService)
+            blnSave = objHBill.SetService(G_objService) And blnSave
             ' The link IDs on the in-memory house bill are replaced with the stored ones, so
             ' it keeps pointing at the records already saved with it.
             If objHBill.LoadFromDB(objOrderBill.HBillID) = True Then
@@ -531,11 +534,12 @@ L0:
 
                 ' The house bill is saved with -1, the same argument the order bill save uses.
                 ' This runs only when the stored house bill loads.
-                blnSave = Obj_HBill.SaveToDB(-1)
+                blnSave = Obj_HBill.SaveToDB(-1) And blnSave
 
             End If
         End If
 
-    End Sub
+        Return blnSave
+    End Function
 
 End Class

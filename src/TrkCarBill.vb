@@ -779,7 +779,7 @@ Public Class TrkCarBill
             sql &= " and CurrCBLStatus>500"
             Dim dt_Trec As DataTable = G_objService.DB_ExecSelectSQLTable(sql, False)
 
-            If dt_Trec.Rows.Count < 1 Then
+            If dt_Trec.Rows.Count < 1 OrElse G_objService.SB_MyVal(dt_Trec.Rows(0)("num")) < 1 Then
                 Me.ErrorMessage = "运单下存在无行程跟踪信息的订单，不可操作!"
                 Return False
             End If
@@ -1503,9 +1503,10 @@ Public Class TrkCarBill
                                 objFeeBase.Obj_Acc.TaxRateType = lTaxAmount
                                 ' TaxRateType is read as a per-mille factor on the gross
                                 ' amount. Example: an amount of 106 with TaxRateType 1060
-                                ' gives 106 / 1.06 = 100 net and 6 tax.
-                                objFeeBase.Obj_Acc.TotalTaxAmount = objFeeBase.Obj_Acc.TotalFeeAmount / (objFeeBase.Obj_Acc.TaxRateType / 1000)
-                                If objFeeBase.Obj_Acc.TaxRateType >= 0 Then
+                                ' gives 106 / 1.06 = 100 net and 6 tax. A rate of 0 (none
+                                ' set) leaves both tax figures at 0.
+                                If objFeeBase.Obj_Acc.TaxRateType > 0 Then objFeeBase.Obj_Acc.TotalTaxAmount = objFeeBase.Obj_Acc.TotalFeeAmount / (objFeeBase.Obj_Acc.TaxRateType / 1000)
+                                If objFeeBase.Obj_Acc.TaxRateType > 0 Then
                                     objFeeBase.Obj_Acc.TaxAmount = objFeeBase.Obj_Acc.TotalFeeAmount - objFeeBase.Obj_Acc.TotalTaxAmount
                                 End If
 
@@ -1958,7 +1959,7 @@ Public Class TrkCarBill
 
     ''' <summary>
     ''' Type 0 first requires fees to exist. Other types skip that check. Only a waybill at
-    ''' status 200 goes on to be set to 215.
+    ''' status 200 goes on to be set to 215; one at 220 is set back to 215 directly.
     ''' </summary>
     Public Function SubCarBillClose(ByVal lTrkCarBillID As Integer, ByVal lMyType As Integer) As Boolean
         If lMyType = 0 Then
@@ -1967,13 +1968,14 @@ Public Class TrkCarBill
             End If
         End If
         If MyBase.LoadFromDB(lTrkCarBillID) = True Then
-            ' A stored 220 is written back to 215 in the database before the status check.
+            ' A stored 220 is written back to 215 in the database, which completes the close.
             If MyBase.CarBillStatus = 220 Then
                 Dim sql As String = "update TrkCarBill set CarBillStatus=215 where TrkCarBillID=" & lTrkCarBillID
                 If G_objService.DB_ExecUpdateSQL(sql, False) = False Then
                     MyBase.ErrorMessage = "运输完成失败！"
                     Return False
                 End If
+                Return True
             End If
             If MyBase.CarBillStatus <> 200 Then
                 MyBase.ErrorMessage = "当前状态不为签收，不能修改为已完成"

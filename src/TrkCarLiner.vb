@@ -53,13 +53,13 @@ Public Class TrkCarLiner
         Dim objMyRS As ADODB.Recordset
 
         ' Moves the stop one place down. The neighbour is the stop with the next greater index,
-        ' which gets decreased by one, while this stop's index grows by one. Afterwards this
-        ' object holds the neighbour.
+        ' and the two swap indexes, so a gap left by a deletion stays. Afterwards this object
+        ' holds the neighbour.
         If Me.LoadFromDB(lMyLinerSiteID) Then
-
+            Dim lMyIdx As Integer = Me.LinerSiteIdx
 
             '查找下一个
-            objMyRS = G_objService.DB_ExecSelectSQL("Select TrkCarLinerID From TrkCarLiner Where TrkCarBillID=" & Me.TrkCarBillID & " And LinerSiteIdx>" & CStr((Me.LinerSiteIdx)) & " Order By LinerSiteIdx", False)
+            objMyRS = G_objService.DB_ExecSelectSQL("Select TrkCarLinerID,LinerSiteIdx From TrkCarLiner Where TrkCarBillID=" & Me.TrkCarBillID & " And LinerSiteIdx>" & CStr((Me.LinerSiteIdx)) & " Order By LinerSiteIdx", False)
             If objMyRS.EOF Then
                 errormessage = "不可下移!"
                 Return False
@@ -68,7 +68,7 @@ Public Class TrkCarLiner
             '修改,放到下一个
 
 
-            Me.LinerSiteIdx = Me.LinerSiteIdx + 1
+            Me.LinerSiteIdx = G_objService.SB_MyVal(objMyRS.Fields("LinerSiteIdx").Value)
 
             Me.SaveToDB()
 
@@ -76,7 +76,7 @@ Public Class TrkCarLiner
 
             Me.LoadFromDB(objMyRS.Fields("TrkCarLinerID").Value)
 
-            Me.LinerSiteIdx = Me.LinerSiteIdx - 1
+            Me.LinerSiteIdx = lMyIdx
 
 
             Me.SaveToDB()

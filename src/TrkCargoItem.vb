@@ -163,9 +163,8 @@ Public Class TrkCargoItem
                     If intRailwayID > 1 Then
                         Dim strSQL As String
                         ' Re-sums the weight of the railway's remaining items that have
-                        ' OutPreMainID <= 0. With no such rows, SUM yields NULL, not 0, because
-                        ' there is no ISNULL here.
-                        strSQL = "Update WMSRailway Set CumCarBillWeight=(Select SUM(CargoItemWT) From TrkCargoItem Where OutPreMainID<=0 And " _
+                        ' OutPreMainID <= 0, 0 when there are none.
+                        strSQL = "Update WMSRailway Set CumCarBillWeight=(Select ISNULL(SUM(CargoItemWT),0) From TrkCargoItem Where OutPreMainID<=0 And " _
                                & " RailwayID=" & intRailwayID & ") Where RailwayID=" & intRailwayID
                         Me.G_objService.DB_ExecUpdateSQL(strSQL, False)
                     End If

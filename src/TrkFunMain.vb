@@ -519,8 +519,8 @@ Public Class TrkFunMain
                             objTrkCargoItem.CargoItemQty = objLogiItem.LogiItemQty
                             objTrkCargoItem.CargoItemWT = objLogiItem.LogiItemWT
                             objTrkCargoItem.CargoItemVol = objLogiItem.LogiItemVol
-                            ' Package count for transport lines is taken from LogiQtyPerPkg.
-                            objTrkCargoItem.CargoItemPkgQty = objLogiItem.LogiQtyPerPkg
+                            ' Package count for transport lines is taken from LogiPkgQty.
+                            objTrkCargoItem.CargoItemPkgQty = objLogiItem.LogiPkgQty
                             objTrkCargoItem.CargoItemPackage = objLogiItem.LogiItemPackage
                             objTrkCargoItem.CargoItemPerWT = objLogiItem.LogiItemPerWT
                             objTrkCargoItem.CargoItemLen = objLogiItem.LogiItemLen

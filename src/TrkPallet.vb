@@ -139,8 +139,8 @@ Public Class TrkPallet : Inherits AWTruckBase.TrkPallet
         Dim strCargoNo As String = ""
         Dim strCargoName As String = ""
         Dim strSQL As String
-        ' Pieces are rebuilt from all detail rows, and with no rows SUM yields NULL.
-        strSQL = "Update TrkPallet Set PalletPcsQty=(Select SUM(ISNULL(PalletDtlQty,0)) From TrkPalletDtl Where TrkPalletDtl.TrkPalletID=TrkPallet.TrkPalletID)"
+        ' Pieces are rebuilt from all detail rows, 0 when there are none.
+        strSQL = "Update TrkPallet Set PalletPcsQty=(Select ISNULL(SUM(PalletDtlQty),0) From TrkPalletDtl Where TrkPalletDtl.TrkPalletID=TrkPallet.TrkPalletID)"
         strSQL &= " Where TrkPallet.TrkPalletID=" & lMyTrkPalletID
         G_objService.DB_ExecUpdateSQL(strSQL, False)
 

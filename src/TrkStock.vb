@@ -981,7 +981,10 @@ Partial Public Class TrkStock
             objSTkInDTL_1.MakingDate = Now()
             objSTkInDTL_1.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
 
-            objSTkInDTL_1.SaveToDB()
+            If Not objSTkInDTL_1.SaveToDB() Then
+                Me.ErrorMessage = objSTkInDTL_1.ErrorMessage
+                Return 0
+            End If
             ' The saved out detail's ID becomes FromStockDetailID of the in detail, which links
             ' the pair.
             Dim lFromStockDetailID As Integer = objSTkInDTL_1.TrkStockDetailID
@@ -1499,9 +1502,12 @@ Partial Public Class TrkStock
         '删除自提存放数据
         If Me.G_objService.SB_MyVal(rsMy.Fields("FromStockDetailID").Value) > 0 Then
             ' The paired out detail is deleted first, which returns the quantity to the source
-            ' item. Without a link only a debug entry is written, and the in detail is still
-            ' deleted.
-            objTrkStockDetail.Delete(Me.G_objService.SB_MyVal(rsMy.Fields("FromStockDetailID").Value))
+            ' item; if that fails the in detail stays. Without a link only a debug entry is
+            ' written, and the in detail is still deleted.
+            If Not objTrkStockDetail.Delete(Me.G_objService.SB_MyVal(rsMy.Fields("FromStockDetailID").Value)) Then
+                Me.ErrorMessage = objTrkStockDetail.ErrorMessage
+                Return False
+            End If
         Else
             Me.G_objService.Sys_WriteDebug("MakeStkInStockDetailSeftCancel",
                                                       "删除TrkStockDetail对应的FromStockDetailID错误，StkStockDetailID=" & lMyStkStockDetailID)

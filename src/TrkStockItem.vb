@@ -239,10 +239,9 @@ Public Class TrkStockItem
         If o_TrkStockItem.LoadFromDB(lMyTrkStockItemID) Then
             iMyTrkCargoItemID = o_TrkStockItem.TrkCargoItemID
             If o_TrkCargoItem.LoadFromDB(iMyTrkCargoItemID) Then
-                Dim perwt As Integer = 0
-                ' Convert.ToInt32 rounds to a whole number, so a per-item weight that rounds to 0
-                ' is also rejected; this keeps the division below nonzero.
-                perwt = Convert.ToInt32(o_TrkCargoItem.CargoItemPerWT)
+                Dim perwt As Decimal = 0
+                ' A per-item weight of 0 is rejected; this keeps the division below nonzero.
+                perwt = o_TrkCargoItem.CargoItemPerWT
                 If perwt <= 0 Then
                     Me.ErrorMessage = "货物规格为0，请检查订单货物规格数据！"
                     Return False
@@ -258,9 +257,13 @@ Public Class TrkStockItem
                 End If
                 If lMyCargoItemBadQty = 0 And lMyCargoItemBadWT > 0 Then
                     ' This applies only when no damaged count is given: damaged weight 0.5 with
-                    ' per-item weight 250 gives 0.5 × 1000 / 250 = 2. It runs after the quantity
-                    ' check above, so the derived count takes no part in that check.
+                    ' per-item weight 250 gives 0.5 × 1000 / 250 = 2. The derived count goes
+                    ' through the same quantity check as above.
                     lMyCargoItemBadQty = lMyCargoItemBadWT * 1000 / perwt
+                    If lMyItemStkQty < lMyCargoItemSmallQty + lMyCargoItemBadQty Then
+                        Me.ErrorMessage = "可配载件数不足！"
+                        Return False
+                    End If
                 End If
                 strMySQL = "Select TrkStockDetail.TrkStockDetailID from TrkStockDetail Where TrkStockItemID=" & lMyTrkStockItemID
 
@@ -284,10 +287,10 @@ Public Class TrkStockItem
                                 strMySQL = "Update TrkStock Set StockSiteNo='" & Replace(G_objService.SB_MyTrim(dsMyData.Rows(0)("ArriveNo")), "'", "''") & "' Where TrkStockID=" & o_TrkStockItem.TrkStockID
                             End If
                             strMySQL = strMySQL & vbCrLf & ";Update TrkCargoItem Set CargoItemWagonArriveType=1 Where TrkCargoItemID=" & iMyTrkCargoItemID
-                            ' ArriveDate is placed into the SQL as text by implicit conversion
-                            ' under the current culture. The order bill is found through the
-                            ' stock's OrderBillID.
-                            strMySQL = strMySQL & vbCrLf & ";update SvcOrderBill set ArriveDate='" & ArriveDate & "' where OrderBillID in(select OrderBillID from TrkStock where TrkStock.TrkStockID=" & o_TrkStockItem.TrkStockID & ")"
+                            ' ArriveDate is placed into the SQL as text in a fixed format,
+                            ' whatever the culture. The order bill is found through the stock's
+                            ' OrderBillID.
+                            strMySQL = strMySQL & vbCrLf & ";update SvcOrderBill set ArriveDate='" & ArriveDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "' where OrderBillID in(select OrderBillID from TrkStock where TrkStock.TrkStockID=" & o_TrkStockItem.TrkStockID & ")"
                             Return G_objService.DB_ExecUpdateSQL(strMySQL, False)
 
                         Else

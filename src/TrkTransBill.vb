@@ -34,14 +34,14 @@ Public Class TrkTransBill
         lsql = lsql & " where TrkTransBill.TrkTransBillID =" & lMyTrkTransBillID
         dt = Me.G_objService.DB_ExecSelectSQLTable(lsql, False)
         ' Only the first joined row is read. A vehicle load status of 35 or more blocks the
-        ' delete.
-        If Me.G_objService.SB_MyVal(dt.Rows(0)("CarBillStatus")) >= 35 Then
+        ' delete. A bill with no vehicle load yet goes on to the delete.
+        If dt.Rows.Count > 0 AndAlso Me.G_objService.SB_MyVal(dt.Rows(0)("CarBillStatus")) >= 35 Then
             ErrorMessage = "已经装货完成，不可删除!"
             Return False
         End If
 
         ' A CarAirSeaType of 1 or more blocks the delete, even when the status check passed.
-        If Me.G_objService.SB_MyVal(dt.Rows(0)("CarAirSeaType")) >= 1 Then
+        If dt.Rows.Count > 0 AndAlso Me.G_objService.SB_MyVal(dt.Rows(0)("CarAirSeaType")) >= 1 Then
             ErrorMessage = "运单推送联塑。不可取消配载"
             Return False
         End If

@@ -60,9 +60,9 @@ Public Class TrkTransItem
         lSQL = lSQL & " where TrkTransItem.TrkTransItemID=" & lMyTrkTransItemID
 
         Dim TrkCargoItem As DataTable = G_objService.DB_ExecSelectSQLTable(lSQL, False)
-        ' A car bill status of 35 or above blocks deletion. The query is expected to return a row
-        ' for the given item.
-        If G_objService.SB_MyVal(TrkCargoItem.Rows(0)("CarBillStatus")) >= 35 Then
+        ' A car bill status of 35 or above blocks deletion. An item whose bill has no car bill
+        ' yet goes on to the delete.
+        If TrkCargoItem.Rows.Count > 0 AndAlso G_objService.SB_MyVal(TrkCargoItem.Rows(0)("CarBillStatus")) >= 35 Then
             MyBase.ErrorMessage = "已经装货完成，不可删除!"
             Return False
         End If
@@ -392,7 +392,7 @@ Public Class TrkTransItem
             For lRow As Integer = 0 To lrsTable.Rows.Count - 1
                 ' Stops at the first car bill that fails. Fees created for the car bills before it
                 ' remain.
-                If Not MakeCarBillFee(lrsTable.Rows(lRow).Item("TrkCarBillID"), 1) Then
+                If Not MakeCarBillFee(lrsTable.Rows(lRow).Item("TrkCarBillID"), lMyCreditDebitType) Then
                     Return False
                 End If
             Next
@@ -620,9 +620,10 @@ Public Class TrkTransItem
                                 End If
                             End If
                             objFee.Obj_Acc.TaxRateType = G_objService.SB_MyVal(rsRule.Rows(lRow).Item("TaxAmount"))
-                            objFee.Obj_Acc.TotalTaxAmount = FormatNumber(objFee.Obj_Acc.TotalFeeAmount / (objFee.Obj_Acc.TaxRateType / 1000), 2)
+                            ' A rate of 0 (none set) leaves both tax figures at 0.
+                            If objFee.Obj_Acc.TaxRateType > 0 Then objFee.Obj_Acc.TotalTaxAmount = FormatNumber(objFee.Obj_Acc.TotalFeeAmount / (objFee.Obj_Acc.TaxRateType / 1000), 2)
 
-                            If objFee.Obj_Acc.TaxRateType >= 0 Then
+                            If objFee.Obj_Acc.TaxRateType > 0 Then
                                 objFee.Obj_Acc.TaxAmount = FormatNumber(objFee.Obj_Acc.TotalFeeAmount - objFee.Obj_Acc.TotalTaxAmount, 2)
                             End If
 

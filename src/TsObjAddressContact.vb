@@ -423,6 +423,7 @@ L0:
         strContactMobile = ""
         lContactType = -1
         dtMakingDate = "1900-01-01"
+        strMakingPersonNo = ""
         lValidFlag = 1
         lDeleteFlag = -1
     End Sub

@@ -96,7 +96,7 @@ Public Class SvcOrderNode
     ''' Marks one milestone on the progress node row of an order, or of a car bill when
     ''' lMyOrderBillID is not positive. It looks for an existing node row first and creates one only
     ''' when none exists, so repeated calls update the same row. It returns False when the update
-    ''' reports failure.
+    ''' fails.
     ''' </summary>
     Public Function MakeEachSave(ByVal lMyOrderBillID As Integer, ByVal lMyTrkCarBillID As Integer, ByVal lMyNoteFlag As Integer, ByVal dtMyNoteDate As DateTime, Optional ByVal strPersonNo As String = "") As Boolean
         Dim blRngRel As Boolean
@@ -141,13 +141,13 @@ Public Class SvcOrderNode
             strSQL += vbCrLf & "    OrderNode" & lMyNoteFlag & "PersonNo ='" & If(strPersonNo <> "", G_objService.SB_FormatSQLString(strPersonNo), G_objService.LG_GetParaStr(101)) & "',"
             ' dtMyNoteDate is the milestone date given by the caller. The actual date below is the
             ' time of this call.
-            strSQL += vbCrLf & "    OrderNode" & lMyNoteFlag & "Date ='" & dtMyNoteDate & "',"
+            strSQL += vbCrLf & "    OrderNode" & lMyNoteFlag & "Date ='" & dtMyNoteDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "',"
             ' Milestone 1 keeps its actual time in OrderNodeActualDate, with no number in the
             ' column name.
             If lMyNoteFlag = 1 Then
-                strSQL += vbCrLf & "    OrderNodeActualDate='" & Now & "'"
+                strSQL += vbCrLf & "    OrderNodeActualDate='" & G_objService.SB_GetTimeNow & "'"
             Else
-                strSQL += vbCrLf & "    OrderNode" & lMyNoteFlag & "ActualDate='" & Now & "'"
+                strSQL += vbCrLf & "    OrderNode" & lMyNoteFlag & "ActualDate='" & G_objService.SB_GetTimeNow & "'"
             End If
             strSQL += vbCrLf & "Where"
             strSQL += vbCrLf & "    OrderNodeID =" & lOrderNodeID
@@ -158,6 +158,7 @@ Public Class SvcOrderNode
             End If
         Catch ex As Exception
             MyBase.ErrorMessage = "节点保存异常，" & ex.Message
+            Return False
         End Try
         Return True
     End Function
@@ -186,7 +187,10 @@ Public Class SvcTruckConBill
             Dim SvcTruckBil As New AWSvcMain.SvcTruckBill
             SvcTruckBil.SetService(G_objService)
             SvcTruckBil.TruckWholeType = 182
-            SvcTruckBil.SaveToDBTMS()
+            If Not SvcTruckBil.SaveToDBTMS() Then
+                MyBase.ErrorMessage = SvcTruckBil.ErrorMessage
+                Return False
+            End If
             lMyTruckBillID = SvcTruckBil.TruckBillID
         End If
         Dim SvcConBil As New AWSvcMain.SvcConBill

@@ -113,6 +113,12 @@ Public Class AddressAndRouteTests
         Assert.Equal("S3,S1,S2", String.Join(",", objRows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0)))))
         Assert.False(objLiner.MakeDown(2))
         Assert.Equal("不可下移!", objLiner.ErrorMessage)
+
+        ' Past a gap left by a deletion the two stops swap their indexes.
+        objSvc.DB_ExecUpdateSQL("Insert Into TrkCarLiner (TrkCarBillID,LinerSiteNo,LinerSiteIdx) Values (6,'G1',1),(6,'G3',3)")
+        Assert.True(objLiner.MakeDown(CInt(Scalar(objSvc, "Select TrkCarLinerID From TrkCarLiner Where LinerSiteNo='G1'"))))
+        objRows = objSvc.DB_ExecSelectSQLTable("Select LinerSiteNo||LinerSiteIdx From TrkCarLiner Where TrkCarBillID=6 Order By LinerSiteIdx")
+        Assert.Equal("G31,G13", String.Join(",", objRows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0)))))
     End Sub
 
     <Fact>

@@ -91,7 +91,7 @@ Public Class ConversionTests
         Assert.Equal("2", objTms.Obj_Shipper.ConsigneeNo)
         Assert.Equal("北京路2号", objTms.Obj_Shipper.Consignee)
         Assert.Equal("BJ", objTms.Obj_Port.DestCityNo)
-        Assert.Equal(2, Count(objSvc, "Select * From TrkCargoItem Where OrderBillID=" & lTms & " And CargoItemPkgQty=5"))
+        Assert.Equal(3D, CDec(Scalar(objSvc, "Select Sum(CargoItemPkgQty) From TrkCargoItem Where OrderBillID=" & lTms)))
         Assert.Equal("510,511,520", String.Join(",", objSvc.DB_ExecSelectSQLTable("Select EDIType From SysEDIResult Where KeyID=1 Order By EDIType").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0)))))
         AssertNoSqlErrors(objSvc)
     End Sub

@@ -74,6 +74,9 @@ Public Class EDIReserveTests
         Assert.Contains("单号：CB009,消息：预约单不存在", objEDI.ErrorMessage)
         Assert.Equal(0, Count(objSvc, "Select * From TrkCarBill Where ReserveFlag=1 And CarBillCode In ('CB003','CB009')"))
         Assert.Null(objSrm.Appointments("CB003").Booking)
+        ' A partner that books the first and refuses the second has not booked the batch.
+        Assert.False(objEDI.MakeParseJson("{""code"":1,""rows"":[{""deliveryNo"":""CB003"",""successFlag"":1},{""deliveryNo"":""CB009"",""successFlag"":0,""message"":""满""}]}"))
+        Assert.Equal("单号：CB009,消息：满", objEDI.ErrorMessage)
         AssertNoSqlErrors(objSvc)
     End Sub
 End Class

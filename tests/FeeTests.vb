@@ -99,9 +99,9 @@ Public Class FeeTests
         Dim objSvc = NewService()
         Dim lStockID As Integer
         Dim lCarID = Waybill(objSvc, 3, lStockID)
-        ' 300 kg at 0.3 gives 90, raised to the minimum fee of 100 and shared by weight.
+        ' 300 kg at 0.3 gives 90, raised to the minimum fee of 100 and shared by weight; no tax rate.
         objSvc.DB_ExecUpdateSQL("Insert Into MTFeeGroup (FeeGroupNo,CustomerNo,LinerNo,FeeGroupType) Values ('FGW','1001','L1',3)" &
-            ";Insert Into TsInputFee (FeeGroupNo,FeeTypeNo,UnitPrice,MinFee,TaxAmount,StkFromDayCount,StkToDayCount) Values ('FGW',21,0.3,100,1000,0,1000)")
+            ";Insert Into TsInputFee (FeeGroupNo,FeeTypeNo,UnitPrice,MinFee,TaxAmount,StkFromDayCount,StkToDayCount) Values ('FGW',21,0.3,100,0,0,1000)")
         Dim objCar As New TrkCarBill
         objCar.SetService(objSvc)
         Assert.True(objCar.ShareCarBillFee(lCarID), objCar.ErrorMessage)
@@ -109,6 +109,7 @@ Public Class FeeTests
         Assert.Equal({33.33D, 33.33D, 33.34D}, objRows.Cast(Of DataRow).Select(Function(r) CDec(r("FeeAmount"))).ToArray())
         Assert.Equal(100D, CDec(objRows(2)("Unit")))
         Assert.Equal("1001", CStr(objRows(2)("FeeObjectNo")))
+        Assert.Equal(0D, CDec(objRows(2)("TaxAmount")))
 
         ' The waybill gets its own order (coded with its flow number) holding the fees' sum.
         Assert.True(objCar.MakeCarBillFee(lCarID), objCar.ErrorMessage)
@@ -146,9 +147,9 @@ Public Class FeeTests
         Dim lStockID As Integer
         Dim lCarID = Waybill(objSvc, 1, lStockID)
         Dim lOrderID = CInt(Scalar(objSvc, "Select OrderBillID From TrkStock Where TrkStockID=" & lStockID))
-        ' 100 kg at 0.5 gives 50, raised to 60; the per-run item (unit type 3) charges 20 with tax factor 1060.
+        ' 100 kg at 0.5 gives 50, raised to 60, with no tax rate; the per-run item (unit type 3) charges 20 with tax factor 1060.
         objSvc.DB_ExecUpdateSQL("Update SvcOrderBill Set CusAgentNo='FGT';Update SvcOrderCustomer Set SubCustomerNo='2002';Insert Into MTFeeGroup (FeeGroupNo,FeeGroupType) Values ('FGT',3)" &
-            ";Insert Into TsInputFee (FeeGroupNo,FeeTypeNo,UnitType,UnitPrice,MinFee,TaxAmount,StkFromDayCount,StkToDayCount) Values ('FGT',31,0,0.5,60,1000,0,1000),('FGT',32,3,20,0,1060,0,1000)")
+            ";Insert Into TsInputFee (FeeGroupNo,FeeTypeNo,UnitType,UnitPrice,MinFee,TaxAmount,StkFromDayCount,StkToDayCount) Values ('FGT',31,0,0.5,60,0,0,1000),('FGT',32,3,20,0,1060,0,1000)")
         Dim objItem As New TrkTransItem
         objItem.SetService(objSvc)
         Assert.False(objItem.MakeOrderCarBillFee(lOrderID, 1))
@@ -159,6 +160,7 @@ Public Class FeeTests
         Assert.Equal({60D, 20D}, objRows.Cast(Of DataRow).Select(Function(r) CDec(r("FeeAmount"))).ToArray())
         Assert.Equal("2002", CStr(objRows(0)("FeeObjectNo")))
         Assert.Equal(100D, CDec(objRows(0)("Unit")))
+        Assert.Equal(0D, CDec(objRows(0)("TaxAmount")))
         Assert.Equal(1D, CDec(objRows(1)("Unit")))
         Assert.Equal(18.87D, CDec(objRows(1)("TotalTaxAmount")))
         Assert.Equal(lCarID, CInt(objRows(1)("TrkCarBillID")))
@@ -168,7 +170,7 @@ Public Class FeeTests
         Assert.False(objItem.MakeCarBillFee(lCarID, 0))
         Assert.Equal("未查询到费用模板信息，请核对数据！", objItem.ErrorMessage)
         objSvc.DB_ExecUpdateSQL("Update TrkCarBill Set OPNote='FGT'")
-        Assert.True(objItem.MakeCarBillFee(lCarID, 0), objItem.ErrorMessage)
+        Assert.True(objItem.MakeOrderCarBillFee(lOrderID, 0), objItem.ErrorMessage)
         Assert.Equal(2, Count(objSvc, "Select * From SvcAccount Where FeeObjectNo='1001' And CreditDebitType=0"))
         Assert.False(objItem.MakeCarBillFee(99999, 0))
         Assert.StartsWith("TrkCarBill数据加载失败！", objItem.ErrorMessage)

@@ -46,6 +46,12 @@ Public Class OrderTests
         Assert.Equal("S002", CStr(Scalar(objSvc, "Select ShipperNo From SvcOrderShipper Where OrderShipperID=" & objLoaded.Obj_OrderBill.OrderShipperID)))
         Assert.Equal(2, Count(objSvc, "Select * From TrkStock Where OrderBillID=" & lID))
         AssertNoSqlErrors(objSvc)
+
+        ' A part the database refuses fails the save.
+        objSvc.DB_ExecUpdateSQL("Create Trigger NoShipper Before Update On SvcOrderShipper Begin Select Raise(Abort,'shipper locked'); End")
+        objLoaded.Obj_Shipper.ShipperNo = "S003"
+        Assert.False(objLoaded.SaveToDB())
+        Assert.Contains("shipper locked", objLoaded.ErrorMessage)
     End Sub
 
     Friend Shared Function AddLine(objSvc As SysServer, lOrderBillID As Integer, dQty As Decimal, dWT As Decimal, dVol As Decimal) As TrkCargoItem

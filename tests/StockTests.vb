@@ -256,6 +256,12 @@ Public Class StockTests
         Assert.False(objStock.MakeStkOutOrderBillSeft(lID, "ST-B"))
         Assert.Equal("订单货物已有出库，不可操作!", objStock.ErrorMessage)
         AssertStockAddsUp(objSvc)
+
+        ' A self-delivery whose out detail the database won't delete keeps its in detail.
+        objSvc.DB_ExecUpdateSQL("Create Trigger NoOutDelete Before Delete On TrkStockDetail When old.StockDtlInOutType=1 Begin Select Raise(Abort,'out locked'); End")
+        Dim lIn As Integer = CInt(Scalar(objSvc, "Select Min(TrkStockDetailID) From TrkStockDetail Where StockDtlInOutType=0 And TrkStockItemID=" & lStation))
+        Assert.False(objStock.SubMakeStkInStockDetailSeftCancel(lIn))
+        Assert.Equal(1, Count(objSvc, "Select * From TrkStockDetail Where TrkStockDetailID=" & lIn))
     End Sub
 
     <Fact>
@@ -304,6 +310,12 @@ Public Class StockTests
         Assert.True(objStock.SubMakeStkInCargoItem("OVR", 0, lLine, 1, -1, -1, -1), objStock.ErrorMessage)
         Assert.Equal(1D, Line(objSvc, lLine, "CargoItemOverQty"))
         AssertStockAddsUp(objSvc)
+
+        ' An out detail the database refuses stops the change before anything goes in.
+        objSvc.DB_ExecUpdateSQL("Create Trigger NoOut Before Insert On TrkStockDetail When new.StockDtlInOutType=1 Begin Select Raise(Abort,'out locked'); End")
+        Assert.Equal(0, objStock.MakeStkChgStockItem(lItem, 1, 1, -1, -1))
+        Assert.Contains("out locked", objStock.ErrorMessage)
+        Assert.Equal(0, Count(objSvc, "Select * From TrkStockDetail Where TrkStockItemID=" & lBadItem))
     End Sub
 
     <Fact>

@@ -41,6 +41,11 @@ Public Class TransportTests
         Assert.Equal(0, CInt(objCarRow("CarBillStatus")))
         Assert.Equal(0D, CDec(objCarRow("CarTotalQty")))
         Assert.Equal(5, OrderTests.Status(objSvc, lOrderID))
+
+        ' A bill not on a waybill yet is deleted as well.
+        objSvc.DB_ExecUpdateSQL("Insert Into TrkTransBill (OrderBillID) Values (" & lOrderID & ")")
+        Assert.True(objBill.SubJudge(CInt(Scalar(objSvc, "Select TrkTransBillID From TrkTransBill"))), objBill.ErrorMessage)
+        Assert.Equal(0, Count(objSvc, "Select * From TrkTransBill"))
         AssertNoSqlErrors(objSvc)
     End Sub
 
@@ -73,6 +78,11 @@ Public Class TransportTests
         Assert.Equal(0, Count(objSvc, "Select * From TrkTransItem"))
         Assert.Equal(0, Count(objSvc, "Select * From TrkTransBill"))
         Assert.Equal(0D, CDec(Scalar(objSvc, "Select Sum(StockItemOutQty) From TrkStockItem")))
+
+        ' An item whose bill is not on a waybill yet is deleted as well.
+        objSvc.DB_ExecUpdateSQL("Insert Into TrkTransBill (OrderBillID) Values (" & lOrderID & ");Insert Into TrkTransItem (TrkTransBillID) Values (last_insert_rowid())")
+        Assert.True(objItem.SubJudge(CInt(Scalar(objSvc, "Select TrkTransItemID From TrkTransItem"))), objItem.ErrorMessage)
+        Assert.Equal(0, Count(objSvc, "Select * From TrkTransItem"))
         AssertNoSqlErrors(objSvc)
     End Sub
 End Class
