@@ -417,7 +417,7 @@ Public Class TrkTransItem
         objTrkCarBill.SetService(G_objService)
 
         If Not objTrkCarBill.LoadFromDB(lMyTrkCarBillID) Then
-            MyBase.ErrorMessage = "TrkCarBill数据加载失败！" & MyBase.ErrorMessage
+            MyBase.ErrorMessage = "TrkCarBill数据加载失败！" & objTrkCarBill.ErrorMessage
             Return False
         End If
 
