@@ -23,7 +23,7 @@ Module Program
         objSvc.LG_SetParaStr(112, "SITE01")
         Console.WriteLine("Database: " & Path.GetFullPath(strFile) & If(bNew, " (created)", ""))
 
-        ' J01 address contact
+        ' Address contact
         Dim objContact As New TsObjAddressContact
         objContact.SetService(objSvc)
         objContact.TsObjAddressID = 1
@@ -32,7 +32,7 @@ Module Program
         objContact.MakingDate = Now
         Console.WriteLine("Contact saved: " & objContact.SaveToDB() & ", ID " & objContact.TsObjAddressContactID)
 
-        ' J02 route template: three stops, the last moved up
+        ' Route template: three stops, the last moved up
         Dim strLiner As String = "SH-BJ-" & Now.ToString("HHmmss")
         Dim lLast As Integer
         For Each strSite As String In {"SH", "NJ", "BJ"}
@@ -48,12 +48,12 @@ Module Program
         Console.WriteLine("Move BJ up: " & objMove.MakeUp(lLast))
         PrintRows("Select LinerSiteIdx,LinerSiteNo From TsLinerSite Where LinerNo='" & strLiner & "' Order By LinerSiteIdx")
 
-        ' J04 trace point
+        ' Trace point
         Dim objTrace As New TrkTrace
         objTrace.SetService(objSvc)
         Console.WriteLine("Trace saved: " & objTrace.MakeTrace(1, -1, "", 75, 0, 0, "Nanjing", "arrived at station", 118.8D, 32.06D, Now, 1, 0))
         PrintRows("Select TrkTraceID,OrderBillID,CurrOBLStatus,TraceAddress,TraceNote,MakingPersonNo From TrkTrace Order By TrkTraceID Desc Limit 1")
-        ' J05, J12, J07: a new order with a cargo line, moved through its first statuses
+        ' A new order with a cargo line, moved through its first statuses
         Dim objOrder As New TrkOrderBill
         objOrder.SetService(objSvc)
         objOrder.Obj_Customer.CustomerNo = "C001"
@@ -81,7 +81,7 @@ Module Program
         PrintRows("Select StockSiteNo,StockSiteType,StockInQty From TrkStock Where OrderBillID=" & lOrderID)
         PrintRows("Select OperateNote From SysAccLog Where OrderBillID=" & lOrderID)
 
-        ' J18, J19, J20: the order's stock loaded onto a new waybill, departed, arrived and unloaded
+        ' The order's stock loaded onto a new waybill, departed, arrived and unloaded
         Dim objCar As New TrkCarBill
         objCar.SetService(objSvc)
         Dim lStockID As Integer = CInt(objSvc.DB_ExecSelectSQLTable("Select TrkStockID From TrkStock Where StockSiteNo='ScuShen' And OrderBillID=" & lOrderID).Rows(0)(0))
@@ -100,7 +100,7 @@ Module Program
         PrintRows("Select CarBillFlowNo,CarTotalQty,CarTotalWT,CarTotalVol From TrkCarBill Where TrkCarBillID=" & lCarID)
         PrintRows("Select StockSiteNo,StockSiteType,StockInQty,StockOutQty From TrkStock Where OrderBillID=" & lOrderID)
 
-        ' J30 a button's server script (the contract is at the top of stubs/SysScript/SysScript.vb), run with three parameters
+        ' A button's server script (the contract is at the top of stubs/SysScript/SysScript.vb), run with three parameters
         If bNew Then objSvc.DB_ExecUpdateSQL("Insert Into SysFormListBtn (InnerIdx, ServerBody) Values (30, 'Public Class Script" & vbLf &
             "    Public Shared Function Main(objSvc As Fennoza.AWSysBase.SysServer, oParas() As Object, oArgs() As Object) As Object" & vbLf &
             "        objSvc.Sys_WriteDebug(""Script"", ""button 30: "" & String.Join("","", oParas))" & vbLf &
@@ -110,7 +110,7 @@ Module Program
         Console.WriteLine("Script of button 30 ran: " & SubExecScript(objSvc, 30, "SH-BJ", 3, Now.ToString("HH:mm:ss")))
         PrintRows("Select DebugTitle,DebugNote From SysDebugLog Order By DebugLogID Desc Limit 1")
 
-        ' J29 carrier reservation: the SRM stand-in on this machine holds an appointment for a new waybill
+        ' Carrier reservation: the SRM stand-in on this machine holds an appointment for a new waybill
         Using objSrm As New Fennoza.Stubs.SrmServer
             objSrm.Start()
             Dim strCarBill As String = "CB-EX-" & Now.ToString("HHmmss")

@@ -1,7 +1,7 @@
 Public Class AddressAndRouteTests
 
     <Fact>
-    Public Sub J01_AddressContactInsertUpdateCopyDelete()
+    Public Sub AddressContactInsertUpdateCopyDelete()
         Dim objSvc = NewService()
         Dim objContact As New TsObjAddressContact
         Assert.True(objContact.SetService(objSvc))
@@ -54,7 +54,7 @@ Public Class AddressAndRouteTests
     End Function
 
     <Fact>
-    Public Sub J02_RouteStopsNumberedMovedAndDeleted()
+    Public Sub RouteStopsNumberedMovedAndDeleted()
         Dim objSvc = NewService()
         Dim lA = AddStop(objSvc, "L1", "A").LinerSiteID
         Dim lB = AddStop(objSvc, "L1", "B").LinerSiteID
@@ -79,7 +79,7 @@ Public Class AddressAndRouteTests
     End Sub
 
     <Fact>
-    Public Sub J02_RouteStopRefusals()
+    Public Sub RouteStopRefusals()
         Dim objSvc = NewService()
         Dim lA = AddStop(objSvc, "L1", "A").LinerSiteID
         Dim lB = AddStop(objSvc, "L1", "B").LinerSiteID
@@ -98,7 +98,7 @@ Public Class AddressAndRouteTests
     End Sub
 
     <Fact>
-    Public Sub J03_WaybillStopsSwapUpAndDown()
+    Public Sub WaybillStopsSwapUpAndDown()
         Dim objSvc = NewService()
         For i As Integer = 1 To 3
             objSvc.DB_ExecUpdateSQL("Insert Into TrkCarLiner (TrkCarBillID,LinerSiteNo,LinerSiteIdx) Values (5,'S" & i & "'," & i & ")")
@@ -122,7 +122,7 @@ Public Class AddressAndRouteTests
     End Sub
 
     <Fact>
-    Public Sub J04_TraceSavedWithLoginPersonAndCopied()
+    Public Sub TraceSavedWithLoginPersonAndCopied()
         Dim objSvc = NewService()
         Dim objTrace As New TrkTrace
         objTrace.SetService(objSvc)

@@ -16,7 +16,7 @@ Public Class ConversionTests
     End Function
 
     <Fact>
-    Public Sub J26_OutboundRequestBecomesTransportOrder()
+    Public Sub OutboundRequestBecomesTransportOrder()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into WMSOutPreMain (PreOutCustomerNo,CustomerTel,BuyAgentNo,BuyAgentName,WareHouseNo,OutPreMainFlowNo,OutPreMainCarNum) Values ('C001','021-1','R001','收货公司','WH09','OP0001','沪A1234')")
         Dim lPreID = CInt(Scalar(objSvc, "Select OutPreMainID From WMSOutPreMain"))
@@ -40,7 +40,7 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
-    Public Sub J26_TransportOrderBecomesWarehouseOrder()
+    Public Sub TransportOrderBecomesWarehouseOrder()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into MTMaterial (MaterialNo,MaterialNameC) Values ('M01','螺丝'); Insert Into MTPackage (MaterialNo,PackageStyle,WTCount) Values ('M01','箱',2)")
         Dim objSource = OrderTests.NewOrder(objSvc)
@@ -63,7 +63,7 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
-    Public Sub J26_LogisticsOrderBecomesInboundOutboundAndTransportOrders()
+    Public Sub LogisticsOrderBecomesInboundOutboundAndTransportOrders()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into OMSLSOrder (PLTCustomerNo,PONO,ShipmentNO,WWLNO) Values ('C002','PO9','SH9','WW9')")
         objSvc.DB_ExecUpdateSQL("Insert Into TsObjAddress (AddressContact,AddressTel,CityNo,DeliverAddress) Values ('张三','021-2','SH','上海路1号'),('李四','010-3','BJ','北京路2号')")
@@ -97,7 +97,7 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
-    Public Sub J26_BadSourceIDsAreRefused()
+    Public Sub BadSourceIDsAreRefused()
         Dim objSvc = NewService()
         Dim objFun = NewFunMain(objSvc)
         Assert.Equal(-1, objFun.MakeOrderWMS2TMS(99))
@@ -111,7 +111,7 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
-    Public Sub J27_ContainerBillsTotalledUpToTheTruckBill()
+    Public Sub ContainerBillsTotalledUpToTheTruckBill()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into SvcConBill (OrderBillID) Values (5),(5); Insert Into SvcConDetail (ConBillID,ConDetailID,ConQty,ConWt,ConVol) Values (1,11,2,100,3),(1,12,3,50,1)")
         Dim objTruck As New SvcTruckBill
@@ -134,7 +134,7 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
-    Public Sub J27_ContainerBillRefusals()
+    Public Sub ContainerBillRefusals()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into SvcConBill (OrderBillID) Values (5)")
         Dim objConBill As New SvcTruckConBill
@@ -149,7 +149,7 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
-    Public Sub J28_AccidentClosedAndRefusals()
+    Public Sub AccidentClosedAndRefusals()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into TrkAccident (AcdStatusType) Values (10)")
         Dim objAcd As New TrkAccident

@@ -1,6 +1,6 @@
 Imports Fennoza.Stubs
 
-''' <summary>J29: reservations sent to the SRM stand-in, which the setting 9130 points at.</summary>
+''' <summary>Reservations sent to the SRM stand-in, which the setting 9130 points at.</summary>
 Public Class EDIReserveTests
     Implements IDisposable
 
@@ -34,7 +34,7 @@ Public Class EDIReserveTests
     End Function
 
     <Fact>
-    Public Sub J29_ReserveTwoWaybillsThenCancelOneAndABatch()
+    Public Sub ReserveTwoWaybillsThenCancelOneAndABatch()
         Dim lA = AddWaybill("CB001"), lB = AddWaybill("CB002")
         Assert.True(Reserve(lA & "," & lB), objEDI.ErrorMessage)
         Dim objRows = objSvc.DB_ExecSelectSQLTable("Select ReserveFlag,ReserveCode,ReserveNum,ReserveNote,ReservePersonNo From TrkCarBill")
@@ -60,7 +60,7 @@ Public Class EDIReserveTests
     End Sub
 
     <Fact>
-    Public Sub J29_RefusedAgainMismatchedBatchAndPartnerFailure()
+    Public Sub RefusedAgainMismatchedBatchAndPartnerFailure()
         Dim lA = AddWaybill("CB001"), lB = AddWaybill("CB002"), lX = AddWaybill("CB009", False)
         Assert.True(Reserve(lA & "," & lB), objEDI.ErrorMessage)
         Assert.False(Reserve(CStr(lA)))

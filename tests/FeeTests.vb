@@ -5,7 +5,7 @@ Public Class FeeTests
     End Function
 
     <Fact>
-    Public Sub J24_OrderFeesFromCustomersTemplate()
+    Public Sub OrderFeesFromCustomersTemplate()
         Dim objSvc = NewService()
         Dim lID = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
         ' Template FGC: an item in currency 2 (rate 7.1, tax factor 1060), a per-kg item inside its
@@ -40,7 +40,7 @@ Public Class FeeTests
     End Sub
 
     <Fact>
-    Public Sub J24_OrderWithoutTemplateOrWithAnUnsetItemRefused()
+    Public Sub OrderWithoutTemplateOrWithAnUnsetItemRefused()
         Dim objSvc = NewService()
         Dim lID = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
         Dim objOrder As New TrkOrderBill
@@ -76,7 +76,7 @@ Public Class FeeTests
     End Function
 
     <Fact>
-    Public Sub J25_WaybillFeeFromRouteAndCarrierTemplate()
+    Public Sub WaybillFeeFromRouteAndCarrierTemplate()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into MTCity (CityNo,ProvinceNo) Values ('SH','P31'),('BJ','P11');Insert Into MTProvince (ProvinceNo,ProvinceNameC) Values ('P31','上海'),('P11','北京')" &
             ";Insert Into MTLiner (LinerNo,LinerNameC) Values ('L1','上海-北京');Insert Into MTFeeGroup (FeeGroupNo,CustomerNo,LinerNo) Values ('FGR','1001','L1')" &
@@ -95,7 +95,7 @@ Public Class FeeTests
     End Sub
 
     <Fact>
-    Public Sub J25_WaybillFeeSharedByWeightCopiedConfirmedDeletedAndUnlocked()
+    Public Sub WaybillFeeSharedByWeightCopiedConfirmedDeletedAndUnlocked()
         Dim objSvc = NewService()
         Dim lStockID As Integer
         Dim lCarID = Waybill(objSvc, 3, lStockID)
@@ -142,7 +142,7 @@ Public Class FeeTests
     End Sub
 
     <Fact>
-    Public Sub J25_TransportItemsChargedByWeightOrPerRun()
+    Public Sub TransportItemsChargedByWeightOrPerRun()
         Dim objSvc = NewService()
         Dim lStockID As Integer
         Dim lCarID = Waybill(objSvc, 1, lStockID)
@@ -178,7 +178,7 @@ Public Class FeeTests
     End Sub
 
     <Fact>
-    Public Sub J25_WaybillFeeRefusals()
+    Public Sub WaybillFeeRefusals()
         Dim objSvc = NewService()
         Dim lStockID As Integer
         Dim lCarID = Waybill(objSvc, 1, lStockID)

@@ -15,7 +15,7 @@ Public Class OrderTests
     End Function
 
     <Fact>
-    Public Sub J05_NewOrderSavedWithItsPartsAndLoadsBack()
+    Public Sub NewOrderSavedWithItsPartsAndLoadsBack()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into MTCity (CityNo,ProvinceNo) Values ('SH','P31'),('BJ','P11')")
         Dim objOrder = NewOrder(objSvc)
@@ -72,7 +72,7 @@ Public Class OrderTests
     End Function
 
     <Fact>
-    Public Sub J06_OrderDeletedWithLinesAndNode()
+    Public Sub OrderDeletedWithLinesAndNode()
         Dim objSvc = NewService()
         Dim objNew = NewOrder(objSvc)
         Dim lID = objNew.Obj_OrderBill.OrderBillID
@@ -89,7 +89,7 @@ Public Class OrderTests
     End Sub
 
     <Fact>
-    Public Sub J06_OrderDeleteRefusedWhenLoadedOrPicked()
+    Public Sub OrderDeleteRefusedWhenLoadedOrPicked()
         Dim objSvc = NewService()
         Dim objOrder As New TrkOrderBill
         objOrder.SetService(objSvc)
@@ -107,7 +107,7 @@ Public Class OrderTests
     End Sub
 
     <Fact>
-    Public Sub J07_StatusFlowMovesForwardWithTraceMilestoneAndLog()
+    Public Sub StatusFlowMovesForwardWithTraceMilestoneAndLog()
         Dim objSvc = NewService()
         Dim lID = NewOrder(objSvc).Obj_OrderBill.OrderBillID
         Dim objOrder As New TrkOrderBill
@@ -152,7 +152,7 @@ Public Class OrderTests
     End Sub
 
     <Fact>
-    Public Sub J08_LockAndUnlock()
+    Public Sub LockAndUnlock()
         Dim objSvc = NewService()
         Dim objNew = NewOrder(objSvc)
         Dim lID = objNew.Obj_OrderBill.OrderBillID
@@ -181,7 +181,7 @@ Public Class OrderTests
     End Sub
 
     <Fact>
-    Public Sub J09_TotalsSumLinesIntoQuantityAndOMSOrder()
+    Public Sub TotalsSumLinesIntoQuantityAndOMSOrder()
         Dim objSvc = NewService()
         Dim objNew = NewOrder(objSvc)
         Dim lID = objNew.Obj_OrderBill.OrderBillID
@@ -200,7 +200,7 @@ Public Class OrderTests
     End Sub
 
     <Fact>
-    Public Sub J10_MilestoneRowCreatedOnceThenFlagged()
+    Public Sub MilestoneRowCreatedOnceThenFlagged()
         Dim objSvc = NewService()
         Dim objNode As New SvcOrderNode
         objNode.SetService(objSvc)
@@ -219,7 +219,7 @@ Public Class OrderTests
     End Sub
 
     <Fact>
-    Public Sub J11_LogsWrittenWithTheirLinks()
+    Public Sub LogsWrittenWithTheirLinks()
         Dim objSvc = NewService()
         G_MakeLogTMS(objSvc, SysLogType.Log_TMS_CarBill, "tms", 1, 2, 3, 4)
         G_MakeLogWMS(objSvc, SysLogType.Log_WMS_OutPreMain, "wms", 1, 11, 12, 13, 14, 15, 16, 17, 18, 19, 20, "INV", "CALL", "BANK")

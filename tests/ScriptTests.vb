@@ -5,7 +5,7 @@ Public Class ScriptTests
     End Sub
 
     <Fact>
-    Public Sub J30_ButtonScriptRunsWithItsParameters()
+    Public Sub ButtonScriptRunsWithItsParameters()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into SysSystemList Values (9105, 'Newtonsoft.Json.dll')")
         AddButton(objSvc, 7,
@@ -20,7 +20,7 @@ Public Class ScriptTests
     End Sub
 
     <Fact>
-    Public Sub J30_MissingButtonAndBrokenBodyAreReported()
+    Public Sub MissingButtonAndBrokenBodyAreReported()
         Dim objSvc = NewService()
         Assert.False(SubExecScript(objSvc, 99, 1, 2, 3))
         AddButton(objSvc, 8, "Public Class Script : Public Shared Function Main() As Object : Return Nothing+ : End Function : End Class")

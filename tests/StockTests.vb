@@ -32,7 +32,7 @@ Public Class StockTests
     End Sub
 
     <Fact>
-    Public Sub J12_CargoLineBookedEditedRequantifiedAndDeleted()
+    Public Sub CargoLineBookedEditedRequantifiedAndDeleted()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into MTMaterial (MaterialNo,MaterialNameC,PriceSale,ValidFlag) Values ('M7','Chairs',12,1);" &
                                 "Insert Into MTPackage (MaterialNo,PackageStyle,WTCount,LenCount,WidCount,HeiCount) Values ('M7','CTN',2.5,50,40,50)")
@@ -92,7 +92,7 @@ Public Class StockTests
     End Sub
 
     <Fact>
-    Public Sub J12_LineRefusals()
+    Public Sub LineRefusals()
         Dim objSvc = NewService()
         Dim lID As Integer = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
         Dim objLine As New TrkCargoItem
@@ -135,7 +135,7 @@ Public Class StockTests
     End Sub
 
     <Fact>
-    Public Sub J14_SelfDeliveryIntoStationThenSelfPickup()
+    Public Sub SelfDeliveryIntoStationThenSelfPickup()
         Dim objSvc = NewService()
         Dim lID As Integer = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
         Dim lLine As Integer = OrderTests.AddLine(objSvc, lID, 10, 100, 1).TrkCargoItemID
@@ -175,7 +175,7 @@ Public Class StockTests
     End Sub
 
     <Fact>
-    Public Sub J14_SiteRules()
+    Public Sub SiteRules()
         Dim objSvc = NewService()
         Dim lEmpty As Integer = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
         Dim lID As Integer = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
@@ -214,7 +214,7 @@ Public Class StockTests
     End Sub
 
     <Fact>
-    Public Sub J14_PartMovesAndQuantityRules()
+    Public Sub PartMovesAndQuantityRules()
         Dim objSvc = NewService()
         Dim lID As Integer = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
         Dim lLine As Integer = OrderTests.AddLine(objSvc, lID, 10, 100, 1).TrkCargoItemID
@@ -265,7 +265,7 @@ Public Class StockTests
     End Sub
 
     <Fact>
-    Public Sub J15_TypeChangeAndRailwayArrivalDamages()
+    Public Sub TypeChangeAndRailwayArrivalDamages()
         Dim objSvc = NewService()
         Dim lID As Integer = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
         Dim lLine As Integer = OrderTests.AddLine(objSvc, lID, 10, 500, 1).TrkCargoItemID
@@ -319,7 +319,7 @@ Public Class StockTests
     End Sub
 
     <Fact>
-    Public Sub J15_ChangeArrivalAndDetailRefusals()
+    Public Sub ChangeArrivalAndDetailRefusals()
         Dim objSvc = NewService()
         Dim lID As Integer = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
         Dim lLine As Integer = OrderTests.AddLine(objSvc, lID, 10, 500, 1).TrkCargoItemID
@@ -371,7 +371,7 @@ Public Class StockTests
     End Sub
 
     <Fact>
-    Public Sub J16_PalletsFilledWithFlowCodeLinesAndTotals()
+    Public Sub PalletsFilledWithFlowCodeLinesAndTotals()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into MTMaterial (MaterialNo,MaterialNameC,ValidFlag) Values ('M001','Boxes',1)")
         Dim lID As Integer = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
@@ -410,7 +410,7 @@ Public Class StockTests
     End Sub
 
     <Fact>
-    Public Sub J16_PalletRefusals()
+    Public Sub PalletRefusals()
         Dim objSvc = NewService()
         Dim lID As Integer = OrderTests.NewOrder(objSvc).Obj_OrderBill.OrderBillID
         Dim lLine As Integer = OrderTests.AddLine(objSvc, lID, 100, 500, 1).TrkCargoItemID

@@ -12,7 +12,7 @@ Public Class TransportTests
     End Function
 
     <Fact>
-    Public Sub J22_TransportBillDepartsAndIsDeletedWithItsItems()
+    Public Sub TransportBillDepartsAndIsDeletedWithItsItems()
         Dim objSvc = NewService()
         Dim lOrderID, lBillID, lItemID As Integer
         Dim lCarID = Loaded(objSvc, lOrderID, lBillID, lItemID)
@@ -50,7 +50,7 @@ Public Class TransportTests
     End Sub
 
     <Fact>
-    Public Sub J23_TransportItemTotalsUnpackingAndDelete()
+    Public Sub TransportItemTotalsUnpackingAndDelete()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into MTSite (SiteNo,SiteNameC) Values ('ST02','Beijing station')")
         Dim lOrderID, lBillID, lItemID As Integer

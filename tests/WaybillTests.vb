@@ -16,7 +16,7 @@ Public Class WaybillTests
     End Function
 
     <Fact>
-    Public Sub J18_WholeStockLoadedOntoNewWaybill()
+    Public Sub WholeStockLoadedOntoNewWaybill()
         Dim objSvc = NewService()
         Dim lStockID, lItemID As Integer
         Dim lOrderID = OrderInStock(objSvc, lStockID, lItemID)
@@ -36,7 +36,7 @@ Public Class WaybillTests
     End Sub
 
     <Fact>
-    Public Sub J18_PartLoadsAndOverStockRefused()
+    Public Sub PartLoadsAndOverStockRefused()
         Dim objSvc = NewService()
         Dim lStockID, lItemID As Integer
         OrderInStock(objSvc, lStockID, lItemID)
@@ -55,7 +55,7 @@ Public Class WaybillTests
     End Sub
 
     <Fact>
-    Public Sub J18_OrderSentDirectlyAndCargoItemLoadedByBarCode()
+    Public Sub OrderSentDirectlyAndCargoItemLoadedByBarCode()
         Dim objSvc = NewService()
         Dim lStockID, lItemID As Integer
         Dim lOrderID = OrderInStock(objSvc, lStockID, lItemID)
@@ -81,7 +81,7 @@ Public Class WaybillTests
     End Sub
 
     <Fact>
-    Public Sub J17_WaybillSaveDeleteNoteAndLookups()
+    Public Sub WaybillSaveDeleteNoteAndLookups()
         Dim objSvc = NewService()
         Dim lStockID, lItemID As Integer
         Dim lOrderID = OrderInStock(objSvc, lStockID, lItemID)
@@ -128,7 +128,7 @@ Public Class WaybillTests
     End Sub
 
     <Fact>
-    Public Sub J03_WaybillRouteCopiedFromLiner()
+    Public Sub WaybillRouteCopiedFromLiner()
         Dim objSvc = NewService()
         objSvc.DB_ExecUpdateSQL("Insert Into TsLinerSite (LinerNo,LinerSiteNo,LinerSiteIdx,LinerSiteType) Values ('L1','BJ',2,11),('L1','SH',1,10),('L2','GZ',1,10)")
         Dim lCarID = SubMakeCarBillFromOBL(objSvc, -1, 0)
@@ -156,7 +156,7 @@ Public Class WaybillTests
     End Function
 
     <Fact>
-    Public Sub J19_WaybillStatusFlowToClosedWithOrdersFollowing()
+    Public Sub WaybillStatusFlowToClosedWithOrdersFollowing()
         Dim objSvc = NewService()
         Dim lOrderID As Integer
         Dim lCarID = LoadedWaybill(objSvc, lOrderID)
@@ -199,7 +199,7 @@ Public Class WaybillTests
     End Sub
 
     <Fact>
-    Public Sub J20_J13_UnloadIntoNextSiteAndCancel()
+    Public Sub UnloadIntoNextSiteAndCancel()
         Dim objSvc = NewService()
         ' An older waybill first, so that the new one's ID is not the order's.
         objSvc.DB_ExecUpdateSQL("Insert Into MTSite (SiteNo,SiteNameC) Values ('ST02','Beijing station');Insert Into TrkCarBill (CarBillCode) Values ('OLD')")
@@ -239,7 +239,7 @@ Public Class WaybillTests
     End Sub
 
     <Fact>
-    Public Sub J21_VehiclePushedToOutboundPlan()
+    Public Sub VehiclePushedToOutboundPlan()
         Dim objSvc = NewService()
         Dim lCarID = SubMakeCarBillFromOBL(objSvc, -1, 0)
         objSvc.DB_ExecUpdateSQL("Update TrkCarBill Set CarBillCode='OUT-7',CarCode='沪A12345',DriverNo='D01',DriverMobile='139' Where TrkCarBillID=" & lCarID)
