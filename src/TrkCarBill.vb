@@ -2,8 +2,6 @@ Imports Fennoza.AWSysBase
 Imports Fennoza.AWFMSMainBase
 Imports Fennoza.AWWMSMain
 Imports Fennoza.AWSysPrevlige
-Imports Fennoza.AWSysScript
-Imports Fennoza.AWWeixin
 
 Imports Fennoza.AWTruckBase
 ''' <summary>
