@@ -21,10 +21,6 @@ Public Class TrkCarBill
     ''' recalculated in the database. The total fields on this instance keep their old values.
     ''' </summary>
     Public Function SaveToDB() As Boolean
-        Dim l_Status As AWSysBase.SysConst.SysObjStatusConstants
-
-        l_Status = Me.ObjStatus
-
         If Me.ObjStatus = 0 Then
             If Me.CarBillFlowNo.Length = 0 Then
                 Me.CarBillFlowNo = G_objService.FL_GenerateFlowNo(1301, "")
@@ -89,8 +85,6 @@ Public Class TrkCarBill
             Me.ErrorMessage = "TrkCarBillID错误!"
             Return False
         End If
-        Dim strSql As String
-        Dim recCar As ADODB.Recordset
         Dim strMySql As String
         Dim recMyTrkCarBillID As ADODB.Recordset
         Dim dtCarBillCode As DataTable = Nothing
@@ -250,8 +244,6 @@ Public Class TrkCarBill
 
         lStockID = -1
         Dim strSql As String
-        Dim strMySql As String
-        Dim recMyTrkCarBillID As ADODB.Recordset
         Dim objOrderBill As TrkOrderBill
 
         strSql = "Select TrkStockItem.TrkStockItemID,TrkStock.TrkStockID,StockDtlInOutType From TrkStockDetail,TrkStockItem,TrkStock where TrkStockDetail.TrkStockItemID=TrkStockItem.TrkStockItemID "
@@ -338,16 +330,7 @@ Public Class TrkCarBill
 
         Dim recStockItem As ADODB.Recordset
         Dim strMySql As String
-        Dim strSub As String  '库存货物分公司
-        Dim strDep As String  '库存货物库位编号
-        Dim strMat As String  '库存货物物料编号
         Dim lOrderID As Integer '订单号
-        Dim strTrkCargoNo As String '物料编号
-        Dim dWeight As Double  '物料毛白重
-        Dim dVolume As Double  '物料体积
-        Dim lStockSiteType As Integer '库位类别
-        Dim lMyTrkTransBillID As Integer
-        Dim lMyTrkTransItemID As Integer '装载货物
 
         strMySql = "Select TrkStock.OrderBillID,TrkStock.StockSiteNo,TrkStock.StockSiteType,TrkCargoItem.TrkCargoNo,CargoItemPerWT,CargoItemPerVol,SvcOrderBill.ClassNo,SvcOrderBill.SubDepNo From TrkStockItem,TrkStock,TrkCargoItem,SvcOrderBill "
         strMySql = strMySql & " Where TrkStock.OrderBillID=SvcOrderBill.OrderBillID And TrkStockItem.TrkStockID = TrkStock.TrkStockID And TrkStockItem.TrkCargoItemID = TrkCargoItem.TrkCargoItemID And TrkStockItem.TrkStockItemID = " & lMyTrkStockItemID
@@ -356,14 +339,7 @@ Public Class TrkCarBill
         If recStockItem.EOF = True Then
             Me.ErrorMessage = "未找到对应订单，数据错误!" : Return -1
         Else
-            strSub = G_objService.SB_MyTrim(recStockItem.Fields("StockSiteNo").Value)
-            strDep = G_objService.SB_MyTrim(recStockItem.Fields("ClassNo").Value)
-            strMat = G_objService.SB_MyTrim(recStockItem.Fields("SubDepNo").Value)
             lOrderID = G_objService.SB_MyTrim(recStockItem.Fields("OrderBillID").Value)
-            strTrkCargoNo = G_objService.SB_MyTrim(recStockItem.Fields("TrkCargoNo").Value)
-            dWeight = G_objService.SB_MyVal(recStockItem.Fields("CargoItemPerWT").Value())
-            dVolume = G_objService.SB_MyVal(recStockItem.Fields("CargoItemPerVol").Value)
-            lStockSiteType = G_objService.SB_MyVal(recStockItem.Fields("StockSiteType").Value)
         End If
 
         Dim lTrkTransBillID As Integer
@@ -463,9 +439,6 @@ Public Class TrkCarBill
         ' Returns the waybill ID rather than a detail ID. MakeStowageStockItem relies on this
         ' with its > 1 test.
         If objStockDetail.SaveToDB() = True Then
-
-            strMySql = "Select CarBillType From TrkCarBill Where TrkCarBillID=" & lMyTrkCarBillID
-            recStockItem = G_objService.DB_ExecSelectSQL(strMySql, False)
             Return lMyTrkCarBillID
         End If
         Return -1
@@ -516,7 +489,6 @@ Public Class TrkCarBill
 
         Dim strSql As String
         Dim recTrk As ADODB.Recordset
-        Dim lOrderID As Integer = -1
         strSql = ""
         strSql = strSql + vbCrLf + "Select"
         strSql = strSql + vbCrLf + "	SvcOrderBill.OrderBillID"
@@ -543,13 +515,8 @@ Public Class TrkCarBill
                 Me.ErrorMessage = "已经装货完成，不可配载!" : Return False
             End If
 
-            lOrderID = G_objService.SB_MyVal(recTrk.Fields("OrderBillID").Value)
-
             If strMyNextSiteNo.Length = 0 Then strMyNextSiteNo = G_objService.LG_GetParaStr(112)
 
-            Dim lTrkStckID As Integer = -1
-            Dim objStockStower As New TrkStock
-            objStockStower.SetService(G_objService)
             Dim lNowStockItemID As Integer
             lNowStockItemID = SubMakeCarStockItem(lMyTrkCarBillID, lMyTrkStockItemID, dQty, dWT, dVol)
             ' SubMakeCarStockItem returns the waybill ID, so any value above 1 counts as
@@ -705,14 +672,12 @@ Public Class TrkCarBill
     ''' </summary>
     Public Function MakeStatusDepart(ByVal lMyTrkCarBillID As Integer, Optional ByVal oTrace As Object = Nothing) As Boolean
         Dim strSql As String
-        Dim lCarBillType As Integer = 0
 
         strSql = "Select CarBillStatus,CarBillType,CarBillSiteNo From TrkCarBill Where TrkCarBillID=" & lMyTrkCarBillID
         Dim recCarBill As ADODB.Recordset = G_objService.DB_ExecSelectSQL(strSql, False)
 
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            Dim strSiteNo As String = G_objService.SB_MyTrim(recCarBill.Fields("CarBillSiteNo").Value)
             If lMyStatus >= 35 Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
@@ -862,7 +827,6 @@ Public Class TrkCarBill
         Dim l_StrStockID As String = ""
         Dim strMySql As String
         Dim rsMyTrkStock As ADODB.Recordset
-        Dim lOrderBillID As Integer
         Dim lMyTrkCarBillID As Integer
         ' Only IDs above 1 are used. Other entries are silently dropped, and the call fails
         ' only when none remain.
@@ -922,7 +886,6 @@ Public Class TrkCarBill
         Dim l_StrStockItemID As String = ""
         Dim strMySql As String
         Dim rsMyTrkStock As ADODB.Recordset
-        Dim lOrderBillID As Integer
         Dim lMyTrkCarBillID As Integer
 
         Dim n As Integer = G_objService.SB_SeperateGetCount(strTrkStockItemIDs, ",")
@@ -1145,20 +1108,6 @@ Public Class TrkCarBill
     End Sub
 
     Public Function MakeLoading(ByVal lMyTrkCarBillID As Integer, ByVal lMyTrkStockItemID As Integer, ByVal strMyNextSiteNo As String, ByVal dQty As Double, ByVal dWT As Double, ByVal dVol As Double) As Integer
-        Dim strSql As String
-        Dim rsTrace As ADODB.Recordset
-        strSql = ""
-        strSql = "Select"
-        strSql = strSql & vbCrLf & "    distinct TrkStock.OrderBillID"
-        strSql = strSql & vbCrLf & "From"
-        strSql = strSql & vbCrLf & "    TrkStockItem Inner join TrkStock on TrkStockItem.TrkStockID=TrkStock.TrkStockID"
-        strSql = strSql & vbCrLf & "    And TrkStockItem.TrkStockItemID=" & lMyTrkStockItemID
-        rsTrace = G_objService.DB_ExecSelectSQL(strSql, False)
-        Dim iOrderBillID As Integer = 0
-        If rsTrace.EOF = False Then
-            iOrderBillID = G_objService.SB_MyVal(rsTrace.Fields("OrderBillID").Value)
-        End If
-
         Return -1
     End Function
 
@@ -1178,9 +1127,6 @@ Public Class TrkCarBill
         Else
             lOrderBillID = G_objService.SB_MyVal(rsTrkStockItem.Fields("OrderBillID").Value)
         End If
-
-        Dim strLinerNo As String
-        Dim strFeeGroupNo As String
 
         '获取到线路，根据线路找到费用模板
         '拿到装卸货口和卸货目的地，找到相应的线路
@@ -1303,13 +1249,10 @@ Public Class TrkCarBill
             Me.ErrorMessage = "费用分摊失败，请指定运单号！" : Return False
         End If
 
-        Dim lMyFeeGrpID As Integer = -1
         Dim lMyRateUnit As Decimal = 0.0
         Dim strMyLinerNo As String = ""
         Dim strMyObjectNo As String = ""
         Dim lMyReceiptType As Integer = -1
-        Dim lMyCarTypeNo As Integer = -1
-        Dim lMyUnitType As Decimal = 0.0
         Dim strMyNote As String = ""
 
         ' If the waybill does not load, the carrier stays empty and the carrier check below
@@ -1319,7 +1262,6 @@ Public Class TrkCarBill
             strMyLinerNo = Me.CarBillLinerNo
             strMyObjectNo = Me.TruckCarrierNo
             lMyReceiptType = Me.ReceiptType
-            lMyCarTypeNo = Me.CarTypeNo
             strMyNote = Me.OPNote
         End If
 
@@ -1358,13 +1300,9 @@ Public Class TrkCarBill
         Dim lMyOrderBillID As Integer = 0
         Dim dTotalunit As Decimal = 0           '建议总金额
         Dim dTotalFeeAmount As Decimal = 0      '实际总金额
-        Dim dUnit As Decimal = 0                '重量
-        Dim dUnitPrice As Decimal = 0           '费用单价
         Dim strFeeTypeNo As String = ""         '费用名称
         Dim dFactUnitPrice As New Decimal
         Dim lTaxAmount As Integer = 0
-        Dim lMyTrkOrderBillID As Integer = 0
-        Dim lMyFactTrkOrderBillID As Integer = 0
 
         ' dTotalunit is the quantity that is billed and priced. A positive lMyUnit replaces
         ' it, but the split between orders still uses net weight, so each order's Unit becomes
@@ -1591,7 +1529,6 @@ Public Class TrkCarBill
                 '删除
                 If lMyChangeConfirmFlag = 3 Then
                     Dim drFlag() As DataRow
-                    Dim strOrderFeeID As String = ""
                     ' Deletion is refused when any matching waybill fee is confirmed.
                     drFlag = dtFee.Select(" ConfirmFlag=1")
                     If drFlag.Length > 0 Then
@@ -1632,7 +1569,6 @@ Public Class TrkCarBill
                     '删除以外的情况
                     If lMyChangeConfirmFlag = 1 Then
                         Dim drFlag() As DataRow
-                        Dim strOrderFeeID As String = ""
                         ' When every matching fee is already confirmed, confirming again is
                         ' refused.
                         drFlag = dtFee.Select(" ConfirmFlag=0")
