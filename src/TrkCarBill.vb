@@ -86,7 +86,7 @@ Public Class TrkCarBill
             Return False
         End If
         Dim strMySql As String
-        Dim recMyTrkCarBillID As ADODB.Recordset
+        Dim recLinked As ADODB.Recordset
         Dim dtCarBillCode As DataTable = Nothing
 
 
@@ -110,17 +110,17 @@ Public Class TrkCarBill
         End If
 
         strMySql = "Select TrkTransBillID From TrkTransBill Where TrkCarBillID=" & lMyTrkCarBillID
-        recMyTrkCarBillID = G_objService.DB_ExecSelectSQL(strMySql, False)
+        recLinked = G_objService.DB_ExecSelectSQL(strMySql, False)
         ' Any TrkTransBill row blocks the delete, even one with no items.
-        If recMyTrkCarBillID.EOF = False Then
+        If recLinked.EOF = False Then
             MyBase.ErrorMessage = "此运单下有货物，不可删除!"
             Return False
         End If
 
 
         strMySql = "Select OrderFeeID From SvcOrderFee Where TrkCarBillID=" & lMyTrkCarBillID
-        recMyTrkCarBillID = G_objService.DB_ExecSelectSQL(strMySql, False)
-        If recMyTrkCarBillID.EOF = False Then
+        recLinked = G_objService.DB_ExecSelectSQL(strMySql, False)
+        If recLinked.EOF = False Then
             MyBase.ErrorMessage = "此运单下有费用，不可删除!"
             Return False
         End If
@@ -517,11 +517,11 @@ Public Class TrkCarBill
 
             If strMyNextSiteNo.Length = 0 Then strMyNextSiteNo = G_objService.LG_GetParaStr(112)
 
-            Dim lNowStockItemID As Integer
-            lNowStockItemID = SubMakeCarStockItem(lMyTrkCarBillID, lMyTrkStockItemID, dQty, dWT, dVol)
+            Dim lLoadedCarBillID As Integer
+            lLoadedCarBillID = SubMakeCarStockItem(lMyTrkCarBillID, lMyTrkStockItemID, dQty, dWT, dVol)
             ' SubMakeCarStockItem returns the waybill ID, so any value above 1 counts as
             ' success.
-            If lNowStockItemID > 1 Then
+            If lLoadedCarBillID > 1 Then
                 ' Rebuilds the waybill note from the order notes after every successful load.
                 MakeCarBillNote(lMyTrkCarBillID)
 
@@ -824,7 +824,7 @@ Public Class TrkCarBill
     ''' onto it. Returns the new waybill ID, or −1 with ErrorMessage set.
     ''' </summary>
     Public Function MakeCarStock(ByVal strTrkStockIDs As String) As Integer
-        Dim l_StrStockID As String = ""
+        Dim strStockFilter As String = ""
         Dim strMySql As String
         Dim rsMyTrkStock As ADODB.Recordset
         Dim lMyTrkCarBillID As Integer
@@ -833,19 +833,19 @@ Public Class TrkCarBill
         For i As Integer = 1 To G_objService.SB_SeperateGetCount(strTrkStockIDs, ",")
             Dim lStockID As Integer = G_objService.SB_MyVal(G_objService.SB_SeperateGetItem(strTrkStockIDs, i, ","))
             If lStockID > 1 Then
-                l_StrStockID = l_StrStockID + " Or  TrkStock.TrkStockID=" & lStockID
+                strStockFilter = strStockFilter + " Or  TrkStock.TrkStockID=" & lStockID
             End If
         Next
 
-        If l_StrStockID.Length > 0 Then
+        If strStockFilter.Length > 0 Then
             ' Right drops the leading " Or ". Example: "12,15" gives " And (
             ' TrkStock.TrkStockID=12 Or  TrkStock.TrkStockID=15)". The IDs are numeric, so no
             ' quoting is needed.
-            l_StrStockID = " And (" & Right(l_StrStockID, l_StrStockID.Length - 4) & ")"
+            strStockFilter = " And (" & Right(strStockFilter, strStockFilter.Length - 4) & ")"
         Else
             Me.ErrorMessage = "未找到对应的StockID!" : Return -1
         End If
-        strMySql = "Select TrkStockItemID,TrkStock.TrkStockID,TrkStock.OrderBillID From TrkStockItem,TrkStock Where TrkStockItem.TrkStockID=TrkStock.TrkStockID And (StockItemInQty-StockItemOutQty)>0 " & l_StrStockID
+        strMySql = "Select TrkStockItemID,TrkStock.TrkStockID,TrkStock.OrderBillID From TrkStockItem,TrkStock Where TrkStockItem.TrkStockID=TrkStock.TrkStockID And (StockItemInQty-StockItemOutQty)>0 " & strStockFilter
         rsMyTrkStock = G_objService.DB_ExecSelectSQL(strMySql, False)
         If rsMyTrkStock.EOF = True Then
             Me.ErrorMessage = "未找到库存!" : Return -1
@@ -862,7 +862,7 @@ Public Class TrkCarBill
 
         ' This second query is not limited to stock with quantity left. Each listed stock is
         ' loaded with its order's SubDepNo as the next site.
-        strMySql = "Select TrkStock.TrkStockID,SubDepNo,SvcOrderBill.OrderBillID,SvcOrderBill.StatusOrderBillType From TrkStock,SvcOrderBill Where TrkStock.OrderBillID=SvcOrderBill.OrderBillID " & l_StrStockID
+        strMySql = "Select TrkStock.TrkStockID,SubDepNo,SvcOrderBill.OrderBillID,SvcOrderBill.StatusOrderBillType From TrkStock,SvcOrderBill Where TrkStock.OrderBillID=SvcOrderBill.OrderBillID " & strStockFilter
         rsMyTrkStock = G_objService.DB_ExecSelectSQL(strMySql, False)
 
         While rsMyTrkStock.EOF = False
@@ -883,7 +883,7 @@ Public Class TrkCarBill
     ''' while a failure to create the waybill returns −1, so callers must treat both as failure.
     ''' </summary>
     Public Function MakeCarStockItems(ByVal strTrkStockItemIDs As String, ByVal strQtys As String, ByVal strWTs As String, ByVal strVols As String) As Integer
-        Dim l_StrStockItemID As String = ""
+        Dim strStockItemFilter As String = ""
         Dim strMySql As String
         Dim rsMyTrkStock As ADODB.Recordset
         Dim lMyTrkCarBillID As Integer
@@ -892,7 +892,7 @@ Public Class TrkCarBill
         For i As Integer = 1 To n
             Dim lStockItemID As Integer = G_objService.SB_MyVal(G_objService.SB_SeperateGetItem(strTrkStockItemIDs, i, ","))
             If lStockItemID > 1 Then
-                l_StrStockItemID = l_StrStockItemID + " Or TrkStockItem.TrkStockItemID=" & lStockItemID
+                strStockItemFilter = strStockItemFilter + " Or TrkStockItem.TrkStockItemID=" & lStockItemID
             End If
             ' Every position's quantity must be positive, even where the ID is skipped.
             ' Example: IDs "21,1" with quantities "5,0" fails on the second entry.
@@ -902,13 +902,13 @@ Public Class TrkCarBill
             End If
         Next
 
-        If l_StrStockItemID.Length > 0 Then
-            l_StrStockItemID = " And (" & Right(l_StrStockItemID, l_StrStockItemID.Length - 4) & ")"
+        If strStockItemFilter.Length > 0 Then
+            strStockItemFilter = " And (" & Right(strStockItemFilter, strStockItemFilter.Length - 4) & ")"
         Else
             Me.ErrorMessage = "未找到对应的StockItemID!" : Return 0
         End If
 
-        strMySql = "Select TrkStockItemID,TrkStock.TrkStockID,TrkStock.OrderBillID From TrkStockItem,TrkStock Where TrkStockItem.TrkStockID=TrkStock.TrkStockID And (StockItemInQty-StockItemOutQty)>0 " & l_StrStockItemID
+        strMySql = "Select TrkStockItemID,TrkStock.TrkStockID,TrkStock.OrderBillID From TrkStockItem,TrkStock Where TrkStockItem.TrkStockID=TrkStock.TrkStockID And (StockItemInQty-StockItemOutQty)>0 " & strStockItemFilter
         rsMyTrkStock = G_objService.DB_ExecSelectSQL(strMySql, False)
         If rsMyTrkStock.EOF = True Then
             Me.ErrorMessage = "未找到库存!" : Return 0
@@ -987,30 +987,30 @@ Public Class TrkCarBill
     ''' verify and unload leave the orders untouched. The order calls' results are ignored, so
     ''' this always returns True.
     ''' </summary>
-    Private Function UpdateNode(ByVal lMyTrkCarBillID As Integer, ByVal TMSOrderStatus As SysConst.TMSCarBillStatus) As Boolean
+    Private Function UpdateNode(ByVal lMyTrkCarBillID As Integer, ByVal lMyStatus As SysConst.TMSCarBillStatus) As Boolean
         Dim sql As String
         sql = "select OrderBillID from TrkTransBill where TrkCarBillID=" & lMyTrkCarBillID
         Dim dt As DataTable = G_objService.DB_ExecSelectSQLTable(sql, False)
         Dim oblBase As New TrkOrderBill
         oblBase.SetService(G_objService)
         For Each dr As DataRow In dt.Rows
-            Dim lMyOrderBillID As String = dr.Item("OrderBillID")
+            Dim strOrderBillID As String = dr.Item("OrderBillID")
 
-            Select Case TMSOrderStatus
+            Select Case lMyStatus
                 Case SysConst.TMSCarBillStatus.CarStowage   '配载中
-                    oblBase.MakeStatusPickLoad(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusPickLoad(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarDepart   '已出发
-                    oblBase.MakeStatusPickOver(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusPickOver(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarInTransit '长途出发
-                    oblBase.MakeStatusLongDepart(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusLongDepart(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarTransit  '运输中
-                    oblBase.MakeStatusSendStkIn(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusSendStkIn(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarArrive  '已到达
-                    oblBase.MakeStatusSendStowage(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusSendStowage(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarSendSign '已签收
-                    oblBase.MakeStatusSendSignAll(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusSendSignAll(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarOver  '已完成
-                    oblBase.MakeStatusEndOver(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusEndOver(strOrderBillID, Nothing)
                 Case Else
             End Select
         Next
@@ -1135,20 +1135,20 @@ Public Class TrkCarBill
         sqlselectline &= " left join SvcOrderPort on SVCORDERBILL.ORDERPORTID=SVCORDERPORT.ORDERPORTID"
         sqlselectline &= " left join MTProvince as destprovince on SvcOrderPort.LoadProvinceNo   =destprovince .PROVINCENO"
         sqlselectline &= " left join MTPROVINCE AS DELIVERYPNO on SVCORDERPORT.DESTPROVINCENO = DELIVERYPNO.PROVINCENO where orderbillid='" & lOrderBillID & "'"
-        Dim rslinerno As ADODB.Recordset
-        rslinerno = G_objService.DB_ExecSelectSQL(sqlselectline, False)
-        Dim linerno As String = ""
-        If rslinerno.EOF = False Then
+        Dim rsProvince As ADODB.Recordset
+        rsProvince = G_objService.DB_ExecSelectSQL(sqlselectline, False)
+        Dim strLinerName As String = ""
+        If rsProvince.EOF = False Then
             ' The liner name is built already quoted. Example: provinces A and B give 'A-B',
             ' which is compared with MTLiner.LinerNameC.
-            linerno &= "'" & rslinerno.Fields("begin").Value & "-" & rslinerno.Fields("end").Value & "'"
+            strLinerName &= "'" & rsProvince.Fields("begin").Value & "-" & rsProvince.Fields("end").Value & "'"
         End If
 
         '获取到费用模板
         Dim sql_Group As String
         ' Takes the first fee group that matches, with no ordering.
         sql_Group = "select top 1 FeeGroupNo from MTFeeGroup "
-        sql_Group &= "where LinerNo=(select LinerNo from MTLiner where LinerNameC=" & linerno & ")"
+        sql_Group &= "where LinerNo=(select LinerNo from MTLiner where LinerNameC=" & strLinerName & ")"
         sql_Group &= "and MTFeeGroup.CustomerNo=(select TruckCarrierNo from TrkCarBill where TrkCarBillID='" & lMyTrkCarBillID & "')"
 
         Dim rs_Group As ADODB.Recordset
@@ -1230,8 +1230,8 @@ Public Class TrkCarBill
         Dim dt_Order As DataTable = G_objService.DB_ExecSelectSQLTable(sql, False)
         If dt_Order.Rows.Count > 0 Then
             For j As Integer = 0 To dt_Order.Rows.Count - 1
-                Dim OrderBillID As Integer = dt_Order.Rows(j).Item(0)
-                G_MakeLogTMS(G_objService, SysLogType.Log_TMS_OrderBill, "运单下运输公司已从" & objectname1 & "更改为" & objectname2, OrderBillID, lMyTrkCarBillID, -1, -1)
+                Dim lOrderBillID As Integer = dt_Order.Rows(j).Item(0)
+                G_MakeLogTMS(G_objService, SysLogType.Log_TMS_OrderBill, "运单下运输公司已从" & objectname1 & "更改为" & objectname2, lOrderBillID, lMyTrkCarBillID, -1, -1)
             Next
         End If
 
@@ -1636,7 +1636,7 @@ Public Class TrkCarBill
     ''' Returns an empty string for an empty or unknown site number.
     ''' </summary>
     Public Function SubSiteNamec(ByVal strMySiteNo As String) As String
-        Dim strSiteNo As String = ""
+        Dim strSiteName As String = ""
         Dim strsql As String = ""
         Dim dtSite As DataTable = Nothing
 
@@ -1645,12 +1645,12 @@ Public Class TrkCarBill
             dtSite = Me.G_objService.DB_ExecSelectSQLTable(strsql, False)
             If dtSite Is Nothing = False Then
                 If dtSite.Rows.Count > 0 Then
-                    strSiteNo = Me.G_objService.SB_MyTrim(dtSite.Rows(0).Item("SiteNameC"))
+                    strSiteName = Me.G_objService.SB_MyTrim(dtSite.Rows(0).Item("SiteNameC"))
                 End If
             End If
         End If
 
-        Return strSiteNo
+        Return strSiteName
     End Function
 
     '创建订单费用
@@ -1919,11 +1919,11 @@ Public Class TrkCarBill
             MyBase.ErrorMessage = "KeyID错误,请选择正确的数据！"
             Return False
         End If
-        Dim objTrkCarLinerNo As TrkCarBill
-        objTrkCarLinerNo = New TrkCarBill
-        objTrkCarLinerNo.SetService(G_objService)
-        If objTrkCarLinerNo.MakeStatusOver(lTrkCarBillID) = False Then
-            Me.ErrorMessage = objTrkCarLinerNo.ErrorMessage : Return False
+        Dim objMyTrkCarBill As TrkCarBill
+        objMyTrkCarBill = New TrkCarBill
+        objMyTrkCarBill.SetService(G_objService)
+        If objMyTrkCarBill.MakeStatusOver(lTrkCarBillID) = False Then
+            Me.ErrorMessage = objMyTrkCarBill.ErrorMessage : Return False
         End If
 
         Return True
