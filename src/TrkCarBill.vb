@@ -21,7 +21,7 @@ Public Class TrkCarBill
     ''' recalculated in the database. The total fields on this instance keep their old values.
     ''' </summary>
     Public Function SaveToDB() As Boolean
-        If Me.ObjStatus = 0 Then
+        If Me.ObjStatus = SysConst.SysObjStatusConstants.ObjNew Then
             If Me.CarBillFlowNo.Length = 0 Then
                 Me.CarBillFlowNo = G_objService.FL_GenerateFlowNo(1301, "")
             End If
@@ -55,14 +55,14 @@ Public Class TrkCarBill
                 objOrderBill.Obj_OrderBill.SectionNo = CostFeeGrpNo
                 ' Dates are stored as "yyyy-MM-dd" strings, so the time of day is not kept.
                 objOrderBill.Obj_OrderBill.LatestDate = Now.ToString("yyyy-MM-dd")
-                objOrderBill.Obj_OrderBill.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                objOrderBill.Obj_OrderBill.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             End If
         Else
             objOrderBill.Obj_Customer.CustomerNo = TruckCarrierNo
-            objOrderBill.Obj_OrderBill.OBLInnerType = 800
+            objOrderBill.Obj_OrderBill.OBLInnerType = SysConst.SysOBLInnerType.OrderTMSCarBill
             objOrderBill.Obj_OrderBill.DepartmentNo = DepartmentNo
             objOrderBill.Obj_OrderBill.SectionNo = CostFeeGrpNo
-            objOrderBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objOrderBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             objOrderBill.Obj_OrderBill.MakingDate = Now.ToString("yyyy-MM-dd")
             objOrderBill.Obj_OrderBill.OrderBillCode = Me.CarBillFlowNo
         End If
@@ -236,7 +236,7 @@ Public Class TrkCarBill
         Dim strDefSiteNo As String
         Dim lStockID As Integer
 
-        strDefSiteNo = G_objService.DB_GetSystemValue(26000)
+        strDefSiteNo = G_objService.DB_GetSystemValue(SysGlobalSettings.sys_StockSiteNoScuShen)
         If strDefSiteNo.Length = 0 Then
             MyBase.ErrorMessage = "未设置标准提货站点!"
             Return -1
@@ -254,7 +254,7 @@ Public Class TrkCarBill
         ' so several stocks at the site collapse to one.
         While recStk.EOF = False
             lStockID = System.Math.Round(G_objService.SB_MyVal(recStk.Fields("TrkStockID").Value))
-            If G_objService.SB_MyVal(recStk.Fields("StockDtlInOutType").Value) = 1 Then
+            If G_objService.SB_MyVal(recStk.Fields("StockDtlInOutType").Value) = SysConst.SysStkDetailInOutTypeConstants.emStkDtlOutType Then
                 MyBase.ErrorMessage = "已经有出库，不可操作!"
                 Return -1
             End If
@@ -356,7 +356,7 @@ Public Class TrkCarBill
             objTrkTransBill.TransBillType = 0
             objTrkTransBill.TransSiteNo = G_objService.LG_GetParaStr(112)
             objTrkTransBill.MakingDate = Now
-            objTrkTransBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objTrkTransBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             objTrkTransBill.SaveToDB()
             lTrkTransBillID = objTrkTransBill.TrkTransBillID
         Else
@@ -373,7 +373,7 @@ Public Class TrkCarBill
             objTrkTransItem.TrkTransBillID = lTrkTransBillID
             objTrkTransItem.TrkCargoItemID = objStockItem.TrkCargoItemID
             objTrkTransItem.MakingDate = Now
-            objTrkTransItem.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objTrkTransItem.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             objTrkTransItem.SaveToDB()
             lTrkTransItemID = objTrkTransItem.TrkTransItemID
         Else
@@ -391,11 +391,11 @@ Public Class TrkCarBill
             objStockDetail.TrkCargoItemID = objStockItem.TrkCargoItemID
             objStockDetail.TrkStockItemID = lMyTrkStockItemID
             objStockDetail.TrkStockID = objStockItem.TrkStockID
-            objStockDetail.StockDtlInOutType = 1
+            objStockDetail.StockDtlInOutType = SysConst.SysStkDetailInOutTypeConstants.emStkDtlOutType
             objStockDetail.StockDtlType = objStockItem.StockItemStkType
-            objStockDetail.StockCvtFlag = 0
+            objStockDetail.StockCvtFlag = SysConst.SysStkCvtFlagConstants.Stk_CVT_FLAG_NO
             objStockDetail.MakingDate = Now
-            objStockDetail.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objStockDetail.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         Else
             objStockDetail.LoadFromDB(recStockItem.Fields("TrkStockDetailID").Value)
         End If
@@ -467,7 +467,7 @@ Public Class TrkCarBill
             objCarSite.LinerSiteIdx = G_objService.SB_MyVal(recMySite.Fields("LinerSiteIdx").Value)
             objCarSite.LinerkSiteType = G_objService.SB_MyVal(recMySite.Fields("LinerSiteType").Value)
             objCarSite.MakingDate = Now
-            objCarSite.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objCarSite.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             objCarSite.SaveToDB()
 
             recMySite.MoveNext()
@@ -511,7 +511,7 @@ Public Class TrkCarBill
             Dim dtVerify As DataTable = G_objService.DB_ExecSelectSQLTable(strSqlVerify, False)
             ' Assumes the waybill row exists. With no row, Rows(0) throws instead of returning
             ' False.
-            If G_objService.SB_MyVal(dtVerify.Rows(0).Item("CarBillStatus")) >= 35 Then
+            If G_objService.SB_MyVal(dtVerify.Rows(0).Item("CarBillStatus")) >= SysConst.TMSCarBillStatus.CarDepart Then
                 Me.ErrorMessage = "已经装货完成，不可配载!" : Return False
             End If
 
@@ -548,7 +548,7 @@ Public Class TrkCarBill
             MyBase.SetService(G_objService)
             ' Overwrites this instance's fields with the stored waybill.
             MyBase.LoadFromDB(lMyTrkCarBillID)
-            If MyBase.CarBillType = 0 Then
+            If MyBase.CarBillType = SysConst.SysCarBillType.CarBillCountry Then
                 If G_objService.SB_MyVal(rs.Fields("FixDocIndex").Value) = 1 Then
                     ' With FixDocIndex 1, LocDestNo is used when it is set, and "0002"
                     ' otherwise.
@@ -639,7 +639,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 5 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarStowage Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -656,7 +656,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 25 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarVerify Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -678,7 +678,7 @@ Public Class TrkCarBill
 
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 35 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarDepart Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -708,11 +708,11 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 50 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarInTransit Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
-            strSql = "Update TrkCarBill Set CarOverFlag=1,CarOverDate='" & G_objService.SB_GetTimeNow & "',CarOverPersonNo='" & G_objService.LG_GetParaStr(101) & "' Where TrkCarBillID=" & lMyTrkCarBillID
+            strSql = "Update TrkCarBill Set CarOverFlag=1,CarOverDate='" & G_objService.SB_GetTimeNow & "',CarOverPersonNo='" & G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID) & "' Where TrkCarBillID=" & lMyTrkCarBillID
             G_objService.DB_ExecUpdateSQL(strSql, False)
 
             Return SubMakeCarBillStatusChg(lMyTrkCarBillID, SysConst.TMSCarBillStatus.CarInTransit, "", False)
@@ -730,7 +730,7 @@ Public Class TrkCarBill
 
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 85 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarArrive Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -752,7 +752,7 @@ Public Class TrkCarBill
             strSql = "Update TrkCarBill Set CarActArrDate='" & G_objService.SB_GetTimeNow & "' Where TrkCarBillID=" & lMyTrkCarBillID
             recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
 
-            If lCarBillType = 0 Then
+            If lCarBillType = SysConst.SysCarBillType.CarBillCountry Then
             Else
             End If
 
@@ -770,7 +770,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 90 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarUnload Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -788,7 +788,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 200 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarSendSign Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -806,11 +806,11 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 215 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarOver Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
-            strSql = "Update TrkCarBill Set CarOverFlag=1,CarOverDate='" & G_objService.SB_GetTimeNow & "',CarOverPersonNo='" & G_objService.LG_GetParaStr(101) & "' Where TrkCarBillID=" & lMyTrkCarBillID
+            strSql = "Update TrkCarBill Set CarOverFlag=1,CarOverDate='" & G_objService.SB_GetTimeNow & "',CarOverPersonNo='" & G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID) & "' Where TrkCarBillID=" & lMyTrkCarBillID
             G_objService.DB_ExecUpdateSQL(strSql, False)
 
             Return SubMakeCarBillStatusChg(lMyTrkCarBillID, SysConst.TMSCarBillStatus.CarOver, "", False)
@@ -1024,7 +1024,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 10 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarReady Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -1041,7 +1041,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 30 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarBeginLoad Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -1058,7 +1058,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 20 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarEndLoad Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -1075,7 +1075,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 80 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarTransit Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -1187,7 +1187,7 @@ Public Class TrkCarBill
                     End If
                 Else
                     objDis.Obj_Acc.MakingDate = Now
-                    objDis.Obj_Acc.MakingPersonNo = Me.G_objService.LG_GetParaStr(101)
+                    objDis.Obj_Acc.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                     objDis.Obj_Acc.DepartmentNo = Me.G_objService.LG_GetParaStr(100)
                     If objDis.Obj_Acc.TotalFeeAmount <> 0 And Len(objDis.Obj_Acc.FeeObjectNo) > 0 And Len(objDis.Obj_Acc.FeeTypeNo) > 0 And Len(objDis.Obj_Acc.Costcenter) > 0 Then  '生成默认费用金额不为0 才能保存
                         If objDis.SaveToDBNew() = True Then
@@ -1416,13 +1416,13 @@ Public Class TrkCarBill
                                 objFeeBase.Obj_Fee.FeeTypeNo = strFeeTypeNo
 
                                 objFeeBase.Obj_Acc.LatestDate = Now
-                                objFeeBase.Obj_Acc.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                                objFeeBase.Obj_Acc.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                                 objFeeBase.Obj_Acc.MakingDate = Now
                                 objFeeBase.Obj_Acc.MakingPersonNo = "System"
                                 objFeeBase.Obj_Acc.DepartmentNo = G_objService.LG_GetParaStr(100)
                                 objFeeBase.Obj_Fee.LatestDate = Now
-                                objFeeBase.Obj_Fee.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                                objFeeBase.Obj_Fee.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                                 objFeeBase.Obj_Fee.MakingDate = Now
                                 objFeeBase.Obj_Fee.MakingPersonNo = "System"
                                 objFeeBase.Obj_Acc.DepartmentNo = G_objService.LG_GetParaStr(100)
@@ -1624,8 +1624,8 @@ Public Class TrkCarBill
         End If
 
         If MyBase.LoadFromDB(lMyTrkCarBillID) = True Then
-            If MyBase.CarBillType = 0 Then
-            ElseIf MyBase.CarBillType = 1 Then
+            If MyBase.CarBillType = SysConst.SysCarBillType.CarBillCountry Then
+            ElseIf MyBase.CarBillType = SysConst.SysCarBillType.CarBillCity Then
             End If
         End If
 
@@ -1903,7 +1903,7 @@ Public Class TrkCarBill
         End If
         If MyBase.LoadFromDB(lTrkCarBillID) = True Then
             ' A stored 220 is written back to 215 in the database, which completes the close.
-            If MyBase.CarBillStatus = 220 Then
+            If MyBase.CarBillStatus = SysConst.TMSCarBillStatus.CarCancel Then
                 Dim sql As String = "update TrkCarBill set CarBillStatus=215 where TrkCarBillID=" & lTrkCarBillID
                 If G_objService.DB_ExecUpdateSQL(sql, False) = False Then
                     MyBase.ErrorMessage = "运输完成失败！"
@@ -1911,7 +1911,7 @@ Public Class TrkCarBill
                 End If
                 Return True
             End If
-            If MyBase.CarBillStatus <> 200 Then
+            If MyBase.CarBillStatus <> SysConst.TMSCarBillStatus.CarSendSign Then
                 MyBase.ErrorMessage = "当前状态不为签收，不能修改为已完成"
                 Return False
             End If
@@ -2174,7 +2174,7 @@ Public Class TrkCarBill
         objTrace.ShowDate = Now
         objTrace.CurrOBLStatus = 0
         objTrace.CurrCBLStatus = 0
-        objTrace.MakingPersonNo = G_objService.LG_GetParaStr(101)
+        objTrace.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         objTrace.SaveToDB()
 
         ' On the failure paths the liner is still written, and OPNote may be written empty.
