@@ -2,8 +2,6 @@ Imports Fennoza.AWSysBase
 Imports Fennoza.AWFMSMainBase
 Imports Fennoza.AWWMSMain
 Imports Fennoza.AWSysPrevlige
-Imports Fennoza.AWSysScript
-Imports Fennoza.AWWeixin
 
 Imports Fennoza.AWTruckBase
 ''' <summary>
@@ -23,11 +21,7 @@ Public Class TrkCarBill
     ''' recalculated in the database. The total fields on this instance keep their old values.
     ''' </summary>
     Public Function SaveToDB() As Boolean
-        Dim l_Status As AWSysBase.SysConst.SysObjStatusConstants
-
-        l_Status = Me.ObjStatus
-
-        If Me.ObjStatus = 0 Then
+        If Me.ObjStatus = SysConst.SysObjStatusConstants.ObjNew Then
             If Me.CarBillFlowNo.Length = 0 Then
                 Me.CarBillFlowNo = G_objService.FL_GenerateFlowNo(1301, "")
             End If
@@ -61,14 +55,14 @@ Public Class TrkCarBill
                 objOrderBill.Obj_OrderBill.SectionNo = CostFeeGrpNo
                 ' Dates are stored as "yyyy-MM-dd" strings, so the time of day is not kept.
                 objOrderBill.Obj_OrderBill.LatestDate = Now.ToString("yyyy-MM-dd")
-                objOrderBill.Obj_OrderBill.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                objOrderBill.Obj_OrderBill.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             End If
         Else
             objOrderBill.Obj_Customer.CustomerNo = TruckCarrierNo
-            objOrderBill.Obj_OrderBill.OBLInnerType = 800
+            objOrderBill.Obj_OrderBill.OBLInnerType = SysConst.SysOBLInnerType.OrderTMSCarBill
             objOrderBill.Obj_OrderBill.DepartmentNo = DepartmentNo
             objOrderBill.Obj_OrderBill.SectionNo = CostFeeGrpNo
-            objOrderBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objOrderBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             objOrderBill.Obj_OrderBill.MakingDate = Now.ToString("yyyy-MM-dd")
             objOrderBill.Obj_OrderBill.OrderBillCode = Me.CarBillFlowNo
         End If
@@ -91,10 +85,8 @@ Public Class TrkCarBill
             Me.ErrorMessage = "TrkCarBillID错误!"
             Return False
         End If
-        Dim strSql As String
-        Dim recCar As ADODB.Recordset
         Dim strMySql As String
-        Dim recMyTrkCarBillID As ADODB.Recordset
+        Dim recLinked As ADODB.Recordset
         Dim dtCarBillCode As DataTable = Nothing
 
 
@@ -118,17 +110,17 @@ Public Class TrkCarBill
         End If
 
         strMySql = "Select TrkTransBillID From TrkTransBill Where TrkCarBillID=" & lMyTrkCarBillID
-        recMyTrkCarBillID = G_objService.DB_ExecSelectSQL(strMySql, False)
+        recLinked = G_objService.DB_ExecSelectSQL(strMySql, False)
         ' Any TrkTransBill row blocks the delete, even one with no items.
-        If recMyTrkCarBillID.EOF = False Then
+        If recLinked.EOF = False Then
             MyBase.ErrorMessage = "此运单下有货物，不可删除!"
             Return False
         End If
 
 
         strMySql = "Select OrderFeeID From SvcOrderFee Where TrkCarBillID=" & lMyTrkCarBillID
-        recMyTrkCarBillID = G_objService.DB_ExecSelectSQL(strMySql, False)
-        If recMyTrkCarBillID.EOF = False Then
+        recLinked = G_objService.DB_ExecSelectSQL(strMySql, False)
+        If recLinked.EOF = False Then
             MyBase.ErrorMessage = "此运单下有费用，不可删除!"
             Return False
         End If
@@ -244,7 +236,7 @@ Public Class TrkCarBill
         Dim strDefSiteNo As String
         Dim lStockID As Integer
 
-        strDefSiteNo = G_objService.DB_GetSystemValue(26000)
+        strDefSiteNo = G_objService.DB_GetSystemValue(SysGlobalSettings.sys_StockSiteNoScuShen)
         If strDefSiteNo.Length = 0 Then
             MyBase.ErrorMessage = "未设置标准提货站点!"
             Return -1
@@ -252,8 +244,6 @@ Public Class TrkCarBill
 
         lStockID = -1
         Dim strSql As String
-        Dim strMySql As String
-        Dim recMyTrkCarBillID As ADODB.Recordset
         Dim objOrderBill As TrkOrderBill
 
         strSql = "Select TrkStockItem.TrkStockItemID,TrkStock.TrkStockID,StockDtlInOutType From TrkStockDetail,TrkStockItem,TrkStock where TrkStockDetail.TrkStockItemID=TrkStockItem.TrkStockItemID "
@@ -264,7 +254,7 @@ Public Class TrkCarBill
         ' so several stocks at the site collapse to one.
         While recStk.EOF = False
             lStockID = System.Math.Round(G_objService.SB_MyVal(recStk.Fields("TrkStockID").Value))
-            If G_objService.SB_MyVal(recStk.Fields("StockDtlInOutType").Value) = 1 Then
+            If G_objService.SB_MyVal(recStk.Fields("StockDtlInOutType").Value) = SysConst.SysStkDetailInOutTypeConstants.emStkDtlOutType Then
                 MyBase.ErrorMessage = "已经有出库，不可操作!"
                 Return -1
             End If
@@ -340,16 +330,7 @@ Public Class TrkCarBill
 
         Dim recStockItem As ADODB.Recordset
         Dim strMySql As String
-        Dim strSub As String  '库存货物分公司
-        Dim strDep As String  '库存货物库位编号
-        Dim strMat As String  '库存货物物料编号
         Dim lOrderID As Integer '订单号
-        Dim strTrkCargoNo As String '物料编号
-        Dim dWeight As Double  '物料毛白重
-        Dim dVolume As Double  '物料体积
-        Dim lStockSiteType As Integer '库位类别
-        Dim lMyTrkTransBillID As Integer
-        Dim lMyTrkTransItemID As Integer '装载货物
 
         strMySql = "Select TrkStock.OrderBillID,TrkStock.StockSiteNo,TrkStock.StockSiteType,TrkCargoItem.TrkCargoNo,CargoItemPerWT,CargoItemPerVol,SvcOrderBill.ClassNo,SvcOrderBill.SubDepNo From TrkStockItem,TrkStock,TrkCargoItem,SvcOrderBill "
         strMySql = strMySql & " Where TrkStock.OrderBillID=SvcOrderBill.OrderBillID And TrkStockItem.TrkStockID = TrkStock.TrkStockID And TrkStockItem.TrkCargoItemID = TrkCargoItem.TrkCargoItemID And TrkStockItem.TrkStockItemID = " & lMyTrkStockItemID
@@ -358,14 +339,7 @@ Public Class TrkCarBill
         If recStockItem.EOF = True Then
             Me.ErrorMessage = "未找到对应订单，数据错误!" : Return -1
         Else
-            strSub = G_objService.SB_MyTrim(recStockItem.Fields("StockSiteNo").Value)
-            strDep = G_objService.SB_MyTrim(recStockItem.Fields("ClassNo").Value)
-            strMat = G_objService.SB_MyTrim(recStockItem.Fields("SubDepNo").Value)
             lOrderID = G_objService.SB_MyTrim(recStockItem.Fields("OrderBillID").Value)
-            strTrkCargoNo = G_objService.SB_MyTrim(recStockItem.Fields("TrkCargoNo").Value)
-            dWeight = G_objService.SB_MyVal(recStockItem.Fields("CargoItemPerWT").Value())
-            dVolume = G_objService.SB_MyVal(recStockItem.Fields("CargoItemPerVol").Value)
-            lStockSiteType = G_objService.SB_MyVal(recStockItem.Fields("StockSiteType").Value)
         End If
 
         Dim lTrkTransBillID As Integer
@@ -382,7 +356,7 @@ Public Class TrkCarBill
             objTrkTransBill.TransBillType = 0
             objTrkTransBill.TransSiteNo = G_objService.LG_GetParaStr(112)
             objTrkTransBill.MakingDate = Now
-            objTrkTransBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objTrkTransBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             objTrkTransBill.SaveToDB()
             lTrkTransBillID = objTrkTransBill.TrkTransBillID
         Else
@@ -399,7 +373,7 @@ Public Class TrkCarBill
             objTrkTransItem.TrkTransBillID = lTrkTransBillID
             objTrkTransItem.TrkCargoItemID = objStockItem.TrkCargoItemID
             objTrkTransItem.MakingDate = Now
-            objTrkTransItem.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objTrkTransItem.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             objTrkTransItem.SaveToDB()
             lTrkTransItemID = objTrkTransItem.TrkTransItemID
         Else
@@ -417,11 +391,11 @@ Public Class TrkCarBill
             objStockDetail.TrkCargoItemID = objStockItem.TrkCargoItemID
             objStockDetail.TrkStockItemID = lMyTrkStockItemID
             objStockDetail.TrkStockID = objStockItem.TrkStockID
-            objStockDetail.StockDtlInOutType = 1
+            objStockDetail.StockDtlInOutType = SysConst.SysStkDetailInOutTypeConstants.emStkDtlOutType
             objStockDetail.StockDtlType = objStockItem.StockItemStkType
-            objStockDetail.StockCvtFlag = 0
+            objStockDetail.StockCvtFlag = SysConst.SysStkCvtFlagConstants.Stk_CVT_FLAG_NO
             objStockDetail.MakingDate = Now
-            objStockDetail.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objStockDetail.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         Else
             objStockDetail.LoadFromDB(recStockItem.Fields("TrkStockDetailID").Value)
         End If
@@ -465,9 +439,6 @@ Public Class TrkCarBill
         ' Returns the waybill ID rather than a detail ID. MakeStowageStockItem relies on this
         ' with its > 1 test.
         If objStockDetail.SaveToDB() = True Then
-
-            strMySql = "Select CarBillType From TrkCarBill Where TrkCarBillID=" & lMyTrkCarBillID
-            recStockItem = G_objService.DB_ExecSelectSQL(strMySql, False)
             Return lMyTrkCarBillID
         End If
         Return -1
@@ -496,7 +467,7 @@ Public Class TrkCarBill
             objCarSite.LinerSiteIdx = G_objService.SB_MyVal(recMySite.Fields("LinerSiteIdx").Value)
             objCarSite.LinerkSiteType = G_objService.SB_MyVal(recMySite.Fields("LinerSiteType").Value)
             objCarSite.MakingDate = Now
-            objCarSite.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objCarSite.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             objCarSite.SaveToDB()
 
             recMySite.MoveNext()
@@ -518,7 +489,6 @@ Public Class TrkCarBill
 
         Dim strSql As String
         Dim recTrk As ADODB.Recordset
-        Dim lOrderID As Integer = -1
         strSql = ""
         strSql = strSql + vbCrLf + "Select"
         strSql = strSql + vbCrLf + "	SvcOrderBill.OrderBillID"
@@ -541,22 +511,17 @@ Public Class TrkCarBill
             Dim dtVerify As DataTable = G_objService.DB_ExecSelectSQLTable(strSqlVerify, False)
             ' Assumes the waybill row exists. With no row, Rows(0) throws instead of returning
             ' False.
-            If G_objService.SB_MyVal(dtVerify.Rows(0).Item("CarBillStatus")) >= 35 Then
+            If G_objService.SB_MyVal(dtVerify.Rows(0).Item("CarBillStatus")) >= SysConst.TMSCarBillStatus.CarDepart Then
                 Me.ErrorMessage = "已经装货完成，不可配载!" : Return False
             End If
 
-            lOrderID = G_objService.SB_MyVal(recTrk.Fields("OrderBillID").Value)
-
             If strMyNextSiteNo.Length = 0 Then strMyNextSiteNo = G_objService.LG_GetParaStr(112)
 
-            Dim lTrkStckID As Integer = -1
-            Dim objStockStower As New TrkStock
-            objStockStower.SetService(G_objService)
-            Dim lNowStockItemID As Integer
-            lNowStockItemID = SubMakeCarStockItem(lMyTrkCarBillID, lMyTrkStockItemID, dQty, dWT, dVol)
+            Dim lLoadedCarBillID As Integer
+            lLoadedCarBillID = SubMakeCarStockItem(lMyTrkCarBillID, lMyTrkStockItemID, dQty, dWT, dVol)
             ' SubMakeCarStockItem returns the waybill ID, so any value above 1 counts as
             ' success.
-            If lNowStockItemID > 1 Then
+            If lLoadedCarBillID > 1 Then
                 ' Rebuilds the waybill note from the order notes after every successful load.
                 MakeCarBillNote(lMyTrkCarBillID)
 
@@ -583,7 +548,7 @@ Public Class TrkCarBill
             MyBase.SetService(G_objService)
             ' Overwrites this instance's fields with the stored waybill.
             MyBase.LoadFromDB(lMyTrkCarBillID)
-            If MyBase.CarBillType = 0 Then
+            If MyBase.CarBillType = SysConst.SysCarBillType.CarBillCountry Then
                 If G_objService.SB_MyVal(rs.Fields("FixDocIndex").Value) = 1 Then
                     ' With FixDocIndex 1, LocDestNo is used when it is set, and "0002"
                     ' otherwise.
@@ -674,7 +639,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 5 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarStowage Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -691,7 +656,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 25 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarVerify Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -707,15 +672,13 @@ Public Class TrkCarBill
     ''' </summary>
     Public Function MakeStatusDepart(ByVal lMyTrkCarBillID As Integer, Optional ByVal oTrace As Object = Nothing) As Boolean
         Dim strSql As String
-        Dim lCarBillType As Integer = 0
 
         strSql = "Select CarBillStatus,CarBillType,CarBillSiteNo From TrkCarBill Where TrkCarBillID=" & lMyTrkCarBillID
         Dim recCarBill As ADODB.Recordset = G_objService.DB_ExecSelectSQL(strSql, False)
 
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            Dim strSiteNo As String = G_objService.SB_MyTrim(recCarBill.Fields("CarBillSiteNo").Value)
-            If lMyStatus >= 35 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarDepart Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -745,11 +708,11 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 50 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarInTransit Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
-            strSql = "Update TrkCarBill Set CarOverFlag=1,CarOverDate='" & G_objService.SB_GetTimeNow & "',CarOverPersonNo='" & G_objService.LG_GetParaStr(101) & "' Where TrkCarBillID=" & lMyTrkCarBillID
+            strSql = "Update TrkCarBill Set CarOverFlag=1,CarOverDate='" & G_objService.SB_GetTimeNow & "',CarOverPersonNo='" & G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID) & "' Where TrkCarBillID=" & lMyTrkCarBillID
             G_objService.DB_ExecUpdateSQL(strSql, False)
 
             Return SubMakeCarBillStatusChg(lMyTrkCarBillID, SysConst.TMSCarBillStatus.CarInTransit, "", False)
@@ -767,7 +730,7 @@ Public Class TrkCarBill
 
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 85 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarArrive Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -789,7 +752,7 @@ Public Class TrkCarBill
             strSql = "Update TrkCarBill Set CarActArrDate='" & G_objService.SB_GetTimeNow & "' Where TrkCarBillID=" & lMyTrkCarBillID
             recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
 
-            If lCarBillType = 0 Then
+            If lCarBillType = SysConst.SysCarBillType.CarBillCountry Then
             Else
             End If
 
@@ -807,7 +770,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 90 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarUnload Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -825,7 +788,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 200 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarSendSign Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -843,11 +806,11 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 215 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarOver Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
-            strSql = "Update TrkCarBill Set CarOverFlag=1,CarOverDate='" & G_objService.SB_GetTimeNow & "',CarOverPersonNo='" & G_objService.LG_GetParaStr(101) & "' Where TrkCarBillID=" & lMyTrkCarBillID
+            strSql = "Update TrkCarBill Set CarOverFlag=1,CarOverDate='" & G_objService.SB_GetTimeNow & "',CarOverPersonNo='" & G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID) & "' Where TrkCarBillID=" & lMyTrkCarBillID
             G_objService.DB_ExecUpdateSQL(strSql, False)
 
             Return SubMakeCarBillStatusChg(lMyTrkCarBillID, SysConst.TMSCarBillStatus.CarOver, "", False)
@@ -861,29 +824,28 @@ Public Class TrkCarBill
     ''' onto it. Returns the new waybill ID, or −1 with ErrorMessage set.
     ''' </summary>
     Public Function MakeCarStock(ByVal strTrkStockIDs As String) As Integer
-        Dim l_StrStockID As String = ""
+        Dim strStockFilter As String = ""
         Dim strMySql As String
         Dim rsMyTrkStock As ADODB.Recordset
-        Dim lOrderBillID As Integer
         Dim lMyTrkCarBillID As Integer
         ' Only IDs above 1 are used. Other entries are silently dropped, and the call fails
         ' only when none remain.
         For i As Integer = 1 To G_objService.SB_SeperateGetCount(strTrkStockIDs, ",")
             Dim lStockID As Integer = G_objService.SB_MyVal(G_objService.SB_SeperateGetItem(strTrkStockIDs, i, ","))
             If lStockID > 1 Then
-                l_StrStockID = l_StrStockID + " Or  TrkStock.TrkStockID=" & lStockID
+                strStockFilter = strStockFilter + " Or  TrkStock.TrkStockID=" & lStockID
             End If
         Next
 
-        If l_StrStockID.Length > 0 Then
+        If strStockFilter.Length > 0 Then
             ' Right drops the leading " Or ". Example: "12,15" gives " And (
             ' TrkStock.TrkStockID=12 Or  TrkStock.TrkStockID=15)". The IDs are numeric, so no
             ' quoting is needed.
-            l_StrStockID = " And (" & Right(l_StrStockID, l_StrStockID.Length - 4) & ")"
+            strStockFilter = " And (" & Right(strStockFilter, strStockFilter.Length - 4) & ")"
         Else
             Me.ErrorMessage = "未找到对应的StockID!" : Return -1
         End If
-        strMySql = "Select TrkStockItemID,TrkStock.TrkStockID,TrkStock.OrderBillID From TrkStockItem,TrkStock Where TrkStockItem.TrkStockID=TrkStock.TrkStockID And (StockItemInQty-StockItemOutQty)>0 " & l_StrStockID
+        strMySql = "Select TrkStockItemID,TrkStock.TrkStockID,TrkStock.OrderBillID From TrkStockItem,TrkStock Where TrkStockItem.TrkStockID=TrkStock.TrkStockID And (StockItemInQty-StockItemOutQty)>0 " & strStockFilter
         rsMyTrkStock = G_objService.DB_ExecSelectSQL(strMySql, False)
         If rsMyTrkStock.EOF = True Then
             Me.ErrorMessage = "未找到库存!" : Return -1
@@ -900,7 +862,7 @@ Public Class TrkCarBill
 
         ' This second query is not limited to stock with quantity left. Each listed stock is
         ' loaded with its order's SubDepNo as the next site.
-        strMySql = "Select TrkStock.TrkStockID,SubDepNo,SvcOrderBill.OrderBillID,SvcOrderBill.StatusOrderBillType From TrkStock,SvcOrderBill Where TrkStock.OrderBillID=SvcOrderBill.OrderBillID " & l_StrStockID
+        strMySql = "Select TrkStock.TrkStockID,SubDepNo,SvcOrderBill.OrderBillID,SvcOrderBill.StatusOrderBillType From TrkStock,SvcOrderBill Where TrkStock.OrderBillID=SvcOrderBill.OrderBillID " & strStockFilter
         rsMyTrkStock = G_objService.DB_ExecSelectSQL(strMySql, False)
 
         While rsMyTrkStock.EOF = False
@@ -921,17 +883,16 @@ Public Class TrkCarBill
     ''' while a failure to create the waybill returns −1, so callers must treat both as failure.
     ''' </summary>
     Public Function MakeCarStockItems(ByVal strTrkStockItemIDs As String, ByVal strQtys As String, ByVal strWTs As String, ByVal strVols As String) As Integer
-        Dim l_StrStockItemID As String = ""
+        Dim strStockItemFilter As String = ""
         Dim strMySql As String
         Dim rsMyTrkStock As ADODB.Recordset
-        Dim lOrderBillID As Integer
         Dim lMyTrkCarBillID As Integer
 
         Dim n As Integer = G_objService.SB_SeperateGetCount(strTrkStockItemIDs, ",")
         For i As Integer = 1 To n
             Dim lStockItemID As Integer = G_objService.SB_MyVal(G_objService.SB_SeperateGetItem(strTrkStockItemIDs, i, ","))
             If lStockItemID > 1 Then
-                l_StrStockItemID = l_StrStockItemID + " Or TrkStockItem.TrkStockItemID=" & lStockItemID
+                strStockItemFilter = strStockItemFilter + " Or TrkStockItem.TrkStockItemID=" & lStockItemID
             End If
             ' Every position's quantity must be positive, even where the ID is skipped.
             ' Example: IDs "21,1" with quantities "5,0" fails on the second entry.
@@ -941,13 +902,13 @@ Public Class TrkCarBill
             End If
         Next
 
-        If l_StrStockItemID.Length > 0 Then
-            l_StrStockItemID = " And (" & Right(l_StrStockItemID, l_StrStockItemID.Length - 4) & ")"
+        If strStockItemFilter.Length > 0 Then
+            strStockItemFilter = " And (" & Right(strStockItemFilter, strStockItemFilter.Length - 4) & ")"
         Else
             Me.ErrorMessage = "未找到对应的StockItemID!" : Return 0
         End If
 
-        strMySql = "Select TrkStockItemID,TrkStock.TrkStockID,TrkStock.OrderBillID From TrkStockItem,TrkStock Where TrkStockItem.TrkStockID=TrkStock.TrkStockID And (StockItemInQty-StockItemOutQty)>0 " & l_StrStockItemID
+        strMySql = "Select TrkStockItemID,TrkStock.TrkStockID,TrkStock.OrderBillID From TrkStockItem,TrkStock Where TrkStockItem.TrkStockID=TrkStock.TrkStockID And (StockItemInQty-StockItemOutQty)>0 " & strStockItemFilter
         rsMyTrkStock = G_objService.DB_ExecSelectSQL(strMySql, False)
         If rsMyTrkStock.EOF = True Then
             Me.ErrorMessage = "未找到库存!" : Return 0
@@ -1026,30 +987,30 @@ Public Class TrkCarBill
     ''' verify and unload leave the orders untouched. The order calls' results are ignored, so
     ''' this always returns True.
     ''' </summary>
-    Private Function UpdateNode(ByVal lMyTrkCarBillID As Integer, ByVal TMSOrderStatus As SysConst.TMSCarBillStatus) As Boolean
+    Private Function UpdateNode(ByVal lMyTrkCarBillID As Integer, ByVal lMyStatus As SysConst.TMSCarBillStatus) As Boolean
         Dim sql As String
         sql = "select OrderBillID from TrkTransBill where TrkCarBillID=" & lMyTrkCarBillID
         Dim dt As DataTable = G_objService.DB_ExecSelectSQLTable(sql, False)
         Dim oblBase As New TrkOrderBill
         oblBase.SetService(G_objService)
         For Each dr As DataRow In dt.Rows
-            Dim lMyOrderBillID As String = dr.Item("OrderBillID")
+            Dim strOrderBillID As String = dr.Item("OrderBillID")
 
-            Select Case TMSOrderStatus
+            Select Case lMyStatus
                 Case SysConst.TMSCarBillStatus.CarStowage   '配载中
-                    oblBase.MakeStatusPickLoad(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusPickLoad(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarDepart   '已出发
-                    oblBase.MakeStatusPickOver(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusPickOver(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarInTransit '长途出发
-                    oblBase.MakeStatusLongDepart(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusLongDepart(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarTransit  '运输中
-                    oblBase.MakeStatusSendStkIn(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusSendStkIn(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarArrive  '已到达
-                    oblBase.MakeStatusSendStowage(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusSendStowage(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarSendSign '已签收
-                    oblBase.MakeStatusSendSignAll(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusSendSignAll(strOrderBillID, Nothing)
                 Case SysConst.TMSCarBillStatus.CarOver  '已完成
-                    oblBase.MakeStatusEndOver(lMyOrderBillID, Nothing)
+                    oblBase.MakeStatusEndOver(strOrderBillID, Nothing)
                 Case Else
             End Select
         Next
@@ -1063,7 +1024,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 10 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarReady Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -1080,7 +1041,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 30 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarBeginLoad Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -1097,7 +1058,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 20 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarEndLoad Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -1114,7 +1075,7 @@ Public Class TrkCarBill
         recCarBill = G_objService.DB_ExecSelectSQL(strSql, False)
         If recCarBill.EOF = False Then
             Dim lMyStatus As Integer = G_objService.SB_MyVal(recCarBill.Fields("CarBillStatus").Value)
-            If lMyStatus >= 80 Then
+            If lMyStatus >= SysConst.TMSCarBillStatus.CarTransit Then
                 Me.ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(SysConst.AllConstants.Constants_TMSCarBillStatus, lMyStatus) & ",不可操作!" : Return False
             End If
 
@@ -1147,20 +1108,6 @@ Public Class TrkCarBill
     End Sub
 
     Public Function MakeLoading(ByVal lMyTrkCarBillID As Integer, ByVal lMyTrkStockItemID As Integer, ByVal strMyNextSiteNo As String, ByVal dQty As Double, ByVal dWT As Double, ByVal dVol As Double) As Integer
-        Dim strSql As String
-        Dim rsTrace As ADODB.Recordset
-        strSql = ""
-        strSql = "Select"
-        strSql = strSql & vbCrLf & "    distinct TrkStock.OrderBillID"
-        strSql = strSql & vbCrLf & "From"
-        strSql = strSql & vbCrLf & "    TrkStockItem Inner join TrkStock on TrkStockItem.TrkStockID=TrkStock.TrkStockID"
-        strSql = strSql & vbCrLf & "    And TrkStockItem.TrkStockItemID=" & lMyTrkStockItemID
-        rsTrace = G_objService.DB_ExecSelectSQL(strSql, False)
-        Dim iOrderBillID As Integer = 0
-        If rsTrace.EOF = False Then
-            iOrderBillID = G_objService.SB_MyVal(rsTrace.Fields("OrderBillID").Value)
-        End If
-
         Return -1
     End Function
 
@@ -1181,9 +1128,6 @@ Public Class TrkCarBill
             lOrderBillID = G_objService.SB_MyVal(rsTrkStockItem.Fields("OrderBillID").Value)
         End If
 
-        Dim strLinerNo As String
-        Dim strFeeGroupNo As String
-
         '获取到线路，根据线路找到费用模板
         '拿到装卸货口和卸货目的地，找到相应的线路
         Dim sqlselectline As String
@@ -1191,20 +1135,20 @@ Public Class TrkCarBill
         sqlselectline &= " left join SvcOrderPort on SVCORDERBILL.ORDERPORTID=SVCORDERPORT.ORDERPORTID"
         sqlselectline &= " left join MTProvince as destprovince on SvcOrderPort.LoadProvinceNo   =destprovince .PROVINCENO"
         sqlselectline &= " left join MTPROVINCE AS DELIVERYPNO on SVCORDERPORT.DESTPROVINCENO = DELIVERYPNO.PROVINCENO where orderbillid='" & lOrderBillID & "'"
-        Dim rslinerno As ADODB.Recordset
-        rslinerno = G_objService.DB_ExecSelectSQL(sqlselectline, False)
-        Dim linerno As String = ""
-        If rslinerno.EOF = False Then
+        Dim rsProvince As ADODB.Recordset
+        rsProvince = G_objService.DB_ExecSelectSQL(sqlselectline, False)
+        Dim strLinerName As String = ""
+        If rsProvince.EOF = False Then
             ' The liner name is built already quoted. Example: provinces A and B give 'A-B',
             ' which is compared with MTLiner.LinerNameC.
-            linerno &= "'" & rslinerno.Fields("begin").Value & "-" & rslinerno.Fields("end").Value & "'"
+            strLinerName &= "'" & rsProvince.Fields("begin").Value & "-" & rsProvince.Fields("end").Value & "'"
         End If
 
         '获取到费用模板
         Dim sql_Group As String
         ' Takes the first fee group that matches, with no ordering.
         sql_Group = "select top 1 FeeGroupNo from MTFeeGroup "
-        sql_Group &= "where LinerNo=(select LinerNo from MTLiner where LinerNameC=" & linerno & ")"
+        sql_Group &= "where LinerNo=(select LinerNo from MTLiner where LinerNameC=" & strLinerName & ")"
         sql_Group &= "and MTFeeGroup.CustomerNo=(select TruckCarrierNo from TrkCarBill where TrkCarBillID='" & lMyTrkCarBillID & "')"
 
         Dim rs_Group As ADODB.Recordset
@@ -1243,7 +1187,7 @@ Public Class TrkCarBill
                     End If
                 Else
                     objDis.Obj_Acc.MakingDate = Now
-                    objDis.Obj_Acc.MakingPersonNo = Me.G_objService.LG_GetParaStr(101)
+                    objDis.Obj_Acc.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                     objDis.Obj_Acc.DepartmentNo = Me.G_objService.LG_GetParaStr(100)
                     If objDis.Obj_Acc.TotalFeeAmount <> 0 And Len(objDis.Obj_Acc.FeeObjectNo) > 0 And Len(objDis.Obj_Acc.FeeTypeNo) > 0 And Len(objDis.Obj_Acc.Costcenter) > 0 Then  '生成默认费用金额不为0 才能保存
                         If objDis.SaveToDBNew() = True Then
@@ -1286,8 +1230,8 @@ Public Class TrkCarBill
         Dim dt_Order As DataTable = G_objService.DB_ExecSelectSQLTable(sql, False)
         If dt_Order.Rows.Count > 0 Then
             For j As Integer = 0 To dt_Order.Rows.Count - 1
-                Dim OrderBillID As Integer = dt_Order.Rows(j).Item(0)
-                G_MakeLogTMS(G_objService, SysLogType.Log_TMS_OrderBill, "运单下运输公司已从" & objectname1 & "更改为" & objectname2, OrderBillID, lMyTrkCarBillID, -1, -1)
+                Dim lOrderBillID As Integer = dt_Order.Rows(j).Item(0)
+                G_MakeLogTMS(G_objService, SysLogType.Log_TMS_OrderBill, "运单下运输公司已从" & objectname1 & "更改为" & objectname2, lOrderBillID, lMyTrkCarBillID, -1, -1)
             Next
         End If
 
@@ -1305,13 +1249,10 @@ Public Class TrkCarBill
             Me.ErrorMessage = "费用分摊失败，请指定运单号！" : Return False
         End If
 
-        Dim lMyFeeGrpID As Integer = -1
         Dim lMyRateUnit As Decimal = 0.0
         Dim strMyLinerNo As String = ""
         Dim strMyObjectNo As String = ""
         Dim lMyReceiptType As Integer = -1
-        Dim lMyCarTypeNo As Integer = -1
-        Dim lMyUnitType As Decimal = 0.0
         Dim strMyNote As String = ""
 
         ' If the waybill does not load, the carrier stays empty and the carrier check below
@@ -1321,7 +1262,6 @@ Public Class TrkCarBill
             strMyLinerNo = Me.CarBillLinerNo
             strMyObjectNo = Me.TruckCarrierNo
             lMyReceiptType = Me.ReceiptType
-            lMyCarTypeNo = Me.CarTypeNo
             strMyNote = Me.OPNote
         End If
 
@@ -1360,13 +1300,9 @@ Public Class TrkCarBill
         Dim lMyOrderBillID As Integer = 0
         Dim dTotalunit As Decimal = 0           '建议总金额
         Dim dTotalFeeAmount As Decimal = 0      '实际总金额
-        Dim dUnit As Decimal = 0                '重量
-        Dim dUnitPrice As Decimal = 0           '费用单价
         Dim strFeeTypeNo As String = ""         '费用名称
         Dim dFactUnitPrice As New Decimal
         Dim lTaxAmount As Integer = 0
-        Dim lMyTrkOrderBillID As Integer = 0
-        Dim lMyFactTrkOrderBillID As Integer = 0
 
         ' dTotalunit is the quantity that is billed and priced. A positive lMyUnit replaces
         ' it, but the split between orders still uses net weight, so each order's Unit becomes
@@ -1480,13 +1416,13 @@ Public Class TrkCarBill
                                 objFeeBase.Obj_Fee.FeeTypeNo = strFeeTypeNo
 
                                 objFeeBase.Obj_Acc.LatestDate = Now
-                                objFeeBase.Obj_Acc.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                                objFeeBase.Obj_Acc.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                                 objFeeBase.Obj_Acc.MakingDate = Now
                                 objFeeBase.Obj_Acc.MakingPersonNo = "System"
                                 objFeeBase.Obj_Acc.DepartmentNo = G_objService.LG_GetParaStr(100)
                                 objFeeBase.Obj_Fee.LatestDate = Now
-                                objFeeBase.Obj_Fee.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                                objFeeBase.Obj_Fee.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                                 objFeeBase.Obj_Fee.MakingDate = Now
                                 objFeeBase.Obj_Fee.MakingPersonNo = "System"
                                 objFeeBase.Obj_Acc.DepartmentNo = G_objService.LG_GetParaStr(100)
@@ -1593,7 +1529,6 @@ Public Class TrkCarBill
                 '删除
                 If lMyChangeConfirmFlag = 3 Then
                     Dim drFlag() As DataRow
-                    Dim strOrderFeeID As String = ""
                     ' Deletion is refused when any matching waybill fee is confirmed.
                     drFlag = dtFee.Select(" ConfirmFlag=1")
                     If drFlag.Length > 0 Then
@@ -1634,7 +1569,6 @@ Public Class TrkCarBill
                     '删除以外的情况
                     If lMyChangeConfirmFlag = 1 Then
                         Dim drFlag() As DataRow
-                        Dim strOrderFeeID As String = ""
                         ' When every matching fee is already confirmed, confirming again is
                         ' refused.
                         drFlag = dtFee.Select(" ConfirmFlag=0")
@@ -1690,8 +1624,8 @@ Public Class TrkCarBill
         End If
 
         If MyBase.LoadFromDB(lMyTrkCarBillID) = True Then
-            If MyBase.CarBillType = 0 Then
-            ElseIf MyBase.CarBillType = 1 Then
+            If MyBase.CarBillType = SysConst.SysCarBillType.CarBillCountry Then
+            ElseIf MyBase.CarBillType = SysConst.SysCarBillType.CarBillCity Then
             End If
         End If
 
@@ -1702,7 +1636,7 @@ Public Class TrkCarBill
     ''' Returns an empty string for an empty or unknown site number.
     ''' </summary>
     Public Function SubSiteNamec(ByVal strMySiteNo As String) As String
-        Dim strSiteNo As String = ""
+        Dim strSiteName As String = ""
         Dim strsql As String = ""
         Dim dtSite As DataTable = Nothing
 
@@ -1711,12 +1645,12 @@ Public Class TrkCarBill
             dtSite = Me.G_objService.DB_ExecSelectSQLTable(strsql, False)
             If dtSite Is Nothing = False Then
                 If dtSite.Rows.Count > 0 Then
-                    strSiteNo = Me.G_objService.SB_MyTrim(dtSite.Rows(0).Item("SiteNameC"))
+                    strSiteName = Me.G_objService.SB_MyTrim(dtSite.Rows(0).Item("SiteNameC"))
                 End If
             End If
         End If
 
-        Return strSiteNo
+        Return strSiteName
     End Function
 
     '创建订单费用
@@ -1969,7 +1903,7 @@ Public Class TrkCarBill
         End If
         If MyBase.LoadFromDB(lTrkCarBillID) = True Then
             ' A stored 220 is written back to 215 in the database, which completes the close.
-            If MyBase.CarBillStatus = 220 Then
+            If MyBase.CarBillStatus = SysConst.TMSCarBillStatus.CarCancel Then
                 Dim sql As String = "update TrkCarBill set CarBillStatus=215 where TrkCarBillID=" & lTrkCarBillID
                 If G_objService.DB_ExecUpdateSQL(sql, False) = False Then
                     MyBase.ErrorMessage = "运输完成失败！"
@@ -1977,7 +1911,7 @@ Public Class TrkCarBill
                 End If
                 Return True
             End If
-            If MyBase.CarBillStatus <> 200 Then
+            If MyBase.CarBillStatus <> SysConst.TMSCarBillStatus.CarSendSign Then
                 MyBase.ErrorMessage = "当前状态不为签收，不能修改为已完成"
                 Return False
             End If
@@ -1985,11 +1919,11 @@ Public Class TrkCarBill
             MyBase.ErrorMessage = "KeyID错误,请选择正确的数据！"
             Return False
         End If
-        Dim objTrkCarLinerNo As TrkCarBill
-        objTrkCarLinerNo = New TrkCarBill
-        objTrkCarLinerNo.SetService(G_objService)
-        If objTrkCarLinerNo.MakeStatusOver(lTrkCarBillID) = False Then
-            Me.ErrorMessage = objTrkCarLinerNo.ErrorMessage : Return False
+        Dim objMyTrkCarBill As TrkCarBill
+        objMyTrkCarBill = New TrkCarBill
+        objMyTrkCarBill.SetService(G_objService)
+        If objMyTrkCarBill.MakeStatusOver(lTrkCarBillID) = False Then
+            Me.ErrorMessage = objMyTrkCarBill.ErrorMessage : Return False
         End If
 
         Return True
@@ -2240,7 +2174,7 @@ Public Class TrkCarBill
         objTrace.ShowDate = Now
         objTrace.CurrOBLStatus = 0
         objTrace.CurrCBLStatus = 0
-        objTrace.MakingPersonNo = G_objService.LG_GetParaStr(101)
+        objTrace.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         objTrace.SaveToDB()
 
         ' On the failure paths the liner is still written, and OPNote may be written empty.
