@@ -99,7 +99,7 @@ Public Class SvcOrderNode
     ''' fails.
     ''' </summary>
     Public Function MakeEachSave(ByVal lMyOrderBillID As Integer, ByVal lMyTrkCarBillID As Integer, ByVal lMyNoteFlag As Integer, ByVal dtMyNoteDate As DateTime, Optional ByVal strPersonNo As String = "") As Boolean
-        Dim blRngRel As Boolean
+        Dim blnResult As Boolean
         ' Clear the base fields first so a reused instance does not carry earlier values into the
         ' SaveToDB below.
         MyBase.ClearData(False)
@@ -123,8 +123,8 @@ Public Class SvcOrderNode
         Else
             ' With no node row yet, a new one is saved holding only the order or car bill ID set
             ' above. If that save fails, lOrderNodeID stays -1.
-            blRngRel = MyBase.SaveToDB
-            If blRngRel Then
+            blnResult = MyBase.SaveToDB
+            If blnResult Then
                 lOrderNodeID = MyBase.OrderNodeID
             End If
         End If
@@ -138,7 +138,7 @@ Public Class SvcOrderNode
             ' OrderNode3ActualDate.
             strSQL += vbCrLf & "    OrderNode" & lMyNoteFlag & "Flag =1,"
             ' An empty strPersonNo falls back to the person number held in parameter 101.
-            strSQL += vbCrLf & "    OrderNode" & lMyNoteFlag & "PersonNo ='" & If(strPersonNo <> "", G_objService.SB_FormatSQLString(strPersonNo), G_objService.LG_GetParaStr(101)) & "',"
+            strSQL += vbCrLf & "    OrderNode" & lMyNoteFlag & "PersonNo ='" & If(strPersonNo <> "", G_objService.SB_FormatSQLString(strPersonNo), G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)) & "',"
             ' dtMyNoteDate is the milestone date given by the caller. The actual date below is the
             ' time of this call.
             strSQL += vbCrLf & "    OrderNode" & lMyNoteFlag & "Date ='" & dtMyNoteDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "',"
@@ -151,8 +151,8 @@ Public Class SvcOrderNode
             End If
             strSQL += vbCrLf & "Where"
             strSQL += vbCrLf & "    OrderNodeID =" & lOrderNodeID
-            blRngRel = G_objService.DB_ExecUpdateSQL(strSQL, False)
-            If blRngRel = False Then
+            blnResult = G_objService.DB_ExecUpdateSQL(strSQL, False)
+            If blnResult = False Then
                 MyBase.ErrorMessage = "节点保存失败！"
                 Return False
             End If
@@ -205,7 +205,7 @@ Public Class SvcTruckConBill
             MyBase.OrderBillID = SvcConBil.OrderBillID
             MyBase.ConBillID = SvcConBil.ConBillID
             MyBase.MakingDate = Now
-            MyBase.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            MyBase.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             ' The header must be saved first because each item row takes its SvcTruckConBillID
             ' from it.
             If MyBase.SaveToDB Then
@@ -324,7 +324,7 @@ Public Class SvcTruckBill
     Public Function SaveToDBTMS() As Boolean
         Dim lStatus As AWSysBase.SysConst.SysObjStatusConstants
         lStatus = MyBase.ObjStatus
-        If lStatus = 0 Then
+        If lStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjNew Then
             If MyBase.TruckBillCode.Length() = 0 Then
                 MyBase.TruckBillCode = G_objService.FL_GenerateFlowNo(1301, "")
             End If
@@ -388,7 +388,7 @@ Public Module modTMS
         Dim objCarBill As New TrkCarBill
         objCarBill.SetService(G_objService)
         objCarBill.MakingDate = Now
-        objCarBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+        objCarBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         objCarBill.CarBillSiteNo = G_objService.LG_GetParaStr(112)
         objCarBill.CarBillType = lMyCarBillType
         objCarBill.CarBillInnerType = 0
@@ -456,7 +456,7 @@ Public Class TrkAccident
             ' The close date comes from the database server clock, not the application's Now.
             strSQL += vbCrLf & "	AcdOverDate=GETDATE()"
             strSQL += vbCrLf & "	,AcdOverFlag=1"
-            strSQL += vbCrLf & "	,AcdOverPersonNo='" & G_objService.LG_GetParaStr(101) & "'"
+            strSQL += vbCrLf & "	,AcdOverPersonNo='" & G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID) & "'"
             strSQL += vbCrLf & "	,AcdStatusType=30"
             strSQL += vbCrLf & "Where "
             strSQL += vbCrLf & "	TrkAccident.TrkAccidentID=" & lMyAccidentID
@@ -474,7 +474,6 @@ Public Class TrkAccident
         Return True
     End Function
     Public Function MakeSendAccidentMail(ByVal lMyAccidentID As Integer) As Boolean
-        Dim strSQL As String = ""
 
         If lMyAccidentID <= 0 Then
             MyBase.ErrorMessage = "异常ID不能为空！"
