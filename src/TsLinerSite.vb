@@ -1,5 +1,3 @@
-Imports AWSysBase
-
 ''' <summary>
 ''' Stops of one LinerNo, numbered by LinerSiteIdx from 1 with no gaps. Moving and deleting stops
 ''' depend on that numbering.

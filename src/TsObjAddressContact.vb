@@ -1,5 +1,3 @@
-Imports AWSysBase
-
 ''' <summary>
 ''' One contact person of an address. ObjStatus decides what SaveToDB does: NewIdle inserts, Alter
 ''' updates, Idle writes nothing.
