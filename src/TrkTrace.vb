@@ -1,8 +1,4 @@
 Imports Fennoza.AWSysBase.SysConst
-Imports Fennoza.AWSysBase.WMSConst
-Imports Fennoza.AWSysBase.TrkConst
-Imports AWSvcBase
-Imports Fennoza.AWTruckBase.TrkLogBaseConst
 Public Class TrkTrace
     Inherits Fennoza.AWTruckBase.TrkTrace
 
@@ -49,7 +45,7 @@ Public Class TrkTrace
         ' MakingDate is this process's local clock at save time, kept separate from the caller's
         ' dtMyShowDate.
         Me.MakingDate = Now
-        Me.MakingPersonNo = Me.G_objService.LG_GetParaStr(101)
+        Me.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         Return Me.SaveToDB
 
     End Function
