@@ -1,4 +1,3 @@
-Imports AWSysBase
 Imports System.IO
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq

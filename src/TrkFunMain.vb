@@ -1,6 +1,4 @@
 Imports Fennoza.AWWMSMain
-Imports AWSvcMain
-Imports AWSysBase
 Imports Fennoza.AWSysPrevlige
 ''' <summary>
 ''' Each Make method builds one new TrkCBWholeBill from a source record and copies its lines. It

@@ -1,4 +1,3 @@
-Imports AWSysBase
 Imports Fennoza.SysScript
 
 Public Module modScript
