@@ -22,15 +22,15 @@ Public Module modScript
                 Paras(1) = oPara2
                 Paras(2) = oPara3
 
-                Dim bcf As SysBaseAjax = New SysBaseAjax()
-                Dim args() As Object = {bcf}
+                Dim objAjax As SysBaseAjax = New SysBaseAjax()
+                Dim args() As Object = {objAjax}
                 Dim objScript As New Fennoza.SysScript.SysScript(True)
                 objScript.SourceCode = objBTR.ServerBody
 
                 If objBTR.ServerBody.Length > 0 Then
                     Try
                         If G_objService.DB_GetSystemValue(SysSystemListConst.s_lADDINIPMSSP5).Length > 0 Then
-                            Dim strBinPath As String = AppDomain.CurrentDomain.SetupInformation.ApplicationBase.ToString() & "bin\"
+                            Dim strBinPath As String = AppDomain.CurrentDomain.SetupInformation.ApplicationBase & "bin\"
                             For i As Integer = 1 To G_objService.SB_SeperateGetCount(G_objService.DB_GetSystemValue(SysSystemListConst.s_lADDINIPMSSP5), ",")
                                 objScript.AddReference(strBinPath + G_objService.SB_SeperateGetItem(G_objService.DB_GetSystemValue(SysSystemListConst.s_lADDINIPMSSP5), i, ","))
                             Next
