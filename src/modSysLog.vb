@@ -83,7 +83,7 @@ Public Module modSysLog
         strSQL = strSQL & "'" & G_objService.SB_GetTimeNow() & "',"
         ' The operator is always the person number in parameter 101, and no parameter can override
         ' it.
-        strSQL = strSQL & "'" & G_objService.LG_GetParaStr(101) & "',"
+        strSQL = strSQL & "'" & G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID) & "',"
         strSQL = strSQL & "'" & G_objService.SB_FormatSQLString(strInvoiceCode) & "',"
         strSQL = strSQL & "'" & G_objService.SB_FormatSQLString(strCallCode) & "',"
         strSQL = strSQL & "'" & G_objService.SB_FormatSQLString(strCheckCode) & "',"
@@ -113,7 +113,7 @@ Public Module modSysLog
 
         objLogClass.SetService(G_objService)
         objLogClass.OperateDate = Now()
-        objLogClass.OperatePersonNo = G_objService.LG_GetParaStr(101)
+        objLogClass.OperatePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         objLogClass.AccLogType = lLogType
         objLogClass.OperateNote = strOperateNote
         objLogClass.OrderBillID = lOrderBillID
@@ -143,7 +143,7 @@ Public Module modSysLog
 
         objLogClass.SetService(G_objService)
         objLogClass.OperateDate = Now()
-        objLogClass.OperatePersonNo = G_objService.LG_GetParaStr(101)
+        objLogClass.OperatePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         objLogClass.AccLogType = lLogType
         objLogClass.OperateNote = strOperateNote
         objLogClass.MTKeyNo = strMTKeyNo
@@ -162,7 +162,7 @@ Public Module modSysLog
 
         objLogClass.SetService(G_objService)
         objLogClass.OperateDate = Now()
-        objLogClass.OperatePersonNo = G_objService.LG_GetParaStr(101)
+        objLogClass.OperatePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         objLogClass.AccLogType = lLogType
         objLogClass.OperateNote = strOperateNote
         objLogClass.OrderBillID = lOrderBillID
@@ -182,7 +182,7 @@ Public Module modSysLog
 
         objLogClass.SetService(G_objService)
         objLogClass.OperateDate = Now()
-        objLogClass.OperatePersonNo = G_objService.LG_GetParaStr(101)
+        objLogClass.OperatePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         objLogClass.AccLogType = lLogType
         objLogClass.OperateNote = strOperateNote
         objLogClass.OrderBillID = lOrderBillID
@@ -208,7 +208,7 @@ Public Module modSysLog
         SysAccLog.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.SysObjStatusAddNew
         SysAccLog.Out1ID = OMSID
         SysAccLog.OperateDate = Now
-        SysAccLog.OperatePersonNo = G_objService.LG_GetParaStr(101)
+        SysAccLog.OperatePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
         SysAccLog.OperateNote = strMyLogMsg
         SysAccLog.SaveToDB()
     End Sub
