@@ -50,7 +50,7 @@ Public Class TrkFunMain
                 objCBWholeBill.Obj_OrderBill.MakingDate = Now
                 ' Parameter 101 fills the maker here and also the operator and the line maker and
                 ' editor. Parameter 100 fills the department.
-                objCBWholeBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+                objCBWholeBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                 objCBWholeBill.Obj_Customer.CustomerNo = objOutPreMain.PreOutCustomerNo
                 objCBWholeBill.Obj_Customer.ContactorNo = objOutPreMain.CustomerContactor
@@ -62,7 +62,7 @@ Public Class TrkFunMain
                 objCBWholeBill.Obj_OrderBill.DRCode = objOutPreMain.TransportCode
                 ' SubOrderBillCode keeps the outbound request's flow number on the new bill.
                 objCBWholeBill.Obj_OrderBill.SubOrderBillCode = objOutPreMain.OutPreMainFlowNo
-                objCBWholeBill.Obj_OrderBill.OPNo = G_objService.LG_GetParaStr(101)
+                objCBWholeBill.Obj_OrderBill.OPNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                 objCBWholeBill.Obj_OrderBill.DepartmentNo = G_objService.LG_GetParaStr(100)
                 ' Marks the kind of source this bill came from. In the OMS methods the caller
                 ' passes it in instead.
@@ -131,10 +131,10 @@ Public Class TrkFunMain
                             objTrkCargoItem.CargoItemAmount = objTrkCargoItem.CargoItemPri * objTrkCargoItem.CargoItemQty
 
                             objTrkCargoItem.MakingDate = Now
-                            objTrkCargoItem.MakingPersonNo = G_objService.LG_GetParaStr(101)
+                            objTrkCargoItem.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                             objTrkCargoItem.LatestDate = Now
-                            objTrkCargoItem.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                            objTrkCargoItem.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
 
                             objTrkCargoItem.SaveToDB()
@@ -176,7 +176,7 @@ Public Class TrkFunMain
             If (objOrderBill.LoadFromDB(lMyOrderBillID)) Then
 
                 objCBWholeBill.Obj_OrderBill.MakingDate = Now
-                objCBWholeBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+                objCBWholeBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                 objCBWholeBill.Obj_Customer.CustomerNo = objOrderBill.Obj_Customer.CustomerNo
                 objCBWholeBill.Obj_Customer.ContactorNo = objOrderBill.Obj_Customer.ContactorNo
@@ -187,7 +187,7 @@ Public Class TrkFunMain
                 objCBWholeBill.Obj_OrderBill.DRCode = objOrderBill.Obj_OrderBill.DRCode
                 ' SubOrderBillCode keeps the source bill's code on the new bill.
                 objCBWholeBill.Obj_OrderBill.SubOrderBillCode = objOrderBill.Obj_OrderBill.OrderBillCode
-                objCBWholeBill.Obj_OrderBill.OPNo = G_objService.LG_GetParaStr(101)
+                objCBWholeBill.Obj_OrderBill.OPNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                 objCBWholeBill.Obj_OrderBill.DepartmentNo = G_objService.LG_GetParaStr(100)
                 objCBWholeBill.Obj_OrderBill.OBLInnerType = SysConst.SysOBLInnerType.OBLWMSCanbuAbroadGetOut
                 objCBWholeBill.Obj_OrderBill.AirSeaType = 30
@@ -288,7 +288,7 @@ Public Class TrkFunMain
                 ' MOut3ID keeps the source logistics order ID on the new bill.
                 objCBWholeBill.Obj_OrderBill.MOut3ID = lMyLogiOrderID
                 objCBWholeBill.Obj_OrderBill.MakingDate = Now
-                objCBWholeBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+                objCBWholeBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                 objCBWholeBill.Obj_Customer.CustomerNo = objLogiOrder.PLTCustomerNo
                 objCBWholeBill.Obj_Customer.CustomerCode = objLogiOrder.PONO
@@ -298,7 +298,7 @@ Public Class TrkFunMain
                 ' SubOrderBillCode keeps the logistics order's WWLNO, which is also the reference
                 ' in the EDI record below.
                 objCBWholeBill.Obj_OrderBill.SubOrderBillCode = objLogiOrder.WWLNO
-                objCBWholeBill.Obj_OrderBill.OPNo = G_objService.LG_GetParaStr(101)
+                objCBWholeBill.Obj_OrderBill.OPNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                 objCBWholeBill.Obj_OrderBill.DepartmentNo = G_objService.LG_GetParaStr(100)
                 objCBWholeBill.Obj_OrderBill.OBLInnerType = lOBLInnerType
                 objCBWholeBill.Obj_OrderBill.AirSeaType = 30
@@ -369,8 +369,7 @@ Public Class TrkFunMain
     Public Function MakeOrderOMS2WMSOut(ByVal lMyLogiOrderID As Integer, ByVal lOBLInnerType As Fennoza.AWWMSMain.SysConst.SysOBLInnerType) As Integer
         Dim objLogiOrder As New AWSvcMain.SvcReport()
         Dim objCBWholeBill As New TrkCBWholeBill()
-        ' Despite its name, this variable holds a WMSOutPreItem.
-        Dim objInPreItem As Fennoza.AWWMSMain.WMSOutPreItem
+        Dim objOutPreItem As Fennoza.AWWMSMain.WMSOutPreItem
         Dim objLogiItem As AWSvcMain.OMSLogiItem
         Dim strSQL As String
         Dim rstData As ADODB.Recordset
@@ -380,7 +379,7 @@ Public Class TrkFunMain
             If (objLogiOrder.LoadFromDB(lMyLogiOrderID)) Then
                 objCBWholeBill.Obj_OrderBill.MOut3ID = lMyLogiOrderID
                 objCBWholeBill.Obj_OrderBill.MakingDate = Now
-                objCBWholeBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+                objCBWholeBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                 objCBWholeBill.Obj_Customer.CustomerNo = objLogiOrder.PLTCustomerNo
                 objCBWholeBill.Obj_Customer.CustomerCode = objLogiOrder.PONO
@@ -388,7 +387,7 @@ Public Class TrkFunMain
 
                 objCBWholeBill.Obj_OrderBill.DRCode = objLogiOrder.ShipmentNO
                 objCBWholeBill.Obj_OrderBill.SubOrderBillCode = objLogiOrder.WWLNO
-                objCBWholeBill.Obj_OrderBill.OPNo = G_objService.LG_GetParaStr(101)
+                objCBWholeBill.Obj_OrderBill.OPNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                 objCBWholeBill.Obj_OrderBill.DepartmentNo = G_objService.LG_GetParaStr(100)
                 objCBWholeBill.Obj_OrderBill.OBLInnerType = lOBLInnerType
                 objCBWholeBill.Obj_OrderBill.AirSeaType = 30
@@ -405,37 +404,37 @@ Public Class TrkFunMain
 
                 If (objCBWholeBill.SaveToDB()) Then
 
-                    objInPreItem = New Fennoza.AWWMSMain.WMSOutPreItem()
-                    objInPreItem.SetService(G_objService)
+                    objOutPreItem = New Fennoza.AWWMSMain.WMSOutPreItem()
+                    objOutPreItem.SetService(G_objService)
                     objLogiItem = New AWSvcMain.OMSLogiItem()
                     objLogiItem.SetService(G_objService)
                     strSQL = "Select LogiItemID From OMSLogiItem Where LogiOrderID=" & lMyLogiOrderID
                     rstData = G_objService.DB_ExecSelectSQL(strSQL, False)
                     Do While (Not rstData.EOF)
                         If (objLogiItem.LoadFromDB(G_objService.SB_MyVal(rstData.Fields("LogiItemID").Value))) Then
-                            objInPreItem.ClearData(False)
-                            objInPreItem.OrderBillID = objCBWholeBill.Obj_OrderBill.OrderBillID
-                            objInPreItem.OutPreItemCargoNo = objLogiItem.LogiItemCargoNo
+                            objOutPreItem.ClearData(False)
+                            objOutPreItem.OrderBillID = objCBWholeBill.Obj_OrderBill.OrderBillID
+                            objOutPreItem.OutPreItemCargoNo = objLogiItem.LogiItemCargoNo
 
-                            objInPreItem.OutPreItemQty = objLogiItem.LogiItemQty
-                            objInPreItem.MakeDefFromMaterial()
-                            objInPreItem.OutPreItemCargoName = objLogiItem.LogiItemCargoName
-                            objInPreItem.OutPreItemTolWt = objLogiItem.LogiItemWT
-                            objInPreItem.OutPreItemTolVol = objLogiItem.LogiItemVol
-                            objInPreItem.OutPrePackageQty = objLogiItem.LogiPkgQty
-                            objInPreItem.PackageName = objLogiItem.LogiItemPackage
-                            objInPreItem.OutPreItemWeight = objLogiItem.LogiItemPerWT
-                            objInPreItem.OutPreItemLength = objLogiItem.LogiItemLen
-                            objInPreItem.OutPreItemWidth = objLogiItem.LogiItemWid
-                            objInPreItem.OutPreItemHeight = objLogiItem.LogiItemHei
-                            objInPreItem.OutPreItemVolumn = objLogiItem.LogiItemPerVol
-                            objInPreItem.OutPreItemNote = objLogiItem.LogiItemNote
-                            objInPreItem.OutPreItemStyleNo = objLogiItem.LogiItemStyleNo
-                            objInPreItem.OutPreItemCodeNo = objLogiItem.LogiItemCodeNo
-                            objInPreItem.OutPreItemPri = objLogiItem.LogiItemPri
-                            objInPreItem.OutPreItemAmount = objInPreItem.OutPreItemPri * objInPreItem.OutPreItemQty
+                            objOutPreItem.OutPreItemQty = objLogiItem.LogiItemQty
+                            objOutPreItem.MakeDefFromMaterial()
+                            objOutPreItem.OutPreItemCargoName = objLogiItem.LogiItemCargoName
+                            objOutPreItem.OutPreItemTolWt = objLogiItem.LogiItemWT
+                            objOutPreItem.OutPreItemTolVol = objLogiItem.LogiItemVol
+                            objOutPreItem.OutPrePackageQty = objLogiItem.LogiPkgQty
+                            objOutPreItem.PackageName = objLogiItem.LogiItemPackage
+                            objOutPreItem.OutPreItemWeight = objLogiItem.LogiItemPerWT
+                            objOutPreItem.OutPreItemLength = objLogiItem.LogiItemLen
+                            objOutPreItem.OutPreItemWidth = objLogiItem.LogiItemWid
+                            objOutPreItem.OutPreItemHeight = objLogiItem.LogiItemHei
+                            objOutPreItem.OutPreItemVolumn = objLogiItem.LogiItemPerVol
+                            objOutPreItem.OutPreItemNote = objLogiItem.LogiItemNote
+                            objOutPreItem.OutPreItemStyleNo = objLogiItem.LogiItemStyleNo
+                            objOutPreItem.OutPreItemCodeNo = objLogiItem.LogiItemCodeNo
+                            objOutPreItem.OutPreItemPri = objLogiItem.LogiItemPri
+                            objOutPreItem.OutPreItemAmount = objOutPreItem.OutPreItemPri * objOutPreItem.OutPreItemQty
 
-                            objInPreItem.SaveToDB()
+                            objOutPreItem.SaveToDB()
                         End If
                         rstData.MoveNext()
                     Loop
@@ -475,7 +474,7 @@ Public Class TrkFunMain
             If (objLogiOrder.LoadFromDB(lMyLogiOrderID)) Then
                 objCBWholeBill.Obj_OrderBill.MOut3ID = lMyLogiOrderID
                 objCBWholeBill.Obj_OrderBill.MakingDate = Now
-                objCBWholeBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+                objCBWholeBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                 objCBWholeBill.Obj_Customer.CustomerNo = objLogiOrder.PLTCustomerNo
                 objCBWholeBill.Obj_Customer.CustomerCode = objLogiOrder.PONO
@@ -483,7 +482,7 @@ Public Class TrkFunMain
 
                 objCBWholeBill.Obj_OrderBill.DRCode = objLogiOrder.ShipmentNO
                 objCBWholeBill.Obj_OrderBill.SubOrderBillCode = objLogiOrder.WWLNO
-                objCBWholeBill.Obj_OrderBill.OPNo = G_objService.LG_GetParaStr(101)
+                objCBWholeBill.Obj_OrderBill.OPNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                 objCBWholeBill.Obj_OrderBill.DepartmentNo = G_objService.LG_GetParaStr(100)
                 objCBWholeBill.Obj_OrderBill.OBLInnerType = lOBLInnerType
                 objCBWholeBill.Obj_OrderBill.AirSeaType = 40
@@ -532,10 +531,10 @@ Public Class TrkFunMain
                             objTrkCargoItem.CargoItemAmount = objTrkCargoItem.CargoItemPri * objTrkCargoItem.CargoItemQty
 
                             objTrkCargoItem.MakingDate = Now
-                            objTrkCargoItem.MakingPersonNo = G_objService.LG_GetParaStr(101)
+                            objTrkCargoItem.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                             objTrkCargoItem.LatestDate = Now
-                            objTrkCargoItem.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                            objTrkCargoItem.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
 
                             ' The key is the loading address number, a comma, then the delivery
