@@ -169,11 +169,11 @@ Public Class EDIReserve
                 jsonWriter.WriteEndArray()
                 jsonWriter.Flush()
                 Dim strMyJSON1 As String = strWriter.GetStringBuilder().ToString()
-                Dim strTest As String = ""
+                Dim strMyMsg As String = ""
                 Try
-                    If Not SubHTTPData(SubSRMURL("srm/srmMstAppointmentPeriod/batchDriverSaveAppointment"), strMyJSON1, strTest) Then
+                    If Not SubHTTPData(SubSRMURL("srm/srmMstAppointmentPeriod/batchDriverSaveAppointment"), strMyJSON1, strMyMsg) Then
 
-                        Me.strErrorMsg = strTest
+                        Me.strErrorMsg = strMyMsg
                         Return False
                     End If
                     '如果成功，修改运单状态
@@ -193,7 +193,7 @@ Public Class EDIReserve
                     strLSSQL += vbCrLf + "    TrkCarBillID in (" + SubSafeIDList(strMyTrkCarBillID) + ")"
 
                     G_objService.DB_ExecUpdateSQL(strLSSQL, False)
-                    Me.strErrorMsg = strTest
+                    Me.strErrorMsg = strMyMsg
                     Return True
                 Catch ex As Exception
                     Me.strErrorMsg = "接口发送数据异常，" + ex.Message
@@ -257,9 +257,9 @@ Public Class EDIReserve
         Dim strMyJSON1 As String = strWriter.GetStringBuilder().ToString()
         Try
 
-            Dim strTest As String = ""
-            If Not SubHTTPData(SubSRMURL("srm/srmTblAppointment/cancelDriverAppointment"), strMyJSON1, strTest) Then
-                Me.strErrorMsg = strTest
+            Dim strMyMsg As String = ""
+            If Not SubHTTPData(SubSRMURL("srm/srmTblAppointment/cancelDriverAppointment"), strMyJSON1, strMyMsg) Then
+                Me.strErrorMsg = strMyMsg
                 Return False
             End If
             '成功之后需要将预约数据清空
@@ -279,7 +279,7 @@ Public Class EDIReserve
             strLSSQL += vbCrLf + "    TrkCarBillID = (" & lMyTrkCarBillID & ")"
 
             G_objService.DB_ExecUpdateSQL(strLSSQL, False)
-            Me.strErrorMsg = strTest
+            Me.strErrorMsg = strMyMsg
             Return True
         Catch ex As Exception
             Me.strErrorMsg = "取消预约异常，" + ex.Message
@@ -391,11 +391,11 @@ Public Class EDIReserve
 
             Dim rsp As HttpWebResponse = objReq.GetResponse()
             Dim sr As StreamReader = New StreamReader(rsp.GetResponseStream(), Encoding.GetEncoding("UTF-8"))
-            Dim strResuageHome As String = sr.ReadToEnd()
+            Dim strRet As String = sr.ReadToEnd()
             sr.Close()
             rsp.Close()
 
-            If Not MakeParseJson(strResuageHome) Then
+            If Not MakeParseJson(strRet) Then
                 strMyMsg = Me.strErrorMsg
                 Return False
             End If
@@ -429,10 +429,10 @@ Public Class EDIReserve
 
             Dim rsp As HttpWebResponse = objReq.GetResponse()
             Dim sr As StreamReader = New StreamReader(rsp.GetResponseStream(), Encoding.GetEncoding("UTF-8"))
-            Dim strResuageHome As String = sr.ReadToEnd()
+            Dim strRet As String = sr.ReadToEnd()
             sr.Close()
             rsp.Close()
-            Return strResuageHome
+            Return strRet
         Catch ex As Exception
             Return ""
         End Try
@@ -446,7 +446,6 @@ Public Class EDIReserve
     ''' <param name="strMyXMLRet">网络返回接收到的数据</param>
     Public Function MakeParseJson(ByVal strMyXMLRet As String) As Boolean
         Try
-            Dim rsLSData As DataTable = Nothing
             Dim res As JObject = JsonConvert.DeserializeObject(strMyXMLRet)
             If res Is Nothing Then
                 Me.strErrorMsg = "解析Json错误！"
