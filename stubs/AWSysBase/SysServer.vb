@@ -245,7 +245,7 @@ Namespace Fennoza.AWSysBase
             Dim dtFrom, dtTo As Date
             If Not Date.TryParse(Convert.ToString(oFrom, CultureInfo.InvariantCulture), dtFrom) Then Return Nothing
             If Not Date.TryParse(Convert.ToString(oTo, CultureInfo.InvariantCulture), dtTo) Then Return Nothing
-            Return CLng(DateDiff(DateInterval.Hour, dtFrom, dtTo))
+            Return DateDiff(DateInterval.Hour, dtFrom, dtTo)
         End Function
 
         ''' <summary>
