@@ -1,6 +1,5 @@
 Imports ADODB
 Imports Fennoza.AWFMSMainBase
-Imports AWSysBase.SysConst
 
 Public Class TrkTransItem
     Inherits AWTruckBase.TrkTransItem
@@ -59,10 +58,10 @@ Public Class TrkTransItem
         lSQL = lSQL & " inner join TrkCarBill on TrkCarBill.TrkCarBillID=trktransbill.TrkCarBillID"
         lSQL = lSQL & " where TrkTransItem.TrkTransItemID=" & lMyTrkTransItemID
 
-        Dim TrkCargoItem As DataTable = G_objService.DB_ExecSelectSQLTable(lSQL, False)
+        Dim rsCarBill As DataTable = G_objService.DB_ExecSelectSQLTable(lSQL, False)
         ' A car bill status of 35 or above blocks deletion. An item whose bill has no car bill
         ' yet goes on to the delete.
-        If TrkCargoItem.Rows.Count > 0 AndAlso G_objService.SB_MyVal(TrkCargoItem.Rows(0)("CarBillStatus")) >= 35 Then
+        If rsCarBill.Rows.Count > 0 AndAlso G_objService.SB_MyVal(rsCarBill.Rows(0)("CarBillStatus")) >= SysConst.TMSCarBillStatus.CarDepart Then
             MyBase.ErrorMessage = "已经装货完成，不可删除!"
             Return False
         End If
@@ -199,7 +198,7 @@ Public Class TrkTransItem
             ' give TransArriQty 10 and TransItemQty 10.
             Do While Not lstk.EOF
                 '零件总数量和归到派车单Item上
-                If G_objService.SB_MyVal(lstk.Fields("StockDtlInOutType").Value) = 0 Then
+                If G_objService.SB_MyVal(lstk.Fields("StockDtlInOutType").Value) = SysStkDetailInOutTypeConstants.emStkDtlInType Then
                     lSumActQty += G_objService.SB_MyVal(lstk.Fields("StockDtlQty").Value)
                     lSumActWT += G_objService.SB_MyVal(lstk.Fields("StockDtlWT").Value)
                     lSumActVol += G_objService.SB_MyVal(lstk.Fields("StockDtlVol").Value)
@@ -548,7 +547,7 @@ Public Class TrkTransItem
 
                             objFee.Obj_Acc.SectionNo = G_objService.LG_GetParaStr(111)
                             objFee.Obj_Acc.LatestDate = Now
-                            objFee.Obj_Acc.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                            objFee.Obj_Acc.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                             objFee.Obj_Acc.MakingDate = Now
                             objFee.Obj_Acc.MakingPersonNo = "System"
@@ -556,7 +555,7 @@ Public Class TrkTransItem
                             objFee.Obj_Acc.DepartmentNo = G_objService.LG_GetParaStr(100)
 
                             objFee.Obj_Fee.LatestDate = Now
-                            objFee.Obj_Fee.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                            objFee.Obj_Fee.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
 
                             objFee.Obj_Fee.MakingDate = Now
                             objFee.Obj_Fee.MakingPersonNo = "System"
