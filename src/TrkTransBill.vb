@@ -1,13 +1,8 @@
 Imports ADODB
 
-Imports Fennoza.AWSysScript
 Imports Fennoza.AWSysBase
 Imports Fennoza.AWFMSMainBase
-Imports Fennoza.AWWMSMainBase
 Imports Fennoza.AWTruckBase
-Imports Fennoza.AWFinMainBase
-Imports Fennoza.AWWeiXin
-Imports Fennoza.AWBase.Utility
 
 
 Public Class TrkTransBill
@@ -35,7 +30,7 @@ Public Class TrkTransBill
         dt = Me.G_objService.DB_ExecSelectSQLTable(lsql, False)
         ' Only the first joined row is read. A vehicle load status of 35 or more blocks the
         ' delete. A bill with no vehicle load yet goes on to the delete.
-        If dt.Rows.Count > 0 AndAlso Me.G_objService.SB_MyVal(dt.Rows(0)("CarBillStatus")) >= 35 Then
+        If dt.Rows.Count > 0 AndAlso Me.G_objService.SB_MyVal(dt.Rows(0)("CarBillStatus")) >= SysConst.TMSCarBillStatus.CarDepart Then
             ErrorMessage = "已经装货完成，不可删除!"
             Return False
         End If
@@ -94,7 +89,7 @@ Public Class TrkTransBill
         ' Read from the row loaded above before the base delete runs; every step after the delete
         ' uses these copies.
         Dim iTrkCarBillID As Integer = Me.TrkCarBillID
-        Dim msOrderBillID As Integer = Me.OrderBillID
+        Dim iOrderBillID As Integer = Me.OrderBillID
 
         ' Only IDs above 1 trigger a recount of the vehicle load totals.
         If MyBase.Delete(lMyTrkTransBillID) Then
@@ -119,7 +114,7 @@ Public Class TrkTransBill
             End If
             ' After a successful delete, the linked order's status is always set to 5, whatever
             ' its current status.
-            G_objService.DB_ExecUpdateSQL("UpDate SvcOrderBill Set StatusOrderBillType=5 Where OrderBillID=" & msOrderBillID, False)
+            G_objService.DB_ExecUpdateSQL("UpDate SvcOrderBill Set StatusOrderBillType=5 Where OrderBillID=" & iOrderBillID, False)
             Return True
         Else
             Return False
@@ -187,12 +182,12 @@ Public Class TrkTransBill
 
         ' Departure is allowed only from status 0 or below. It sets status 1 and stamps the
         ' current time.
-        If Me.TransBillStatus >= 1 Then
+        If Me.TransBillStatus >= SysConst.TMSTransBillStatus.StatusDepart Then
             Me.ErrorMessage = "当前状态错误!"
             Return False
         End If
         Dim lsql As String
-        lsql = "Update TrkTransBill Set TransBillStatus=" & 1 & ",TransDepartDate='" & G_objService.SB_GetTimeNow() & "' Where TrkTransBillID=" & lMyTrkTransBillID
+        lsql = "Update TrkTransBill Set TransBillStatus=" & SysConst.TMSTransBillStatus.StatusDepart & ",TransDepartDate='" & G_objService.SB_GetTimeNow() & "' Where TrkTransBillID=" & lMyTrkTransBillID
         Dim lFlag As Boolean
         lFlag = Me.G_objService.DB_ExecUpdateSQL(lsql, False)
         If lFlag Then
@@ -211,12 +206,12 @@ Public Class TrkTransBill
 
         ' Only a departed bill, with status exactly 1, can be reverted. Its status returns to 0
         ' and its date to 1900-01-01.
-        If Me.TransBillStatus <> 1 Then
+        If Me.TransBillStatus <> SysConst.TMSTransBillStatus.StatusDepart Then
             Me.ErrorMessage = "当前状态错误!"
             Return False
         End If
         Dim lsql As String
-        lsql = "Update TrkTransBill Set TransBillStatus=" & 0 & ",TransDepartDate='1900-01-01' Where TrkTransBillID=" & lMyTrkTransBillID
+        lsql = "Update TrkTransBill Set TransBillStatus=" & SysConst.TMSTransBillStatus.StatusInit & ",TransDepartDate='1900-01-01' Where TrkTransBillID=" & lMyTrkTransBillID
         Dim lFlag As Boolean
         lFlag = Me.G_objService.DB_ExecUpdateSQL(lsql, False)
         If lFlag Then
