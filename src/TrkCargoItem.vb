@@ -25,7 +25,7 @@ Public Class TrkCargoItem
         '-----------------------------------
         '检查
         '-----------------------------------
-        If Me.ObjStatus = 0 Then
+        If Me.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjNew Then
             ' These checks apply only to new items. An item must belong to an order and have a
             ' quantity above zero.
             If Me.OrderBillID < 1 Then
@@ -70,9 +70,9 @@ Public Class TrkCargoItem
             objDtlMy.SetService(Me.G_objService)
 
             '装载,添加
-            If iPreStatus = 0 Then
+            If iPreStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjNew Then
                 ' This call's result becomes the result of the whole save.
-                Return objDtlMy.SubMakeStkInCargoItem(Me.G_objService.DB_GetSystemValue(26000), 0, Me.TrkCargoItemID, -1, -1, -1, -1)
+                Return objDtlMy.SubMakeStkInCargoItem(Me.G_objService.DB_GetSystemValue(SysGlobalSettings.sys_StockSiteNoScuShen), 0, Me.TrkCargoItemID, -1, -1, -1, -1)
             Else
                 Dim objDtlSub As New TrkStockDetail
                 Dim objMyRS As ADODB.Recordset
@@ -133,7 +133,6 @@ Public Class TrkCargoItem
     ''' </summary>
     Public Function Delete(lMyTrkCargoItemID As Integer) As Boolean
         Dim intOrderBillID, intRailwayID As Integer
-        Dim lWTSum As Decimal
         Dim lOutPreMainID As Decimal
 
         If MyBase.LoadFromDB(lMyTrkCargoItemID) Then
@@ -145,7 +144,6 @@ Public Class TrkCargoItem
                 ' which order, railway and out-pre-main row the item belonged to.
                 intOrderBillID = Me.OrderBillID
                 intRailwayID = Me.RailwayID
-                lWTSum = Me.CargoItemWT
                 lOutPreMainID = Me.OutPreMainID
 
                 ' Stock rows are removed before the item itself. The result is not checked, so the
