@@ -14,12 +14,9 @@ Public Class TrkPallet : Inherits AWTruckBase.TrkPallet
     Public Function SaveToDB() As Boolean
         G_objService.DB_BeginTrans()
 
-        Dim iBillStatus As SysConst.SysObjStatusConstants
-        iBillStatus = MyBase.ObjStatus
-
         ' A flow code is generated only when the status is 0 and no code is set, so an existing
         ' code is never replaced.
-        If MyBase.ObjStatus = 0 Then
+        If MyBase.ObjStatus = SysConst.SysObjStatusConstants.ObjNew Then
             If MyBase.PalletFlowCode.Length = 0 Then
                 MyBase.PalletFlowCode = G_objService.FL_GenerateFlowNo(1005, "")
             End If
@@ -71,7 +68,7 @@ Public Class TrkPallet : Inherits AWTruckBase.TrkPallet
             MyTrkPallet.PalletBarCode = strPltBarCode
             MyTrkPallet.LocationNo = strLocationNo
             MyTrkPallet.MakingDate = Now
-            MyTrkPallet.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            MyTrkPallet.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             If MyTrkPallet.SaveToDB() Then
                 lMyTrkPalletID = MyTrkPallet.TrkPalletID
             End If
@@ -95,7 +92,7 @@ Public Class TrkPallet : Inherits AWTruckBase.TrkPallet
             MyTrkPalletDtl.TrkPalletID = lMyTrkPalletID
             MyTrkPalletDtl.PalletDtlQty = lQty
             MyTrkPalletDtl.MakingDate = Now
-            MyTrkPalletDtl.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            MyTrkPalletDtl.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             ' The package count is proportional and rounded up: 10 packages, 100 pieces and 25
             ' palletised give 2.5, stored as 3. This is skipped at 0 pieces to avoid dividing by
             ' zero.
@@ -173,7 +170,7 @@ Public Class TrkPallet : Inherits AWTruckBase.TrkPallet
         Dim rsTemp As ADODB.Recordset
         rsTemp = G_objService.DB_ExecSelectSQL(G_objService.SB_AddSQLString("Select Sum(PalletDtlQty) from TrkPalletDtl", strAttSQL), False)
         If Not rsTemp.EOF Then
-            Return CDec(G_objService.SB_MyVal(rsTemp.Fields(0).Value))
+            Return G_objService.SB_MyVal(rsTemp.Fields(0).Value)
         Else
             Return 0
         End If
