@@ -3,11 +3,8 @@ Imports Fennoza.AWSysBase.SysConst
 Imports Fennoza.AWTruckBase
 Imports Fennoza.AWSvcMain
 Imports Newtonsoft.Json
-Imports AWWMSMain
-Imports Fennoza.AWSysScript
 Imports Fennoza.AWFinMain
 Imports Fennoza.AWFMSMainBase
-Imports Fennoza.AWWeiXin.CustomerNoticeV1
 
 ''' <summary>
 ''' Truck transport order bill built on TrkCBWholeBill. It adds default outbound and return stock
