@@ -363,8 +363,6 @@ Public Class TrkOrderBill
         If lMyOrderBillID < 1 Then Exit Sub
         Dim objOrderBill As New SvcOrderBill
         objOrderBill.SetService(Me.G_objService)
-        Dim objOrderQty As New SvcOrderQuantity
-        objOrderQty.SetService(G_objService)
         Dim strSQL As String
         strSQL = ""
         If objOrderBill.LoadFromDB(lMyOrderBillID) = True Then
@@ -1232,9 +1230,6 @@ Public Class TrkOrderBill
     ''' <param name="lMyOrderBillID">订单ID</param>
     ''' <param name="lMyCreditDebitType">贷借</param>
     Public Function SubMakeOrderBlockade(ByVal lMyOrderBillID As Integer, ByVal lMyCreditDebitType As Integer) As Boolean
-        Dim strSQL As String = ""
-        Dim rs As DataTable = Nothing
-
         Dim obloBILL As New SvcOrderBill
         obloBILL.SetService(G_objService)
         Try
@@ -1278,9 +1273,6 @@ Public Class TrkOrderBill
     ''' <param name="lMyOrderBillID">订单ID</param>
     ''' <param name="lMyCreditDebitType">贷借</param>
     Public Function SubMakeOrderUnlock(ByVal lMyOrderBillID As Integer, ByVal lMyCreditDebitType As Integer) As Boolean
-        Dim strSQL As String = ""
-        Dim rs As DataTable = Nothing
-
         Dim obloBILL As New SvcOrderBill
         obloBILL.SetService(G_objService)
         If obloBILL.LoadFromDB(lMyOrderBillID) = True Then
