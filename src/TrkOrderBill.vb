@@ -61,10 +61,10 @@ Public Class TrkOrderBill
                 ' MakeTotal finds these two rows by comparing StockSiteNo with the same system
                 ' values 26000 and 26001. A site saved here under any other number is left out of
                 ' those totals.
-                objStock.StockSiteNo = G_objService.DB_GetSystemValue(26000) '出仓库
+                objStock.StockSiteNo = G_objService.DB_GetSystemValue(SysGlobalSettings.sys_StockSiteNoScuShen) '出仓库
                 objStock.StockSiteType = AWSysBase.SysConst.SysStockSiteTypeConstants.AWSTOCK_TYPE_STKOUT
                 objStock.StockCompanyNo = ""
-                objStock.MakingPersonNo = G_objService.LG_GetParaStr(101)
+                objStock.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                 objStock.MakingDate = Now()
                 objStock.StockInDate = Now()
                 objStock.SaveToDB()
@@ -73,10 +73,10 @@ Public Class TrkOrderBill
                 objStock.ClearData()
                 objStock.OrderBillID = Obj_OrderBill.OrderBillID
                 objStock.StockSiteIdx = 1000
-                objStock.StockSiteNo = G_objService.DB_GetSystemValue(26001) '回仓库
+                objStock.StockSiteNo = G_objService.DB_GetSystemValue(SysGlobalSettings.sys_StockSiteNoScuShou) '回仓库
                 objStock.StockSiteType = AWSysBase.SysConst.SysStockSiteTypeConstants.AWSTOCK_TYPE_STKIN
                 objStock.StockCompanyNo = ""
-                objStock.MakingPersonNo = G_objService.LG_GetParaStr(101)
+                objStock.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                 objStock.MakingDate = Now()
                 objStock.SaveToDB()
 
@@ -329,13 +329,13 @@ Public Class TrkOrderBill
             Else
                 '修正
                 objFinFeeMain.Obj_Acc.LatestDate = Now()
-                objFinFeeMain.Obj_Acc.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                objFinFeeMain.Obj_Acc.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                 objFinFeeMain.Obj_Acc.MakingDate = Now()
                 objFinFeeMain.Obj_Acc.MakingPersonNo = "System"
                 objFinFeeMain.Obj_Acc.DepartmentNo = G_objService.LG_GetParaStr(100)
 
                 objFinFeeMain.Obj_Fee.LatestDate = Now()
-                objFinFeeMain.Obj_Fee.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                objFinFeeMain.Obj_Fee.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                 objFinFeeMain.Obj_Fee.MakingDate = Now()
                 objFinFeeMain.Obj_Fee.MakingPersonNo = "System"
                 objFinFeeMain.Obj_Fee.DepartmentNo = G_objService.LG_GetParaStr(100)
@@ -375,14 +375,14 @@ Public Class TrkOrderBill
                 G_objService.DB_ExecUpdateSQL(strSQL)
             End If
             '-所有出库
-            strSQL = "Select * From TrkStock Where (OrderBillID=" & lMyOrderBillID & ") And (TrkStock.StockSiteNo='" & G_objService.DB_GetSystemValue(26000) & "' Or TrkStock.StockSiteNo='" & G_objService.DB_GetSystemValue(26001) & "')"
+            strSQL = "Select * From TrkStock Where (OrderBillID=" & lMyOrderBillID & ") And (TrkStock.StockSiteNo='" & G_objService.DB_GetSystemValue(SysGlobalSettings.sys_StockSiteNoScuShen) & "' Or TrkStock.StockSiteNo='" & G_objService.DB_GetSystemValue(SysGlobalSettings.sys_StockSiteNoScuShou) & "')"
             objRS = G_objService.DB_ExecSelectSQL(strSQL)
             Do While objRS.EOF = False
-                If G_objService.SB_MyTrim(objRS.Fields("StockSiteNo").Value) = G_objService.DB_GetSystemValue(26000) Then
+                If G_objService.SB_MyTrim(objRS.Fields("StockSiteNo").Value) = G_objService.DB_GetSystemValue(SysGlobalSettings.sys_StockSiteNoScuShen) Then
                     strSQL = "Update SvcOrderQuantity Set QuantityCount=" & G_objService.SB_MyVal(objRS.Fields("StockOutQty").Value) & ",WeightCount=" & G_objService.SB_MyVal(objRS.Fields("StockOutWT").Value) & ",VolumnCount=" & G_objService.SB_MyVal(objRS.Fields("StockOutVol").Value) & " Where OrderQuantityID=" & objOrderBill.OrderSubQtyID
                     G_objService.DB_ExecUpdateSQL(strSQL)
                 End If
-                If G_objService.SB_MyTrim(objRS.Fields("StockSiteNo").Value) = G_objService.DB_GetSystemValue(26001) Then
+                If G_objService.SB_MyTrim(objRS.Fields("StockSiteNo").Value) = G_objService.DB_GetSystemValue(SysGlobalSettings.sys_StockSiteNoScuShou) Then
                     strSQL = "Update SvcOrderQuantity Set ConQtyCount=" & G_objService.SB_MyVal(objRS.Fields("StockInQty").Value) & " Where OrderQuantityID=" & objOrderBill.OrderQuantityID
                     G_objService.DB_ExecUpdateSQL(strSQL)
                 End If
@@ -797,7 +797,7 @@ Public Class TrkOrderBill
         Dim objRS As ADODB.Recordset
         objRS = G_objService.DB_ExecSelectSQL(strSQL)
         If objRS.EOF = False Then
-            If G_objService.SB_MyVal(objRS.Fields("StatusOrderBillType").Value) >= 80 Then
+            If G_objService.SB_MyVal(objRS.Fields("StatusOrderBillType").Value) >= SysConst.TMSOrderStatus.OrderSendStkIn Then
                 ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(AWSysBase.SysConst.AllConstants.AWALLCONSTANTS_SVC_OrderBillStatus, G_objService.SB_MyVal(objRS.Fields("StatusOrderBillType").Value)) & ",不可操作!"
                 Return False
             End If
@@ -937,7 +937,7 @@ Public Class TrkOrderBill
         Dim objRS As ADODB.Recordset
         objRS = G_objService.DB_ExecSelectSQL(strSQL)
         If objRS.EOF = False Then
-            If G_objService.SB_MyVal(objRS.Fields("StatusOrderBillType").Value) >= 199 Then
+            If G_objService.SB_MyVal(objRS.Fields("StatusOrderBillType").Value) >= SysConst.TMSOrderStatus.OrderSendSignPart Then
                 ErrorMessage = "当前状态为" & G_objService.CO_ConvertToString(AWSysBase.SysConst.AllConstants.AWALLCONSTANTS_SVC_OrderBillStatus, G_objService.SB_MyVal(objRS.Fields("StatusOrderBillType").Value)) & ",不可操作!"
                 Return False
             End If
@@ -1244,7 +1244,7 @@ Public Class TrkOrderBill
                     obloBILL.MBLCloseFlag = 1
                     ' The lock time and person are kept on the order together with the flag.
                     obloBILL.MBLCloseDate = Now()
-                    obloBILL.MBLClosePersonNo = G_objService.LG_GetParaStr(101)
+                    obloBILL.MBLClosePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                     If obloBILL.SaveToDB(-1) = True Then
                         G_MakeLogTMS(G_objService, SysLogType.Log_TMS_OrderBill, "订单已锁单", lMyOrderBillID)
                         Return True
@@ -1287,7 +1287,7 @@ Public Class TrkOrderBill
                 ' The close date is overwritten with the unlock time, so the original lock time is
                 ' not kept.
                 obloBILL.MBLCloseDate = Now()
-                obloBILL.MBLClosePersonNo = G_objService.LG_GetParaStr(101)
+                obloBILL.MBLClosePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
                 If obloBILL.SaveToDB(-1) = True Then
                     G_MakeLogTMS(G_objService, SysLogType.Log_TMS_OrderBill, "订单已解锁", lMyOrderBillID)
                     Return True
@@ -1325,7 +1325,7 @@ Public Class TrkOrderBill
                 objOrderBill.Obj_OrderBill.SectionNo = oMyTrkCarBill.CostFeeGrpNo
 
                 objOrderBill.Obj_OrderBill.LatestDate = Now()
-                objOrderBill.Obj_OrderBill.LatestPersonNo = G_objService.LG_GetParaStr(101)
+                objOrderBill.Obj_OrderBill.LatestPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             End If
         Else
             objOrderBill.ClearData()
@@ -1334,7 +1334,7 @@ Public Class TrkOrderBill
             objOrderBill.Obj_OrderBill.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_TMS
             objOrderBill.Obj_OrderBill.DepartmentNo = oMyTrkCarBill.DepartmentNo
             objOrderBill.Obj_OrderBill.SectionNo = oMyTrkCarBill.CostFeeGrpNo
-            objOrderBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(101)
+            objOrderBill.Obj_OrderBill.MakingPersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
             objOrderBill.Obj_OrderBill.MakingDate = Now()
             ' Setting the code here means SaveToDB keeps the vehicle bill flow number instead of
             ' generating a new one.
