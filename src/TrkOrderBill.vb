@@ -1230,22 +1230,22 @@ Public Class TrkOrderBill
     ''' <param name="lMyOrderBillID">订单ID</param>
     ''' <param name="lMyCreditDebitType">贷借</param>
     Public Function SubMakeOrderBlockade(ByVal lMyOrderBillID As Integer, ByVal lMyCreditDebitType As Integer) As Boolean
-        Dim obloBILL As New SvcOrderBill
-        obloBILL.SetService(G_objService)
+        Dim objOrderBill As New SvcOrderBill
+        objOrderBill.SetService(G_objService)
         Try
-            If obloBILL.LoadFromDB(lMyOrderBillID) = True Then
+            If objOrderBill.LoadFromDB(lMyOrderBillID) = True Then
                 '校验是否是EDI订单
-                If obloBILL.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_OBL_TRANSPORT Or obloBILL.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_TMS Then
+                If objOrderBill.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_OBL_TRANSPORT Or objOrderBill.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_TMS Then
                     '新增关账标示已关账操作不可操作
-                    If obloBILL.MBLCloseFlag = 1 Then
+                    If objOrderBill.MBLCloseFlag = 1 Then
                         ErrorMessage = "订单已锁单，不可重复操作！"
                         Return False
                     End If
-                    obloBILL.MBLCloseFlag = 1
+                    objOrderBill.MBLCloseFlag = 1
                     ' The lock time and person are kept on the order together with the flag.
-                    obloBILL.MBLCloseDate = Now()
-                    obloBILL.MBLClosePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
-                    If obloBILL.SaveToDB(-1) = True Then
+                    objOrderBill.MBLCloseDate = Now()
+                    objOrderBill.MBLClosePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
+                    If objOrderBill.SaveToDB(-1) = True Then
                         G_MakeLogTMS(G_objService, SysLogType.Log_TMS_OrderBill, "订单已锁单", lMyOrderBillID)
                         Return True
                     Else
@@ -1273,22 +1273,22 @@ Public Class TrkOrderBill
     ''' <param name="lMyOrderBillID">订单ID</param>
     ''' <param name="lMyCreditDebitType">贷借</param>
     Public Function SubMakeOrderUnlock(ByVal lMyOrderBillID As Integer, ByVal lMyCreditDebitType As Integer) As Boolean
-        Dim obloBILL As New SvcOrderBill
-        obloBILL.SetService(G_objService)
-        If obloBILL.LoadFromDB(lMyOrderBillID) = True Then
+        Dim objOrderBill As New SvcOrderBill
+        objOrderBill.SetService(G_objService)
+        If objOrderBill.LoadFromDB(lMyOrderBillID) = True Then
             '校验是否是EDI订单
-            If obloBILL.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_OBL_TRANSPORT Or obloBILL.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_TMS Then
+            If objOrderBill.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_OBL_TRANSPORT Or objOrderBill.OBLInnerType = SvcOrderInnerTypeConstants.AW_ORDER_TMS Then
                 '新增关账标示已关账操作不可操作
-                If obloBILL.MBLCloseFlag = 0 Then
+                If objOrderBill.MBLCloseFlag = 0 Then
                     ErrorMessage = "订单已解锁，不可重复操作！"
                     Return False
                 End If
-                obloBILL.MBLCloseFlag = 0
+                objOrderBill.MBLCloseFlag = 0
                 ' The close date is overwritten with the unlock time, so the original lock time is
                 ' not kept.
-                obloBILL.MBLCloseDate = Now()
-                obloBILL.MBLClosePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
-                If obloBILL.SaveToDB(-1) = True Then
+                objOrderBill.MBLCloseDate = Now()
+                objOrderBill.MBLClosePersonNo = G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID)
+                If objOrderBill.SaveToDB(-1) = True Then
                     G_MakeLogTMS(G_objService, SysLogType.Log_TMS_OrderBill, "订单已解锁", lMyOrderBillID)
                     Return True
                 Else
