@@ -115,28 +115,28 @@ Public Class TrkCBWholeBill
         Get
             ' When the order bill's status is 0, that value is returned as is and the other
             ' parts are not checked.
-            If objOrderBill.ObjStatus = 0 Then Return objOrderBill.ObjStatus
+            If objOrderBill.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjNew Then Return objOrderBill.ObjStatus
 
             ' One part at status 2 is enough to report the whole as ObjDirty. Any other mix of
             ' statuses reports ObjLoaded.
             Dim blnDirty As Boolean = False
-            If objOrderBill.ObjStatus = 2 Then blnDirty = True
-            If objCargoName.ObjStatus = 2 Then blnDirty = True
-            If objCustom.ObjStatus = 2 Then blnDirty = True
-            If objCustomer.ObjStatus = 2 Then blnDirty = True
-            If objQuantity.ObjStatus = 2 Then blnDirty = True
-            If objSubQty.ObjStatus = 2 Then blnDirty = True
-            If objProfit.ObjStatus = 2 Then blnDirty = True
-            If objShipper.ObjStatus = 2 Then blnDirty = True
-            If objAir.ObjStatus = 2 Then blnDirty = True
-            If objSea.ObjStatus = 2 Then blnDirty = True
-            If objPort.ObjStatus = 2 Then blnDirty = True
+            If objOrderBill.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objCargoName.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objCustom.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objCustomer.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objQuantity.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objSubQty.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objProfit.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objShipper.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objAir.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objSea.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objPort.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
 
-            If objDanger.ObjStatus = 2 Then blnDirty = True
-            If objStock.ObjStatus = 2 Then blnDirty = True
-            If objDisVslvoyage.ObjStatus = 2 Then blnDirty = True
-            If objHBill.ObjStatus = 2 Then blnDirty = True
-            If objTruck.ObjStatus = 2 Then blnDirty = True
+            If objDanger.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objStock.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objDisVslvoyage.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objHBill.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
+            If objTruck.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.ObjDirty Then blnDirty = True
             If blnDirty = True Then
                 Return AWSysBase.SysConst.SysObjStatusConstants.ObjDirty
             Else
