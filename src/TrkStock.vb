@@ -182,9 +182,7 @@ Partial Public Class TrkStock
         Dim strMySQL As String
         Dim rsMy As ADODB.Recordset
         Dim lMyStkStockID As Integer = -1, lMyStkStockItemID As Integer = -1
-        Dim objStkStockDetail As TrkStockDetail
         Dim lOrderBillID As Integer
-        Dim dTotalQty, dTotalWT, dTotalVol As Double
         Dim lMyStkCarGoItemStkID As Integer
 
 
@@ -325,34 +323,33 @@ Partial Public Class TrkStock
 
 
             '创建入库明细
-            Dim lDetailID As Integer
-            Dim objStkStockDetail_1 As New Fennoza.AWTruckMain.TrkStockDetail
-            objStkStockDetail_1.SetService(Me.G_objService)
+            Dim objStkStockDetail As New Fennoza.AWTruckMain.TrkStockDetail
+            objStkStockDetail.SetService(Me.G_objService)
             ' TrkTransItemID -1 marks a self-delivery or self-pickup detail, and FromStockDetailID
             ' below points at the out detail that fed it. SubMakeStkInStockDetailSeftCancel
             ' accepts only such details and deletes that out detail too.
-            objStkStockDetail_1.TrkTransItemID = -1
-            objStkStockDetail_1.TrkCargoItemID = lMyStkCarGoItemStkID
-            objStkStockDetail_1.TrkStockItemID = lMyStkStockItemID
-            objStkStockDetail_1.TrkStockID = lMyStkStockID
+            objStkStockDetail.TrkTransItemID = -1
+            objStkStockDetail.TrkCargoItemID = lMyStkCarGoItemStkID
+            objStkStockDetail.TrkStockItemID = lMyStkStockItemID
+            objStkStockDetail.TrkStockID = lMyStkStockID
 
-            objStkStockDetail_1.StockDtlInOutType = SysStkDetailInOutTypeConstants.emStkDtlInType '入库;
-            objStkStockDetail_1.StockDtlType = lMyStockType
+            objStkStockDetail.StockDtlInOutType = SysStkDetailInOutTypeConstants.emStkDtlInType '入库;
+            objStkStockDetail.StockDtlType = lMyStockType
 
-            objStkStockDetail_1.StockCvtFlag = SysStkCvtFlagConstants.Stk_CVT_FLAG_NO
+            objStkStockDetail.StockCvtFlag = SysStkCvtFlagConstants.Stk_CVT_FLAG_NO
 
-            objStkStockDetail_1.StockDtlQty = dQty
-            objStkStockDetail_1.StockDtlWT = dWT
-            objStkStockDetail_1.StockDtlVol = dVol
+            objStkStockDetail.StockDtlQty = dQty
+            objStkStockDetail.StockDtlWT = dWT
+            objStkStockDetail.StockDtlVol = dVol
 
-            objStkStockDetail_1.MakingDate = Now()
-            objStkStockDetail_1.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
+            objStkStockDetail.MakingDate = Now()
+            objStkStockDetail.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
 
             '自提出库数量;
-            objStkStockDetail_1.FromStockDetailID = lMyFromStockDetailID
+            objStkStockDetail.FromStockDetailID = lMyFromStockDetailID
 
             '入库
-            Return objStkStockDetail_1.SaveToDB()
+            Return objStkStockDetail.SaveToDB()
             '明细删除
             '   19.12.09不删除Detail; 
             '   1、自送、自提入库不弃审
@@ -482,13 +479,7 @@ Partial Public Class TrkStock
         Dim strMySQL As String
         Dim rsMy As ADODB.Recordset
         Dim lMyStkStockID, lMyStkStockItemID As Integer
-        Dim objStkStockDetail As TrkStockDetail
         Dim lOrderBillID As Integer
-        Dim dTotalQty, dTotalWT, dTotalVol As Double
-        Dim sClassNo, strSubDepNo As String
-        dTotalQty = 0
-        dTotalWT = 0
-        dTotalVol = 0
 
 
         ' Zero is rejected. A negative quantity means the whole in-transit remainder, and a
@@ -526,7 +517,6 @@ Partial Public Class TrkStock
             End If
 
             '自动生成入库时，所有良品;
-            Dim dBiliPerWT, dBiliPerVol As Double
             strMySQL = "Select TrkCargoItem.OrderBillID,TrkCargoItem.TrkCargoItemID,CargoItemPerWT,CargoItemPerVol,SvcOrderBill.ClassNo,SvcOrderBill.SubDepNo From TrkCargoItem,SvcOrderBill Where TrkCargoItem.OrderBillID=SvcOrderBill.OrderBillID And TrkCargoItemID=" & objStkTransItem.TrkCargoItemID
             rsMy = Me.G_objService.DB_ExecSelectSQL(strMySQL, False)
 
@@ -534,11 +524,6 @@ Partial Public Class TrkStock
                 Me.ErrorMessage = "未找到对应订单，数据错误!"
                 Return False
             End If
-
-            dBiliPerWT = Me.G_objService.SB_MyVal(rsMy.Fields("CargoItemPerWT").Value)
-            dBiliPerVol = Me.G_objService.SB_MyVal(rsMy.Fields("CargoItemPerVol").Value)
-            sClassNo = Me.G_objService.SB_MyTrim(rsMy.Fields("ClassNo").Value)
-            strSubDepNo = Me.G_objService.SB_MyTrim(rsMy.Fields("SubDepNo").Value)
 
             '自动生成入库数量小于0时，则生成入库为总数;
             If dQty < 0 Then
@@ -628,39 +613,39 @@ Partial Public Class TrkStock
             End If
 
             '已分好坏，创建不好;
-            Dim objStkStockDetail_1 As New Fennoza.AWTruckMain.TrkStockDetail
-            objStkStockDetail_1.SetService(Me.G_objService)
+            Dim objStkStockDetail As New Fennoza.AWTruckMain.TrkStockDetail
+            objStkStockDetail.SetService(Me.G_objService)
             ' Because of the transport item link, cancelling this detail goes through
             ' MakeStkInTransBillCancel or MakeStkInTransItemCancel. The self-delivery cancel
             ' rejects details whose TrkTransItemID is above 0.
-            objStkStockDetail_1.TrkTransItemID = lMyTrkTransItemID
-            objStkStockDetail_1.TrkCargoItemID = lCargoID
-            objStkStockDetail_1.TrkStockItemID = lMyStkStockItemID
-            objStkStockDetail_1.TrkStockID = lMyStkStockID
+            objStkStockDetail.TrkTransItemID = lMyTrkTransItemID
+            objStkStockDetail.TrkCargoItemID = lCargoID
+            objStkStockDetail.TrkStockItemID = lMyStkStockItemID
+            objStkStockDetail.TrkStockID = lMyStkStockID
 
-            objStkStockDetail_1.StockDtlInOutType = SysStkDetailInOutTypeConstants.emStkDtlInType '入库;
-            objStkStockDetail_1.StockDtlType = lMyStockType
+            objStkStockDetail.StockDtlInOutType = SysStkDetailInOutTypeConstants.emStkDtlInType '入库;
+            objStkStockDetail.StockDtlType = lMyStockType
 
-            objStkStockDetail_1.StockCvtFlag = SysStkCvtFlagConstants.Stk_CVT_FLAG_NO
+            objStkStockDetail.StockCvtFlag = SysStkCvtFlagConstants.Stk_CVT_FLAG_NO
 
-            objStkStockDetail_1.StockDtlQty = dQty
-            objStkStockDetail_1.StockDtlWT = dWT
-            objStkStockDetail_1.StockDtlVol = dVol
+            objStkStockDetail.StockDtlQty = dQty
+            objStkStockDetail.StockDtlWT = dWT
+            objStkStockDetail.StockDtlVol = dVol
 
-            objStkStockDetail_1.MakingDate = Now()
-            objStkStockDetail_1.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
+            objStkStockDetail.MakingDate = Now()
+            objStkStockDetail.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
 
             '好坏件;
-            objStkStockDetail_1.StockDtlBadQty = BadQty
-            objStkStockDetail_1.StockDtlBadWT = BadWT
-            objStkStockDetail_1.StockDtlBadVol = BadVol
-            objStkStockDetail_1.StickDtlSmallQty = SmallQty
-            objStkStockDetail_1.StockDtlSmallWT = SmallWT
-            objStkStockDetail_1.StockDtlSmallVol = SmallVol
+            objStkStockDetail.StockDtlBadQty = BadQty
+            objStkStockDetail.StockDtlBadWT = BadWT
+            objStkStockDetail.StockDtlBadVol = BadVol
+            objStkStockDetail.StickDtlSmallQty = SmallQty
+            objStkStockDetail.StockDtlSmallWT = SmallWT
+            objStkStockDetail.StockDtlSmallVol = SmallVol
 
             ' The order log is written only after the detail is saved, and its text uses the
             ' site's name from MTSite.
-            If objStkStockDetail_1.SaveToDB Then
+            If objStkStockDetail.SaveToDB Then
                 strMySQL = "select SiteNameC  from MTSite where SiteNo ='" & Replace(strMySiteNo, "'", "''") & "'"
                 rsMy = Me.G_objService.DB_ExecSelectSQL(strMySQL, False)
                 '系统日志 开始---
@@ -669,7 +654,7 @@ Partial Public Class TrkStock
                 '系统日志 开始---
                 Return True
             Else
-                Me.ErrorMessage = "保存数据错误!" & objStkStockDetail_1.ErrorMessage
+                Me.ErrorMessage = "保存数据错误!" & objStkStockDetail.ErrorMessage
                 Return False
             End If
 
@@ -706,7 +691,6 @@ Partial Public Class TrkStock
 
         Dim objStkTransBill As New Fennoza.AWTruckMain.TrkTransBill
         Dim strSiteNo As String = ""
-        Dim dBillZhongliang As Decimal = 0
         objStkTransBill.SetService(Me.G_objService)
         If objStkTransBill.LoadFromDB(lMyStkTransBillID) = True Then
             '检查站点，必须一样;
@@ -961,38 +945,38 @@ Partial Public Class TrkStock
             ' A conversion is a pair of details on the same stock. First an out detail on the
             ' current item, flagged as a conversion, then an in detail on the item of the new
             ' type.
-            Dim objSTkInDTL_1 As New Fennoza.AWTruckMain.TrkStockDetail
-            objSTkInDTL_1.SetService(Me.G_objService)
-            objSTkInDTL_1.TrkTransItemID = -1
-            objSTkInDTL_1.TrkCargoItemID = objStkItem.TrkCargoItemID
-            objSTkInDTL_1.TrkStockItemID = objStkItem.TrkStockItemID
-            objSTkInDTL_1.TrkStockID = objStkItem.TrkStockID
+            Dim objStkDtl As New Fennoza.AWTruckMain.TrkStockDetail
+            objStkDtl.SetService(Me.G_objService)
+            objStkDtl.TrkTransItemID = -1
+            objStkDtl.TrkCargoItemID = objStkItem.TrkCargoItemID
+            objStkDtl.TrkStockItemID = objStkItem.TrkStockItemID
+            objStkDtl.TrkStockID = objStkItem.TrkStockID
 
-            objSTkInDTL_1.StockDtlInOutType = SysStkDetailInOutTypeConstants.emStkDtlOutType '出库;
-            objSTkInDTL_1.StockDtlType = objStkItem.StockItemStkType
+            objStkDtl.StockDtlInOutType = SysStkDetailInOutTypeConstants.emStkDtlOutType '出库;
+            objStkDtl.StockDtlType = objStkItem.StockItemStkType
 
-            objSTkInDTL_1.StockCvtFlag = SysStkCvtFlagConstants.Stk_CVT_FLAG_YES
+            objStkDtl.StockCvtFlag = SysStkCvtFlagConstants.Stk_CVT_FLAG_YES
 
 
-            objSTkInDTL_1.StockDtlQty = dQty
-            objSTkInDTL_1.StockDtlWT = dWT
-            objSTkInDTL_1.StockDtlVol = dVol
+            objStkDtl.StockDtlQty = dQty
+            objStkDtl.StockDtlWT = dWT
+            objStkDtl.StockDtlVol = dVol
 
-            objSTkInDTL_1.MakingDate = Now()
-            objSTkInDTL_1.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
+            objStkDtl.MakingDate = Now()
+            objStkDtl.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
 
-            If Not objSTkInDTL_1.SaveToDB() Then
-                Me.ErrorMessage = objSTkInDTL_1.ErrorMessage
+            If Not objStkDtl.SaveToDB() Then
+                Me.ErrorMessage = objStkDtl.ErrorMessage
                 Return 0
             End If
             ' The saved out detail's ID becomes FromStockDetailID of the in detail, which links
             ' the pair.
-            Dim lFromStockDetailID As Integer = objSTkInDTL_1.TrkStockDetailID
+            Dim lFromStockDetailID As Integer = objStkDtl.TrkStockDetailID
 
             '入库 Item
             Dim lMytoTrkStockItemID As Integer = -1
-            Dim objStkItem_1 As New Fennoza.AWTruckMain.TrkStockItem
-            objStkItem_1.SetService(Me.G_objService)
+            Dim objStkNewItem As New Fennoza.AWTruckMain.TrkStockItem
+            objStkNewItem.SetService(Me.G_objService)
 
             Dim strMySQL As String
             Dim rsMy As ADODB.Recordset
@@ -1004,16 +988,16 @@ Partial Public Class TrkStock
 
             If rsMy.EOF = True Then
                 '如果没有货物明细，则创建;
-                objStkItem_1.TrkStockID = objStkItem.TrkStockID
-                objStkItem_1.TrkCargoItemID = objStkItem.TrkCargoItemID
-                objStkItem_1.StockItemStkType = lNewStkType
+                objStkNewItem.TrkStockID = objStkItem.TrkStockID
+                objStkNewItem.TrkCargoItemID = objStkItem.TrkCargoItemID
+                objStkNewItem.StockItemStkType = lNewStkType
 
-                objStkItem_1.MakingDate = Now()
-                objStkItem_1.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
+                objStkNewItem.MakingDate = Now()
+                objStkNewItem.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
 
-                objStkItem_1.SaveToDB()
+                objStkNewItem.SaveToDB()
 
-                lMytoTrkStockItemID = objStkItem_1.TrkStockItemID
+                lMytoTrkStockItemID = objStkNewItem.TrkStockItemID
             Else
                 lMytoTrkStockItemID = Me.G_objService.SB_MyVal(rsMy.Fields("TrkStockItemID").Value)
             End If
@@ -1025,30 +1009,30 @@ Partial Public Class TrkStock
             '系统日志 开始---
 
             '转换入库
-            objSTkInDTL_1.ClearData(False)
+            objStkDtl.ClearData(False)
             ' After ClearData the out-detail object is reused for the in detail, so every field
             ' the in detail needs is assigned again. The log entry above is written before this
             ' detail is saved.
-            objSTkInDTL_1.TrkTransItemID = -1
-            objSTkInDTL_1.FromStockDetailID = lFromStockDetailID
-            objSTkInDTL_1.TrkCargoItemID = objStkItem.TrkCargoItemID
-            objSTkInDTL_1.TrkStockItemID = lMytoTrkStockItemID
-            objSTkInDTL_1.TrkStockID = objStkItem.TrkStockID
+            objStkDtl.TrkTransItemID = -1
+            objStkDtl.FromStockDetailID = lFromStockDetailID
+            objStkDtl.TrkCargoItemID = objStkItem.TrkCargoItemID
+            objStkDtl.TrkStockItemID = lMytoTrkStockItemID
+            objStkDtl.TrkStockID = objStkItem.TrkStockID
 
-            objSTkInDTL_1.StockDtlInOutType = SysStkDetailInOutTypeConstants.emStkDtlInType '入库;
-            objSTkInDTL_1.StockDtlType = lNewStkType
+            objStkDtl.StockDtlInOutType = SysStkDetailInOutTypeConstants.emStkDtlInType '入库;
+            objStkDtl.StockDtlType = lNewStkType
 
-            objSTkInDTL_1.StockCvtFlag = SysStkCvtFlagConstants.Stk_CVT_FLAG_YES
+            objStkDtl.StockCvtFlag = SysStkCvtFlagConstants.Stk_CVT_FLAG_YES
 
-            objSTkInDTL_1.StockDtlQty = dQty
-            objSTkInDTL_1.StockDtlWT = dWT
-            objSTkInDTL_1.StockDtlVol = dVol
+            objStkDtl.StockDtlQty = dQty
+            objStkDtl.StockDtlWT = dWT
+            objStkDtl.StockDtlVol = dVol
 
-            objSTkInDTL_1.MakingDate = Now()
-            objSTkInDTL_1.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
+            objStkDtl.MakingDate = Now()
+            objStkDtl.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
 
             '入库
-            If objSTkInDTL_1.SaveToDB Then
+            If objStkDtl.SaveToDB Then
                 Return -1
             Else
                 Return 0
@@ -1204,14 +1188,8 @@ Partial Public Class TrkStock
             End If
 
             Dim lMyOrderBillID As Integer
-            Dim strTrkCargoNo As String
 
             lMyOrderBillID = Me.G_objService.SB_MyTrim(rsMy.Fields("OrderBillID").Value)
-            strTrkCargoNo = Me.G_objService.SB_MyTrim(rsMy.Fields("TrkCargoNo").Value)
-
-            Dim dBiliPerWT, dBiliPerVol As Double
-            dBiliPerWT = Me.G_objService.SB_MyVal(rsMy.Fields("CargoItemPerWT").Value)
-            dBiliPerVol = Me.G_objService.SB_MyVal(rsMy.Fields("CargoItemPerVol").Value)
 
             '设置公共参数;
             Dim objStkDtl As New Fennoza.AWTruckMain.TrkStockDetail
@@ -1357,7 +1335,7 @@ Partial Public Class TrkStock
         End If
 
         '检查入库状态;
-        Dim lMyOrderBillCount As Integer = 1
+        Dim lMyTransBillCount As Integer = 1
         Dim lMyTransBillID As Integer = -1
 
         Dim lMyCargoCount As Integer = 1
@@ -1412,7 +1390,7 @@ Partial Public Class TrkStock
                 If Me.G_objService.SB_MyVal(rsMy.Fields("TrkTransBillID").Value) <> lMyTransBillID Then
                     ' This counts rows, not distinct bills, so bills A, B, B give 3. Only "more
                     ' than 1" is tested.
-                    lMyOrderBillCount = lMyOrderBillCount + 1
+                    lMyTransBillCount = lMyTransBillCount + 1
                 End If
 
                 '检查TransItemID
@@ -1427,7 +1405,7 @@ Partial Public Class TrkStock
             If lMyTransBillID > 0 Then
                 ' A stock fed by a single transport bill is cancelled through
                 ' MakeStkInTransBillCancel for that bill.
-                If lMyOrderBillCount > 1 Then
+                If lMyTransBillCount > 1 Then
                     Me.ErrorMessage = "多个运单入库，请从运单取消入库！"
                     Return False
                 Else
