@@ -1,7 +1,5 @@
 Option Strict Off
 
-Imports AWSvcBase
-
 Public Class TrkStockDetail
     Inherits Fennoza.AWTruckBase.TrkStockDetail
     Public Sub New()
@@ -31,16 +29,12 @@ Public Class TrkStockDetail
             End If
         End If
         Dim lTransItemID As Int32 = 0
-        Dim lCargoItemID As Int32 = 0
         Dim lStockItemID As Int32 = 0
-        Dim lStockID As Int32 = 0
         ' IDs are read after the base save, then the transaction item and stock item totals are
         ' rebuilt; the stock item's recalculation also rolls up to its stock and cargo item.
         If MyBase.SaveToDB() Then
             lTransItemID = Me.TrkTransItemID
-            lCargoItemID = Me.TrkCargoItemID
             lStockItemID = Me.TrkStockItemID
-            lStockID = Me.TrkStockID
 
             If lTransItemID > 0 Then
                 Dim oTrkTransItem As New TrkTransItem
@@ -77,9 +71,7 @@ Public Class TrkStockDetail
     Public Function Delete(ByVal lMyTrkStockDetailID As Int32) As Boolean
         If Me.LoadFromDB(lMyTrkStockDetailID) Then
             Dim lTransItemID As Int32 = Me.TrkTransItemID
-            Dim lCargoItemID As Int32 = Me.TrkCargoItemID
             Dim lStockItemID As Int32 = Me.TrkStockItemID
-            Dim lStockID As Int32 = Me.TrkStockID
             If MyBase.Delete(lMyTrkStockDetailID) Then
                 If lTransItemID > 0 Then
                     Dim oTrkTransItem As New TrkTransItem
