@@ -1,7 +1,5 @@
 Option Strict Off
 
-Imports AWSvcBase
-
 ''' <summary>
 ''' Adds no members of its own; all behaviour comes from the base class.
 ''' </summary>

@@ -1,7 +1,5 @@
 Option Strict Off
 
-Imports AWSvcBase
-
 Public Class TrkStockItem
     Inherits Fennoza.AWTruckBase.TrkStockItem
     Public Sub New()
