@@ -98,7 +98,7 @@ Namespace Fennoza.AWFinMain
                 Return False
             End If
             objAcc.ConfirmFlag = lConfirmFlag
-            objAcc.ConfirmPersonNo = If(lConfirmFlag = 1, G_objService.LG_GetParaStr(101), "")
+            objAcc.ConfirmPersonNo = If(lConfirmFlag = 1, G_objService.LG_GetParaStr(SysConst.SysILongParaConstants.s_iLLoginMemberID), "")
             objAcc.ConfirmDate = If(lConfirmFlag = 1, Now, #1/1/1900#)
             If objAcc.SaveToDB() Then Return True
             strErrorMsg = objAcc.ErrorMessage
