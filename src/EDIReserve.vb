@@ -43,11 +43,11 @@ Public Class EDIReserve
     ''' <summary>
     ''' 生成EDI
     ''' </summary>
-    Public Function MakeEDIReserver(ByVal strMyTrkCarBillID As String, ByVal strMuCustomerName As String, ByVal strMyCustomerCode As String, ByVal strMyPeriodTime As String, ByVal strMyFactory As String, ByVal strMyAppointment As String) As Boolean
+    Public Function MakeEDIReserver(ByVal strMyTrkCarBillID As String, ByVal strMyCustomerName As String, ByVal strMyCustomerCode As String, ByVal strMyPeriodTime As String, ByVal strMyFactory As String, ByVal strMyAppointment As String) As Boolean
         Dim strMyNote As String = ""
         Dim strMyNote1 As String = ""
-        strMyNote = "客户编号：" + strMyCustomerCode + "，客户名称：" + strMuCustomerName + "，预约时段：" + strMyPeriodTime + "，预约厂区：" + strMyFactory
-        strMyNote1 = strMyCustomerCode + "," + strMuCustomerName + ",," + strMyPeriodTime + "," + strMyFactory
+        strMyNote = "客户编号：" + strMyCustomerCode + "，客户名称：" + strMyCustomerName + "，预约时段：" + strMyPeriodTime + "，预约厂区：" + strMyFactory
+        strMyNote1 = strMyCustomerCode + "," + strMyCustomerName + ",," + strMyPeriodTime + "," + strMyFactory
         Dim strWriter As StringWriter = New StringWriter()
         Dim jsonWriter As JsonTextWriter = New JsonTextWriter(strWriter)
         Dim sSQL As String = ""
@@ -109,7 +109,7 @@ Public Class EDIReserve
                     jsonWriter.WritePropertyName("companyCode")
                     jsonWriter.WriteValue(strMyCustomerCode)
                     jsonWriter.WritePropertyName("companyName")
-                    jsonWriter.WriteValue(strMuCustomerName)
+                    jsonWriter.WriteValue(strMyCustomerName)
                     jsonWriter.WritePropertyName("createDate")
                     jsonWriter.WriteValue("")
                     jsonWriter.WritePropertyName("purchaseOrderNo")
@@ -443,10 +443,10 @@ Public Class EDIReserve
     ''' <summary>
     ''' 解析返回的json数据
     ''' </summary>
-    ''' <param name="strMyXMLRet">网络返回接收到的数据</param>
-    Public Function MakeParseJson(ByVal strMyXMLRet As String) As Boolean
+    ''' <param name="strMyJSONRet">网络返回接收到的数据</param>
+    Public Function MakeParseJson(ByVal strMyJSONRet As String) As Boolean
         Try
-            Dim res As JObject = JsonConvert.DeserializeObject(strMyXMLRet)
+            Dim res As JObject = JsonConvert.DeserializeObject(strMyJSONRet)
             If res Is Nothing Then
                 Me.strErrorMsg = "解析Json错误！"
                 Return False

@@ -1116,11 +1116,11 @@ Public Class TrkCarBill
     ''' group is chosen by the route name "load province-destination province" and the waybill's
     ''' carrier.
     ''' </summary>
-    Public Function GenerateFee(ByVal lMyTrkCarBillID As Integer, ByVal lMyTrkStockItemID As Integer) As Boolean
+    Public Function GenerateFee(ByVal lMyTrkCarBillID As Integer, ByVal lMyTrkStockID As Integer) As Boolean
         Dim objFun As New AWFinMain.FunMakeFee
         objFun.SetService(G_objService)
         Dim lOrderBillID As Integer = -1
-        Dim strSQL As String = "select OrderBillID from TrkStock where  TrkStock.TrkStockID=" & lMyTrkStockItemID
+        Dim strSQL As String = "select OrderBillID from TrkStock where  TrkStock.TrkStockID=" & lMyTrkStockID
         Dim rsTrkStockItem As ADODB.Recordset = G_objService.DB_ExecSelectSQL(strSQL, False)
         If rsTrkStockItem.EOF = True Then
             Me.ErrorMessage = "未找到对应订单，数据错误!" : Return False

@@ -49,17 +49,17 @@ Public Class TrkCarLiner
     ''----------------------------------------------------------------------------------
     '' 功　能: 下移
     ''----------------------------------------------------------------------------------
-    Public Function MakeDown(lMyLinerSiteID As Integer) As Boolean
+    Public Function MakeDown(lMyTrkCarLinerID As Integer) As Boolean
         Dim objMyRS As ADODB.Recordset
 
         ' Moves the stop one place down. The neighbour is the stop with the next greater index,
         ' and the two swap indexes, so a gap left by a deletion stays. Afterwards this object
         ' holds the neighbour.
-        If Me.LoadFromDB(lMyLinerSiteID) Then
+        If Me.LoadFromDB(lMyTrkCarLinerID) Then
             Dim lMyIdx As Integer = Me.LinerSiteIdx
 
             '查找下一个
-            objMyRS = G_objService.DB_ExecSelectSQL("Select TrkCarLinerID,LinerSiteIdx From TrkCarLiner Where TrkCarBillID=" & Me.TrkCarBillID & " And LinerSiteIdx>" & CStr((Me.LinerSiteIdx)) & " Order By LinerSiteIdx", False)
+            objMyRS = G_objService.DB_ExecSelectSQL("Select TrkCarLinerID,LinerSiteIdx From TrkCarLiner Where TrkCarBillID=" & Me.TrkCarBillID & " And LinerSiteIdx>" & CStr(Me.LinerSiteIdx) & " Order By LinerSiteIdx", False)
             If objMyRS.EOF Then
                 errormessage = "不可下移!"
                 Return False

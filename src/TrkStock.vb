@@ -1271,7 +1271,7 @@ Partial Public Class TrkStock
     '从运单发生仓库;
     '❒ 检查运单、订单、货物是否都在入库状态;
     '❒ 若是客户自提，仓库=目的站点;
-    Public Function SubMakeTrkStock(ByVal lMyOrderBillID As Integer, ByVal strMySiteNo As String, ByVal strMyStocktype As Integer) As Integer
+    Public Function SubMakeTrkStock(ByVal lMyOrderBillID As Integer, ByVal strMySiteNo As String, ByVal lMyStockType As Integer) As Integer
         ' Returns the stock ID for this order and site, creating the header if needed, or -1 on
         ' bad input.
         If lMyOrderBillID < 1 Then
@@ -1299,7 +1299,7 @@ Partial Public Class TrkStock
             Return -1
         End If
 
-        ' An existing header is matched on site and order only, so strMyStocktype is used only
+        ' An existing header is matched on site and order only, so lMyStockType is used only
         ' when a header is created.
         strMySQL = "Select TrkStock.TrkStockID From TrkStock Where TrkStock.StockSiteNo='" & Replace(strMySiteNo, "'", "''") & "' And TrkStock.OrderBillID=" & lMyOrderBillID
         rsMy = Me.G_objService.DB_ExecSelectSQL(strMySQL, False)
@@ -1310,7 +1310,7 @@ Partial Public Class TrkStock
             objStkStock.OrderBillID = lMyOrderBillID
             objStkStock.StockSiteIdx = 0
             objStkStock.StockSiteNo = strMySiteNo
-            objStkStock.StockSiteType = strMyStocktype
+            objStkStock.StockSiteType = lMyStockType
             objStkStock.StockCompanyNo = ""
             objStkStock.MakingPersonNo = Me.G_objService.LG_GetParaStr(SysGlobalSettings.LG_HESID)
             objStkStock.MakingDate = Now()
